@@ -1,0 +1,190 @@
+Imports System.IO
+
+''' <summary>
+''' This object wraps a stream and let's you use it to provide signaled IO
+''' </summary>
+''' <remarks></remarks>
+Public Class StreamMessageSource
+    Inherits MarshalByRefObject
+    Implements IMessageSource, IDisposable
+
+    Private mstream As Stream
+    Private masync As IAsyncResult
+    Private mbr As System.Threading.WaitHandle
+    Private merror As Exception
+    Private mbytesread As Integer
+
+    Public Sub New(ByVal WrapsStream As Stream)
+        mstream = WrapsStream
+    End Sub
+
+    Private Sub EndRead(ByVal ar As System.IAsyncResult)
+        Try
+            ' Each completion replaces the previous error, so RetrieveMessage returns Nothing
+            ' after a successful operation.
+            merror = Nothing
+            mbytesread = mstream.EndRead(ar)
+        Catch ex As Exception
+            merror = ex
+        End Try
+        masync = Nothing
+    End Sub
+
+    Private Sub EndWrite(ByVal ar As System.IAsyncResult)
+        Try
+            merror = Nothing
+            mstream.EndWrite(ar)
+        Catch ex As Exception
+            merror = ex
+        End Try
+        masync = Nothing
+    End Sub
+
+    Public ReadOnly Property BytesRead() As Integer
+        Get
+            ' This holds the count from the last completed read, and writes do not reset it.
+            Return mbytesread
+        End Get
+    End Property
+
+    Public ReadOnly Property InternalStream() As System.IO.Stream
+        Get
+            Return mstream
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Begins a read operation
+    ''' </summary>
+    ''' <param name="Buffer"></param>
+    ''' <param name="Offset"></param>
+    ''' <param name="Count"></param>
+    ''' <remarks></remarks>
+    Public Sub BeginRead(ByVal Buffer() As Byte, ByVal Offset As Integer, ByVal Count As Integer)
+        If mstream Is Nothing Then
+            Throw New StateException("WrappedObjectMissing")
+        End If
+
+        ' Only one read or write may be pending at a time. The completion routine clears masync,
+        ' which allows the next call.
+        If Not (masync Is Nothing) Then
+            Throw New StateException("AsyncInProgress")
+        End If
+
+
+        masync = mstream.BeginRead(Buffer, Offset, Count, AddressOf EndRead, Nothing)
+
+        If masync.CompletedSynchronously Then
+            EndRead(masync)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Begins a write operation on the stream.
+    ''' </summary>
+    ''' <param name="Buffer"></param>
+    ''' <param name="Offset"></param>
+    ''' <param name="Count"></param>
+    ''' <remarks></remarks>
+    Public Sub BeginWrite(ByVal Buffer() As Byte, ByVal Offset As Integer, ByVal Count As Integer)
+        If mstream Is Nothing Then
+            Throw New StateException("WrappedObjectMissing")
+        End If
+
+        If Not (masync Is Nothing) Then
+            Throw New StateException("AsyncInProgress")
+        End If
+
+
+        masync = mstream.BeginWrite(Buffer, Offset, Count, AddressOf EndWrite, Nothing)
+
+        If masync.CompletedSynchronously Then
+            EndWrite(masync)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' True if no operation is pending or the pending operation has completed
+    ''' </summary>
+    ''' <value></value>
+    ''' <remarks></remarks>
+    Public ReadOnly Property MessageReady() As Boolean
+        Get
+            If masync Is Nothing Then
+                Return True
+            Else
+                Return masync.IsCompleted
+            End If
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Returns the async handle is async is active. Otherwise, returns
+    '''  a waithandle that's pre-set.
+    ''' </summary>
+    ''' <value></value>
+    ''' <remarks></remarks>
+    Public ReadOnly Property MessageReadySignal() As System.Threading.WaitHandle Implements IMessageSource.MessageReadySignal
+        Get
+            ' With nothing pending, a new pre-set event is returned so a waiter returns at once.
+            ' While an operation is pending, the stream's own wait handle is used.
+            If masync Is Nothing Then
+                mbr = New System.Threading.ManualResetEvent(True)
+                Return mbr
+            Else
+                If Not (mbr Is Nothing) Then
+                    mbr.Close()
+                    mbr = Nothing
+                End If
+                Return masync.AsyncWaitHandle
+            End If
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Returns None so the message source remains active
+    ''' </summary>
+    ''' <value></value>
+    ''' <remarks></remarks>
+    Public ReadOnly Property Flags() As MessageSourceFlags
+        Get
+            ' The flags are None, not AutoDispose, so replacing a machine's sources does not close
+            ' this wrapper or its stream.
+            Return MessageSourceFlags.None
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The getter returns the default Date and the setter ignores its value.
+    ''' </summary>
+    Public Property WaitExpiration() As Date Implements IMessageSource.WaitExpiration
+        Get
+
+        End Get
+        Set(ByVal Value As Date)
+
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Returns any error. Never raises an exception
+    ''' </summary>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Function RetrieveMessage() As Object Implements IMessageSource.RetrieveMessage
+        Return merror
+    End Function
+
+    Public Sub Dispose() Implements System.IDisposable.Dispose
+        If Not (mbr Is Nothing) Then
+            mbr.Close()
+        End If
+
+        If Not (mstream Is Nothing) Then
+            ' Disposing the wrapper also closes the wrapped stream.
+            mstream.Close()
+        End If
+        GC.SuppressFinalize(Me)
+    End Sub
+
+End Class
