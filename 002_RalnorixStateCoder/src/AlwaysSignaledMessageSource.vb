@@ -10,7 +10,7 @@ Public NotInheritable Class AlwaysSignaledMessageSource
     ''' <summary>
     ''' Flags is normally None but the IMessageSource object is free to override this.
     ''' </summary>
-    ReadOnly Property Flags() As MessageSourceFlags
+    ReadOnly Property Flags() As MessageSourceFlags Implements IMessageSource.Flags
         Get
             Return MessageSourceFlags.None
         End Get
@@ -19,7 +19,7 @@ Public NotInheritable Class AlwaysSignaledMessageSource
     ''' <summary>
     ''' MessageReady always returns True.
     ''' </summary>
-    ReadOnly Property MessageReady() As Boolean
+    ReadOnly Property MessageReady() As Boolean Implements IMessageSource.MessageReady
         Get
             Return True
         End Get
@@ -62,4 +62,11 @@ Public NotInheritable Class AlwaysSignaledMessageSource
         End Set
     End Property
 
+End Class
+
+''' <summary>
+''' Holds the one wait handle that is signalled from creation and never reset here.
+''' </summary>
+Friend NotInheritable Class AlwaysSignaledWaitHandle
+    Public Shared ReadOnly Handle As System.Threading.WaitHandle = New System.Threading.ManualResetEvent(True)
 End Class

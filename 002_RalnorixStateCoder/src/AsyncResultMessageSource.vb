@@ -55,7 +55,7 @@ Public Class AsyncResultMessageSource
         Return CType(m_async, Object)
     End Function
 
-    Public ReadOnly Property MessageReady() As Boolean
+    Public ReadOnly Property MessageReady() As Boolean Implements IMessageSource.MessageReady
         Get
             ' Or evaluates both properties. A synchronous completion counts as ready.
             If m_async.CompletedSynchronously = True Or m_async.IsCompleted = True Then
@@ -124,7 +124,7 @@ Public Class AsyncResultMessageSource
         End Set
     End Property
 
-    Overridable ReadOnly Property Flags() As MessageSourceFlags
+    Overridable ReadOnly Property Flags() As MessageSourceFlags Implements IMessageSource.Flags
         Get
             ' OneShot and AutoDispose are always reported, regardless of any override of other
             ' members.

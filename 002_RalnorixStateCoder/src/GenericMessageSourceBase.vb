@@ -123,7 +123,7 @@ Public MustInherit Class GenericMessageSourceBase
     ''' <summary>
     ''' Forwards to SourceFlags, which derived classes set or override.
     ''' </summary>
-    Private ReadOnly Property Flags() As MessageSourceFlags
+    Private ReadOnly Property Flags() As MessageSourceFlags Implements IMessageSource.Flags
         Get
             Return SourceFlags
         End Get
@@ -147,6 +147,6 @@ Public MustInherit Class GenericMessageSourceBase
     ''' <summary>
     ''' MessageReadySignal reads this to decide the state of the handle it returns.
     ''' </summary>
-    Public MustOverride ReadOnly Property MessageReady() As Boolean
+    Public MustOverride ReadOnly Property MessageReady() As Boolean Implements IMessageSource.MessageReady
 
 End Class

@@ -33,6 +33,11 @@ Public NotInheritable Class ParsingStreamReader
 
     Private m_Encoder As Encoding
 
+    ''' <summary>
+    ''' One decoder for the whole stream, so a character split across reads is kept whole.
+    ''' </summary>
+    Private decoder As Decoder
+
     Private m_parser As IMessageParser
 
     ''' <summary>
@@ -132,6 +137,7 @@ Public NotInheritable Class ParsingStreamReader
         m_baseStream = BaseStream
         If UseEncoder Is Nothing Then UseEncoder = New UTF8Encoding
         m_Encoder = UseEncoder
+        decoder = m_Encoder.GetDecoder()
 
         m_parser = Parser
 
@@ -159,9 +165,6 @@ Public NotInheritable Class ParsingStreamReader
 
         Dim charCount As Integer
         Dim charsout As Char()
-        Dim decoder As Decoder
-
-        decoder = m_Encoder.GetDecoder()
 
         ' A zero count is the end-of-stream signal, sent through StopRead.
         If Read = 0 Then

@@ -47,7 +47,7 @@ Friend Class SMThread
                         ' Checked again under the manager's lock, because a machine may have
                         ' been added between the first check and taking the lock.
                         If MyMachines.Count = 0 Then
-                            StateManager.ReleaseThread(Me)
+                            StateManager.RemoveThread(Me)
                             Return
                         End If
                     End SyncLock
@@ -61,7 +61,7 @@ Friend Class SMThread
                         Thread.Sleep(Timeout.Infinite)
                     Catch ex As ThreadInterruptedException
                         isWaiting = False
-                        ' Exit Do leads to ReleaseThread after the loop. Otherwise the thread
+                        ' Exit Do leads to RemoveThread after the loop. Otherwise the thread
                         ' assumes an interrupt means a machine was added.
                         If MyMachines.Count = 0 And mShuttingDown Then
                             Exit Do
@@ -101,16 +101,6 @@ Friend Class SMThread
                                 If (Src.Flags And MessageSourceFlags.OneShot) <> 0 Then
 
                                     'One shots  are removed before sending the message.
-                                    If (Src.Flags And MessageSourceFlags.AutoDispose) <> 0 Then
-                                        ' The source must implement IDisposable. A failed cast
-                                        ' or Dispose is ignored so the message is still
-                                        ' delivered.
-                                        Try
-                                            CType(Src, IDisposable).Dispose()
-                                        Catch
-                                        End Try
-                                    End If
-
                                     With SM
                                         If SM.ActiveMessageSources.Length = 1 Then
                                             SM.ActiveMessageSources = Nothing
@@ -151,6 +141,16 @@ Friend Class SMThread
                                         End Try
                                     End If
                                 End SyncLock
+
+                                ' A one-shot AutoDispose source is disposed once its message has
+                                ' been read. It must implement IDisposable; a failed cast or
+                                ' Dispose is ignored.
+                                If (Src.Flags And (MessageSourceFlags.OneShot Or MessageSourceFlags.AutoDispose)) = (MessageSourceFlags.OneShot Or MessageSourceFlags.AutoDispose) Then
+                                    Try
+                                        CType(Src, IDisposable).Dispose()
+                                    Catch
+                                    End Try
+                                End If
 
                                 ' Only one ready source is handled per machine per pass,
                                 ' because the handler may have replaced ActiveMessageSources
@@ -230,9 +230,11 @@ Friend Class SMThread
                                 If tAlarm Is Nothing Then
                                     ' One alarm fires once at the earliest expiration, e.g.
                                     ' expirations in 2s and 5s give a 2s alarm. It is reused
-                                    ' on later passes.
+                                    ' on later passes, cleared first so a past tick does not
+                                    ' keep its signal set.
                                     tAlarm = New AlarmMessageSource(NextWait.Subtract(Now), TimeSpan.Zero)
                                 Else
+                                    tAlarm.RetrieveMessage()
                                     tAlarm.Change(NextWait.Subtract(Now), TimeSpan.Zero)
                                 End If
                                 WaitList.Add(tAlarm.MessageReadySignal)
@@ -275,7 +277,7 @@ Friend Class SMThread
         Loop
 
         'This thread is done, so release it.
-        StateManager.ReleaseThread(Me)
+        StateManager.RemoveThread(Me)
 
     End Sub
 
@@ -338,7 +340,7 @@ Friend Class SMThread
             End If
         End SyncLock
 
-        If StateManager.GetTraceSwitch.Level = TraceLevel.Verbose Then
+        If StateManager.ttrace.Level = TraceLevel.Verbose Then
             Trace.WriteLine("After AddStateMachine", "StateManager")
             Trace.WriteLine(GetThreadInfo, "StateManager")
         End If
@@ -359,7 +361,7 @@ Friend Class SMThread
             MyThread.Interrupt()
         End If
 
-        If StateManager.GetTraceSwitch.Level = TraceLevel.Verbose Then
+        If StateManager.ttrace.Level = TraceLevel.Verbose Then
             Trace.WriteLine("After RemoveStateMachine", "StateManager")
             Trace.WriteLine(GetThreadInfo, "StateManager")
         End If
@@ -403,7 +405,7 @@ Friend Class SMThread
     End Function
     Friend Function GetThreadInfo() As String
         ' Tracing off returns Nothing, not an empty string.
-        If StateManager.GetTraceSwitch.Level = TraceLevel.Off Then Return Nothing
+        If StateManager.ttrace.Level = TraceLevel.Off Then Return Nothing
         Dim sOutput As New StringBuilder
 
         sOutput.Append(String.Format("Thread state: {0}, Machines: {1}", MyThread.ThreadState, MyMachines.Count))

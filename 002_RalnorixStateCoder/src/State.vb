@@ -54,10 +54,10 @@ Public MustInherit Class State
     Protected Sub NextState(ByVal TheNextState As String)
 
         ' Always ignore NextState after abort has been requested. 
-        If Machine.AbortRequested Then Return
+        If Machine.mAborted Then Return
 
         Try
-            m_statemachine.AdvanceState(TheNextState)
+            m_statemachine.DoSetState(TheNextState)
 
         Catch sx As StateException
 
@@ -70,7 +70,7 @@ Public MustInherit Class State
 
             Else
                 AbortOnException = True
-                If StateMachineBase.sw.OnExceptionReceived Then
+                If StateMachineBase.tracer.OnExceptionReceived Then
                     Trace.WriteLine(New StateCoderTraceEvent(SCTraceSwitch.TraceOptions.ExceptionReceived, m_statemachine, Nothing, Nothing, sx), "StateCoder")
                 End If
 
@@ -128,10 +128,10 @@ Public MustInherit Class State
     ''' should be handled consistently regardless of the state machine.
     ''' </remarks>
     Public Overridable Sub ExceptionReceived(ByVal ex As Exception)
-        ' Records the exception and moves to transtate. If that transition also fails,
-        ' NextState aborts the machine.
+        ' Records the exception and moves to the end state, the transtate. If that transition
+        ' also fails, NextState aborts the machine.
         m_statemachine.LastException = ex
-        NextState(Machine.transtate)
+        NextState(Machine.mEndState)
     End Sub
 
     ''' <summary>

@@ -60,8 +60,8 @@ Public Class StateCoderTraceEvent
     Public Sub New(ByVal TraceType As SCTraceSwitch.TraceOptions, ByVal Machine As StateMachineBase, ByVal msg As Object, ByVal source As Object, ByVal ex As Exception)
         mMachineName = Machine.Name
         mMachineType = Machine.GetType.Name
-        ' Machine and the result of GetState must not be Nothing, or construction throws.
-        mState = Machine.GetState.ToString
+        ' Machine and its current state must not be Nothing, or construction throws.
+        mState = Machine.mCurrentState.ToString
 
         mTraceType = TraceType
         Select Case TraceType

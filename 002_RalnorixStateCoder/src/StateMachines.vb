@@ -349,7 +349,7 @@ Public MustInherit Class StateMachineBase
         End Get
     End Property
 
-    Public Overridable ReadOnly Property MessageReady() As Boolean
+    Public Overridable ReadOnly Property MessageReady() As Boolean Implements IMessageSource.MessageReady
         Get
             ' As a message source, the machine is ready once it has reached its end state.
             Return mEndStateFlag
@@ -389,7 +389,7 @@ Public MustInherit Class StateMachineBase
         tracer.Level = options
     End Sub
 
-    Public Overridable ReadOnly Property Flags() As MessageSourceFlags
+    Public Overridable ReadOnly Property Flags() As MessageSourceFlags Implements IMessageSource.Flags
         Get
             Return MessageSourceFlags.OneShot
         End Get
@@ -413,7 +413,7 @@ Public MustInherit Class StateMachineBase
         mEndState = States(UBound(States)).ToString
         Dim sName As String
         For Each st In States
-            st.SetParent(Me)
+            st.SetMachine(Me)
             sName = st.ToString
             If mObjects.ContainsKey(sName) Then
                 Throw New StateException("DuplicateStateName")
@@ -664,13 +664,19 @@ Public MustInherit Class StateMachine
 
 #End Region
 
-    Protected Overrides Sub SendMessage(ByVal msg As Object, ByVal source As IMessageSource)
+    Protected Overrides Sub SendMessage(ByVal msg As Object, ByVal source As IMessageSource) Implements IStateMachine.SendMessage
         MyBase.SendMessage(msg, source)
     End Sub
 
-    Protected Overrides Sub SendException(ByVal ex As Exception)
+    Protected Overrides Sub SendException(ByVal ex As Exception) Implements IStateMachine.SendException
         MyBase.SendException(ex)
     End Sub
+
+    Private ReadOnly Property InEndState() As Boolean Implements IStateMachine.InEndState
+        Get
+            Return mEndStateFlag
+        End Get
+    End Property
 
     Public Overrides Sub AbortStateMachine()
         ' The thread that holds the machine performs the abort. If the machine is not registered,

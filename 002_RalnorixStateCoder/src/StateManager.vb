@@ -107,12 +107,12 @@ Public NotInheritable Class StateManager
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Shared Function FindThreadToUse() As MachineThread
-        Dim thrd As MachineThread = Nothing
+    Private Shared Function FindThreadToUse() As SMThread
+        Dim thrd As SMThread = Nothing
         ' With an empty pool this stays Nothing, so the caller creates the first pool thread.
-        Dim bestthread As MachineThread = Nothing
+        Dim bestthread As SMThread = Nothing
 
-        ' The thread with the lowest State is chosen, and on a tie the earlier thread wins.
+        ' The thread with the lowest GroupCount is chosen, and on a tie the earlier thread wins.
         ' Threads reporting Integer.MaxValue are not counted in tc.
         Dim usethread As Integer = Integer.MaxValue
         Dim canduse As Integer
@@ -125,7 +125,7 @@ Public NotInheritable Class StateManager
 
         SyncLock mThreadPool.SyncRoot
             For Each thrd In mThreadPool
-                canduse = thrd.State
+                canduse = thrd.GroupCount
                 If canduse < Integer.MaxValue Then
                     tc += 1
                 End If
@@ -141,7 +141,7 @@ Public NotInheritable Class StateManager
             Trace.WriteLine("FindThreadToUse: Chose thread at index " & mThreadPool.IndexOf(bestthread), "StateManager")
         End If
 
-        ' The retry repeats until no more than mMaxThreadPoolSize threads report a State below
+        ' The retry repeats until no more than mMaxThreadPoolSize threads report a GroupCount below
         ' Integer.MaxValue.
         If tc > mMaxThreadPoolSize Then
             'Already have the maximum number of active threads
@@ -149,7 +149,7 @@ Public NotInheritable Class StateManager
                 Trace.WriteLine("FindThreadToUse: Max threads exceeded, marked one for deletion and trying again", "StateManager")
             End If
 
-            bestthread.MarkForDeletion(True)
+            bestthread.Drain(True)
             Return FindThreadToUse() 'Try again to find a thread
         End If
 
@@ -159,8 +159,8 @@ Public NotInheritable Class StateManager
         End If
 
         ' A new thread is requested only while fewer than the maximum are counted and even the
-        ' best State exceeds the threshold. With the defaults of 4 and 8, three counted threads
-        ' whose lowest State is 9 return Nothing and a new thread is made. Four such threads
+        ' best GroupCount exceeds the threshold. With the defaults of 4 and 8, three counted threads
+        ' whose lowest GroupCount is 9 return Nothing and a new thread is made. Four such threads
         ' return the best existing one.
         If tc < mMaxThreadPoolSize Then
             If usethread > mMaxActiveMachinesPerThread Then
@@ -183,7 +183,7 @@ Public NotInheritable Class StateManager
     ''' <param name="machine"></param>
     ''' <remarks></remarks>
     Public Shared Sub RegisterNewStateMachine(ByVal machine As StateMachine, ByVal flags As StateMachineFlags)
-        Dim thr As MachineThread
+        Dim thr As SMThread
 
         If ttrace.Level = TraceLevel.Verbose Then
             Trace.WriteLine("Registering new state machine: " & machine.ToString, "StateManager")
@@ -193,7 +193,7 @@ Public NotInheritable Class StateManager
         ' CreateInNewThread gives the machine a thread of its own. That thread is kept in
         ' mNewThreads, outside the pool count.
         If (flags And StateMachineFlags.CreateInNewThread) <> 0 Then
-            thr = New MachineThread(True, True)
+            thr = New SMThread(True, True)
             thr.AddStateMachine(machine)
             SyncLock mNewThreads.SyncRoot
                 mNewThreads.Add(thr)
@@ -208,7 +208,7 @@ Public NotInheritable Class StateManager
             End If
             End SyncLock
             If thr Is Nothing Then
-                thr = New MachineThread(False, AspMode.UseNewAppDomain)
+                thr = New SMThread(False, AspMode.UseNewAppDomain)
                 mThreadPool.Add(thr)
                 thr.AddStateMachine(machine)
             End If
@@ -222,27 +222,27 @@ Public NotInheritable Class StateManager
     End Sub
 
     Private Shared Sub EmptyThreadPool()
-        Dim thr As MachineThread
+        Dim thr As SMThread
 
         SyncLock mThreadPool.SyncRoot
             ' Every pool and exclusive thread is marked with False, whereas FindThreadToUse passes
             ' True.
             For Each thr In mThreadPool
                 'Mark all for deletion
-                thr.MarkForDeletion(False)
+                thr.Drain(False)
             Next
         End SyncLock
 
         SyncLock mNewThreads.SyncRoot
             For Each thr In mNewThreads
                 'Mark all for deletion
-                thr.MarkForDeletion(False)
+                thr.Drain(False)
             Next
         End SyncLock
 
     End Sub
 
-    Friend Shared Sub RemoveThread(ByVal thrd As MachineThread)
+    Friend Shared Sub RemoveThread(ByVal thrd As SMThread)
         ' Works for both kinds of thread, and the pool is checked first.
         If mThreadPool.Contains(thrd) Then
             mThreadPool.Remove(thrd)
@@ -268,15 +268,15 @@ Public NotInheritable Class StateManager
     ''' Finds the thread that holds the state machine, if any.
     ''' </summary>
     ''' <remarks></remarks>
-    Private Shared Function FindThread(ByVal machine As StateMachine) As MachineThread
-        Dim thrd As MachineThread
-        Dim found As MachineThread
+    Private Shared Function FindThread(ByVal machine As StateMachine) As SMThread
+        Dim thrd As SMThread
+        Dim found As SMThread
 
         ' Pool threads are searched before exclusive ones. The result is Nothing when no thread
         ' holds the machine.
         SyncLock mThreadPool.SyncRoot
             For Each thrd In mThreadPool
-                If thrd.GetMachineRef(machine) Then
+                If thrd.ContainsStateMachine(machine) Then
                     found = thrd
                     Exit For
                 End If
@@ -289,7 +289,7 @@ Public NotInheritable Class StateManager
 
         SyncLock mNewThreads.SyncRoot
             For Each thrd In mNewThreads
-                If thrd.GetMachineRef(machine) Then
+                If thrd.ContainsStateMachine(machine) Then
                     found = thrd
                     Exit For
                 End If
@@ -300,10 +300,10 @@ Public NotInheritable Class StateManager
     End Function
 
     Public Shared Sub AbortStateMachine(ByVal machine As StateMachine)
-        Dim thrd As MachineThread = FindThread(machine)
+        Dim thrd As SMThread = FindThread(machine)
         ' A machine that is not registered is left alone.
         If Not thrd Is Nothing Then
-            thrd.AbortStateMachine(machine)
+            thrd.RemoveStateMachine(machine)
         End If
     End Sub
 
@@ -312,11 +312,11 @@ Public NotInheritable Class StateManager
         Dim sb As New StringBuilder
         sb.Append("Shared threads:")
         sb.Append(vbCrLf)
-        Dim mt As MachineThread
+        Dim mt As SMThread
         For Each mt In mThreadPool
             sb.Append("  Index: " & mThreadPool.IndexOf(mt))
             sb.Append(vbCrLf)
-            sb.Append(mt.GetTraceInfo())
+            sb.Append(mt.GetThreadInfo())
             sb.Append(vbCrLf)
         Next
 
@@ -325,7 +325,7 @@ Public NotInheritable Class StateManager
         For Each mt In mNewThreads
             sb.Append("Index: " & mNewThreads.IndexOf(mt))
             sb.Append(vbCrLf)
-            sb.Append(mt.GetTraceInfo())
+            sb.Append(mt.GetThreadInfo())
             sb.Append(vbCrLf)
         Next
 

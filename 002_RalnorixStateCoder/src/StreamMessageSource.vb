@@ -108,7 +108,7 @@ Public Class StreamMessageSource
     ''' </summary>
     ''' <value></value>
     ''' <remarks></remarks>
-    Public ReadOnly Property MessageReady() As Boolean
+    Public ReadOnly Property MessageReady() As Boolean Implements IMessageSource.MessageReady
         Get
             If masync Is Nothing Then
                 Return True
@@ -146,7 +146,7 @@ Public Class StreamMessageSource
     ''' </summary>
     ''' <value></value>
     ''' <remarks></remarks>
-    Public ReadOnly Property Flags() As MessageSourceFlags
+    Public ReadOnly Property Flags() As MessageSourceFlags Implements IMessageSource.Flags
         Get
             ' The flags are None, not AutoDispose, so replacing a machine's sources does not close
             ' this wrapper or its stream.

@@ -38,15 +38,6 @@ Public Enum ParsingType
 End Enum
 
 ''' <summary>
-''' The delegate prototype for custom parsing functions.
-''' </summary>
-''' <param name="Chars">An array of chars to be parsed.</param>
-''' <param name="StartLoc">The first non-consumed char in the stream.</param>
-''' <param name="NextStart">This parameter is set by the delegate to pass the position of the
-''' first char in the next message.</param>
-Public Delegate Function ParseNextFunction(ByVal Chars() As Char, ByVal StartLoc As Integer, ByRef NextStart As Integer) As Integer
-
-''' <summary>
 ''' Flags that affect operation of the parsing stream reader
 ''' </summary>
 <Flags()> Public Enum ParsingStreamReaderFlags
