@@ -45,6 +45,11 @@ Public NotInheritable Class MachineLicenseException
         PluginNotFound
         InvalidConnectionString
         CantOpenDBConnection
+        InvalidParameter
+        InvalidGUID
+        InvalidPluginObject
+        InvalidLicenseDependency
+        InvalidLicenseResource
     End Enum
 
     Private m_ExceptionType As MachineLicenseExceptionTypes
@@ -79,18 +84,18 @@ Public NotInheritable Class MachineLicenseException
     End Sub
 
     Friend Shared Function CreateException(ByVal ExceptionType As MachineLicenseExceptionTypes) As MachineLicenseException
-        Dim m As MachineLicenseException = CreateException(ExceptionType, Nothing, Nothing)
+        Dim m As MachineLicenseException = CreateException(ExceptionType, DirectCast(Nothing, Exception), Nothing)
         m.m_ExceptionType = ExceptionType
         Return m
     End Function
 
-    Friend Shared Function CreateException(ByVal ExceptionType As MachineLicenseExceptionTypes, ByVal Parameters() As String) As MachineLicenseException
+    Friend Shared Function CreateException(ByVal ExceptionType As MachineLicenseExceptionTypes, ByVal ParamArray Parameters() As String) As MachineLicenseException
         Dim m As MachineLicenseException = CreateException(ExceptionType, Nothing, Parameters)
         m.m_ExceptionType = ExceptionType
         Return m
     End Function
 
-    Friend Shared Function CreateException(ByVal ExceptionType As MachineLicenseExceptionTypes, ByVal InnerException As Exception, ByVal Parameters() As String) As MachineLicenseException
+    Friend Shared Function CreateException(ByVal ExceptionType As MachineLicenseExceptionTypes, ByVal InnerException As Exception, ByVal ParamArray Parameters() As String) As MachineLicenseException
         Dim ExceptionName As String = [Enum].GetName(GetType(MachineLicenseExceptionTypes), ExceptionType)
         Dim m As MachineLicenseException
         Dim Message As String = GetLocalizedString(ExceptionName)

@@ -1149,7 +1149,7 @@ Public Class ClientLicense
         End If
 
         ' so signed remains false and we are ready to get a new signature
-        CV.UpdateSystemIdentifiers(m_AdditionalSystemElements, m_newdoc, False)
+        CV.UpdateSystemIdentifiers(m_AdditionalSystemElements, m_newdoc, m_ExcludeDefaultSystemIdentifiers)
 
         ' The background path returns TempSuccess at once. The real outcome arrives through
         ' DeferredInstallComplete and InstallError, and setters throw AsyncInProgress until
@@ -1310,7 +1310,7 @@ Public Class ClientLicense
 
         ' The code is checked locally against the application password, so a malformed code
         ' never reaches a server.
-        Dim CodeVal As New LicenseKey(InstallationCode, m_AppPassword)
+        Dim CodeVal As New InstallationCode2(InstallationCode, m_AppPassword)
 
         If CodeVal.IsValid = False Then Return InstallErrorResults.InvalidCode
 
@@ -1500,7 +1500,7 @@ Public Class ClientLicense
     Public Function VerifyInstallationCode(ByVal InstallCode As String) As Boolean
         ' A local check only, using the password configured at the time of the call; no server
         ' is contacted.
-        Dim CodeVal As New LicenseKey(InstallCode, m_AppPassword)
+        Dim CodeVal As New InstallationCode2(InstallCode, m_AppPassword)
         Return CodeVal.IsValid
     End Function
 
@@ -1808,7 +1808,7 @@ Public Class ClientLicense
             resourceNames = callerassembly.GetManifestResourceNames()
             If resourceNames Is Nothing Then
                 Trace("No resources found in calling assembly (MachineLicense LoadFromResource)", TraceLevel.Error)
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.ErrorInResource, Nothing, ResourceName)
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidLicenseResource, DirectCast(Nothing, Exception), ResourceName)
             End If
 
             ' Example: "License" becomes "license.resources", which has 2 parts.
@@ -1844,7 +1844,7 @@ Public Class ClientLicense
             resinput = callerassembly.GetManifestResourceStream(ResourceName)
             If resinput Is Nothing Then
                 Trace("Unable to obtain resource stream for " & ResourceName & "(MachineLicense LoadFromResource)", TraceLevel.Error)
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.ErrorInResource, ResourceName)
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidLicenseResource, ResourceName)
             End If
 
             ' Permit loading of licensing resource streams saved under the old algorithm. 
@@ -1917,7 +1917,7 @@ Public Class ClientLicense
             m_AppPassword = LicenseCrypto2.BytesToAscii(LicenseCrypto2.Decrypt(remainingbinaryresource, LicenseCrypto2.HashToKey(m_ApplicationName), Nothing))
         Catch ex As Exception
             Trace("MachineLicense LoadFromResource unable to decrypt password: " & ex.Message, TraceLevel.Error)
-            Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.ErrorInResource, ex, ResourceName)
+            Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidLicenseResource, ex, ResourceName)
         End Try
 
     End Sub
@@ -2770,11 +2770,11 @@ Public Class ClientLicense
                         Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.AlreadySigned)
                     End If
                 Case Else
-                    Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidCertificate, "See inner exception")
+                    Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidISCertificate, "See inner exception")
             End Select
         Catch ex As Exception
             m_newdoc = Nothing
-            Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidCertificate, ex, "See inner exception")
+            Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidISCertificate, ex, "See inner exception")
         Finally
             If Not infile Is Nothing Then
                 infile.Close()
@@ -2881,7 +2881,7 @@ Public Class ClientLicense
 
         If s_clientLicenseChecked Then
             If Not s_clientLicenseValid Then
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.LicenseCheckFailed, s_clientStartError)
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.LicenseFailure, s_clientStartError)
             End If
         Else
             If s_lockClientLicense Is Nothing Then
@@ -2909,7 +2909,7 @@ Public Class ClientLicense
                         Return
                     Case Else
                         s_clientStartError = GetResultDescription(vr)
-                        Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.LicenseCheckFailed, s_clientStartError)
+                        Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.LicenseFailure, s_clientStartError)
                 End Select
             End SyncLock
         End If

@@ -205,3 +205,12 @@ Public Class DlsProvider
     End Function
 
 End Class
+
+''' <summary>
+''' Implemented by a component licensed through DlsProvider: it checks a saved key and gives a
+''' key for the usage mode (an empty one when it has none).
+''' </summary>
+Public Interface IDlsLicensedComponent
+    Function VerifyLicenseKey(ByVal key As String) As Boolean
+    Function GetLicenseKey(ByVal UsageMode As LicenseUsageMode) As String
+End Interface

@@ -211,7 +211,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
         End If
         'WPF requires STA mode, but we might run from command line.
         'Hacky but gets the job done.
-        Dim sts As New Threading.ParameterizedThreadStart(AddressOf GetTextThread)
+        Dim sts As New System.Threading.ParameterizedThreadStart(AddressOf GetTextThread)
 
         ' The caller blocks on Join. The StringBuilder is the only channel back from the STA
         ' thread.

@@ -67,7 +67,7 @@ Friend Class LicenseCrypto
 
             End If
 
-            VerifySetting = WindowsIdentity.GetCurrent().ImpersonationLevel
+            VerifySetting = Security.Principal.TokenImpersonationLevel.Identification ' records that the key is set up
         End SyncLock
 
     End Sub

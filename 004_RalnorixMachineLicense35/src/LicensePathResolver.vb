@@ -309,12 +309,12 @@ Class LicensePathResolver
         ' Names may be up to 50 characters and keys up to 64. A bad key is reported together
         ' with its name as "name:key".
         If name = "" OrElse name.Length > 50 OrElse Not nameValidator.IsMatch(name) Then
-            Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.MalformedNameSpace, name)
+            Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.BadName, name)
         End If
 
         For Each searchName In keys
             If searchName = "" OrElse searchName.Length > 64 OrElse Not nameValidator.IsMatch(searchName) Then
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.MalformedNameSpace, name & ":" & searchName)
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.BadName, name & ":" & searchName)
             End If
         Next
     End Sub

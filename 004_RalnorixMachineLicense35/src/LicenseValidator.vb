@@ -1,7 +1,7 @@
 Imports System.Xml
 
 Friend Class LicenseValidator
-    Protected SourceKey As LicenseKey
+    Protected SourceKey As InstallationCode2
     Protected AppName As String
     Protected AppPassword As String
     Protected CustomDataValues As System.Collections.Specialized.StringDictionary 'Custom app data to be signed
@@ -45,7 +45,7 @@ Friend Class LicenseValidator
             Return AppPassword
         End Get
     End Property
-    Friend ReadOnly Property KeySource() As LicenseKey
+    Friend ReadOnly Property KeySource() As InstallationCode2
         Get
             Return SourceKey
         End Get
@@ -266,7 +266,7 @@ Friend Class LicenseValidator
         Return DictionarySerializer.Serialize(dictionary)
     End Function
 
-    Public Sub New(ByVal key As LicenseKey, ByVal ApplicationName As String, ByVal Password As String, ByVal algorithm As BuiltInMatchAlgorithms, ByVal SubscriptionExpiration As DateTime)
+    Public Sub New(ByVal key As InstallationCode2, ByVal ApplicationName As String, ByVal Password As String, ByVal algorithm As BuiltInMatchAlgorithms, ByVal SubscriptionExpiration As DateTime)
         SourceKey = key
         AppName = ApplicationName
         AppPassword = Password
@@ -527,7 +527,7 @@ Friend Class LicenseValidator
 
         If Not SourceKey Is Nothing Then
             elCurr = doc.CreateElement("InstallKey")
-            elCurr.AppendChild(doc.CreateTextNode(SourceKey.MachineGuidText))
+            elCurr.AppendChild(doc.CreateTextNode(SourceKey.Guid))
             rootnode.AppendChild(elCurr)
 
             If SubscriptionExpirationValue <> Nothing Then
