@@ -15,7 +15,7 @@ Public Class ClientLicenseTests
         Dim status = lic.VerifyLicense(False)
         Assert.Equal(ValidationStatus.InvalidCertificate, status)
         Assert.False(lic.Licensed)
-        Assert.False(String.IsNullOrEmpty(lic.GetResultDescription(status)))
+        Assert.Equal("No valid licence was found.", lic.GetResultDescription(status))
         Assert.Contains("not loaded", lic.GetDiagnosticsText())
         Assert.NotNull(lic.GetDiagnosticsXML().Root)
     End Sub
