@@ -20,7 +20,7 @@ Public Class ActivationCaller
 
 	<System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://licenseserver.ralnorix.com/Update", RequestNamespace:="http://licenseserver.ralnorix.com/", ResponseNamespace:="http://licenseserver.ralnorix.com/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)> _
 	Public Function Update(ByVal AppName As String, <System.Xml.Serialization.XmlElementAttribute(DataType:="base64Binary")> ByVal datastream() As Byte, <System.Xml.Serialization.XmlElementAttribute(DataType:="base64Binary")> ByVal symmetrickey() As Byte, ByRef ActivationResult As SigningResults, ByRef PluginResult As Integer, ByVal ExtraInstallData() As Byte) As <System.Xml.Serialization.XmlElementAttribute(DataType:="base64Binary")> Byte()
-		Dim results() As Object = Me.Invoke("Update", New Object() {AppName, datastream, symmetrickey, ActivationResult, PluginResult})
+		Dim results() As Object = Me.Invoke("Update", New Object() {AppName, datastream, symmetrickey, ActivationResult, PluginResult, ExtraInstallData})
 		ActivationResult = CType(results(1), SigningResults)
 		' PluginResult is the second ByRef value, so it is at results(2).
 		PluginResult = CType(results(2), Integer)

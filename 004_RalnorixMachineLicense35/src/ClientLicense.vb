@@ -2492,6 +2492,9 @@ Public Class ClientLicense
         m_InstallThread = New Thread(AddressOf ActivationThread)
 
         m_InstallThread.Name = "InstallActivationThread"
+        ' The install thread's stack holds no application code, so the licence path is resolved
+        ' here, on the caller's thread.
+        If m_LicenseFileName Is Nothing Then m_LicenseFileName = LicensePathResolver.GuessLicensePath(m_ApplicationName, False)
 
         ' Lock the parameters
         m_AppNameLocked = True

@@ -387,7 +387,7 @@ Friend Class LicenseValidator
                 Return "S," + InstallationGuid + "," + StoredRuntimeKey
             Else
                 Dim rtkguid As Guid = System.Guid.NewGuid
-                Return "D," + rtkguid.ToString + "," + Convert.ToBase64String(LicenseCrypto2.Encrypt(rtkguid.ToByteArray, LicenseCrypto2.HashToKey(AppPassword), Nothing))
+                Return "D," + rtkguid.ToString + "," + Convert.ToBase64String(LicenseCrypto2.Encrypt(LicenseCrypto2.GetStringBytes(rtkguid.ToString), LicenseCrypto2.HashToKey(AppPassword), Nothing))
             End If
         End Get
     End Property

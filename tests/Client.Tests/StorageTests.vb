@@ -23,6 +23,7 @@ Public Class LicenceStorageTests
         again.VerificationMode = VerificationModes.LocalOnly
         Assert.Equal(ValidationStatus.TempSuccess, again.VerifyLicense(False))
         Assert.True(again.DeferredLicense)
+        Assert.True(again.VerifyRuntimeKey(again.RuntimeKey))
     End Sub
 End Class
 
