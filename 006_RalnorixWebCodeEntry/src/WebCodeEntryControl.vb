@@ -4,6 +4,8 @@ Imports System.ComponentModel
 Imports System.Text
 Imports Ralnorix.MachineLicense20
 
+<Assembly: WebResource("Ralnorix.WebCodeEntry.webcodefunctions.js", "text/javascript")>
+
 <ToolboxData("<{0}:WebCodeEntryControl runat=server></{0}:WebCodeEntryControl>")> _
 Public Class WebCodeEntryControl
     Inherits CompositeControl
@@ -205,7 +207,7 @@ Public Class WebCodeEntryControl
     End Sub
 
     Private priorcode As String
-    Private currentcode As String
+    Private currentcode As String = ""
     Private m_License As ClientLicense
     Private textcontrolarray As New List(Of TextBox)
     Private m_LinkedControl As String
