@@ -87,11 +87,12 @@ Public Enum ValidationStatus
 End Enum
 
 ''' <summary>
-''' Members combine with Or; Normal (0) sets none. A new flag needs the next free bit, &amp;H8.
+''' Members combine with Or; Normal (0) sets none. A new flag needs the next free bit, &amp;H10.
 ''' </summary>
 <Flags()> Public Enum VerificationModes
     Normal = 0
     LocalOnly = &H1
     NoSystemVerification = &H2
     SkipExpirationDisableCheck = &H4
+    NetworkTimeServer = &H8
 End Enum

@@ -586,7 +586,7 @@ Public Class ClientLicense
                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.NoApplication)
             End If
 
-            m_LicenseFilePath = LicenseStorageHelper.DefaultCertFilePath(m_ApplicationName, False)
+            m_LicenseFilePath = LicensePathResolver.GuessLicensePath(m_ApplicationName, False)
          End If
 
          Return m_LicenseFilePath
@@ -631,7 +631,7 @@ Public Class ClientLicense
 
         'Normal handling 
         For Each s As ISystemIdentifier In Value
-            LicenseStorageHelper.AddCustomIdentifier(s.Name, s.Values)
+            LicensePathResolver.ValidateLicenseNames(s.Name, s.Values)
         Next
 
         m_AdditionalSystemIdentifers = Value
@@ -929,7 +929,7 @@ Public Class ClientLicense
         xmlDoc.XmlResolver = Nothing
         isFile = GetIsolatedStorageFile(StorageMode)
         If IsolatedStorageName = "" Then
-            IsolatedStorageName = LicenseStorageHelper.DefaultCertStorageName(m_ApplicationName)
+            IsolatedStorageName = LicensePathResolver.LicenseFileRelativePath(m_ApplicationName)
         End If
         isfileStream = New IsolatedStorageFileStream(IsolatedStorageName, FileMode.Open, isFile)
 
@@ -1218,7 +1218,7 @@ Public Class ClientLicense
          End While
 
             ' Decrypt password
-            m_Password = CryptoHelper.BytesToString(CryptoHelper.Decrypt(bin, CryptoHelper.DeriveKey(m_ApplicationName), Nothing))
+            m_Password = LicenseCrypto2.BytesToAscii(LicenseCrypto2.Decrypt(bin, LicenseCrypto2.HashToKey(m_ApplicationName), Nothing))
 
          Catch exc As Exception
             Trace("MachineLicense LoadFromResource unable to decrypt password: " & exc.Message, TraceLevel.Error)
@@ -1270,7 +1270,7 @@ Public Class ClientLicense
       Dim storageinfo As String
       storageinfo = m_LicenseFilePath
       If storageinfo = "" Then
-                storageinfo = LicenseStorageHelper.DefaultCertFilePath(m_ApplicationName, True)
+                storageinfo = LicensePathResolver.GuessLicensePath(m_ApplicationName, True)
             End If
             Dim slea = New SaveLicenseEventArgs(xd, storageinfo, dontoverwrite, m_ApplicationName)
 
@@ -1283,7 +1283,7 @@ Public Class ClientLicense
                 ' Make sure the certificate filename is actually changed by the
                 ' SaveLicense event
                 If slea.LicenseFilePath = storageinfo AndAlso m_LicenseFilePath = "" AndAlso slea.SaveLicenseMode = SaveLicenseModes.SaveToDisk Then
-                    slea.LicenseFilePath = LicenseStorageHelper.DefaultCertFilePath(m_ApplicationName, False)
+                    slea.LicenseFilePath = LicensePathResolver.GuessLicensePath(m_ApplicationName, False)
                 End If
 
                 ' Save the args in a temporary variable. In case of a problem we can send the event again to try to remove the license
@@ -1775,7 +1775,7 @@ Public Class ClientLicense
                guidpart = New Guid(parts(1))
                Return LicenseCrypto.VerifySignature(m_PublicKey, parts(2), guidpart)
             Case "D"
-               If parts(1) <> CryptoHelper.BytesToString(CryptoHelper.Decrypt(Convert.FromBase64String(parts(2)), CryptoHelper.DeriveKey(m_Password), Nothing)) Then
+               If parts(1) <> LicenseCrypto2.BytesToAscii(LicenseCrypto2.Decrypt(Convert.FromBase64String(parts(2)), LicenseCrypto2.HashToKey(m_Password), Nothing)) Then
                   Return False
                End If
                Return True
@@ -1902,7 +1902,7 @@ Public Class ClientLicense
             Trace("Calling PluginCommand on: " & caller.Url & " at " & Now.ToString, TraceLevel.Verbose)
             response = caller.ClientPluginCall(objectname, m_ApplicationName, certificatestring)
             If response IsNot Nothing Then
-               results = DictionarySerializer.BDeserialize(CryptoHelper.Decrypt(response, sessionKey, Nothing))
+               results = DictionarySerializer.BDeserialize(LicenseCrypto2.Decrypt(response, sessionKey, Nothing))
             End If
             Trace("Update complete at: " & caller.Url & " at " & Now.ToString, TraceLevel.Verbose)
             success = True
@@ -2062,7 +2062,7 @@ Public Class ClientLicense
          Try
             certBytes = LicenseCrypto.EncryptDocument(m_PublicKey, m_Certificate, encryptedKey, sessionKey)
             If _ExtraInstallData IsNot Nothing Then
-               extraData = CryptoHelper.Encrypt(DictionarySerializer.BSerialize(_ExtraInstallData), sessionKey, Nothing)
+               extraData = LicenseCrypto2.Encrypt(DictionarySerializer.BSerialize(_ExtraInstallData), sessionKey, Nothing)
             End If
             Trace("CertificateToBytes complete at " & Now.ToString, TraceLevel.Verbose)
             If certBytes Is Nothing OrElse encryptedKey Is Nothing Then
@@ -2117,7 +2117,7 @@ Public Class ClientLicense
 
                If responseBytes IsNot Nothing Then
                   Trace("Byte stream returned - decrypting", TraceLevel.Verbose)
-                  responseBytes = CryptoHelper.Decrypt(responseBytes, sessionKey, Nothing)
+                  responseBytes = LicenseCrypto2.Decrypt(responseBytes, sessionKey, Nothing)
                Else
                   Trace("DoSyncInstall: No byte stream returned", TraceLevel.Info)
                End If
@@ -2271,20 +2271,20 @@ Public Class ClientLicense
 
    Private Shared Function Encrypt(ByVal clearText() As Byte, _
          ByVal key() As Byte, ByVal iv() As Byte) As Byte()
-      Return CryptoHelper.Encrypt(clearText, key, iv)
+      Return LicenseCrypto2.Encrypt(clearText, key, iv)
    End Function
 
    Private Shared Function Decrypt(ByVal cipherText() As Byte, _
          ByVal key() As Byte, ByVal iv() As Byte) As Byte()
-      Return CryptoHelper.Decrypt(cipherText, key, iv)
+      Return LicenseCrypto2.Decrypt(cipherText, key, iv)
    End Function
 
    Private Shared Function DecodeKey(ByVal hashedkey As String) As Byte()
-      Return CryptoHelper.DecodeKey(hashedkey)
+      Return LicenseCrypto2.Sha1Hash(hashedkey)
    End Function
 
    Private Shared Function EncodedKey(ByVal unhashedKey As String) As Byte()
-      Return CryptoHelper.EncodeKey(unhashedKey, False)
+      Return LicenseCrypto2.Sha256Hash(unhashedKey, False)
    End Function
 #End Region
 
@@ -2381,7 +2381,7 @@ Public Class ClientLicense
       Try
          isFile = GetIsolatedStorageFile(StorageMode)
          If IsolatedStorageName = "" Then
-            IsolatedStorageName = LicenseStorageHelper.DefaultCertStorageName(m_ApplicationName)
+            IsolatedStorageName = LicensePathResolver.LicenseFileRelativePath(m_ApplicationName)
          End If
             isfileStream = _
                 New IsolatedStorageFileStream(IsolatedStorageName, FileMode.Open, isFile)
@@ -2406,13 +2406,13 @@ Public Class ClientLicense
 
                 Case Else
                     Throw MachineLicenseException.CreateException( _
-                                MachineLicenseException.MachineLicenseExceptionTypes.InvalidCertificate, "See inner exception")
+                                MachineLicenseException.MachineLicenseExceptionTypes.InvalidISCertificate, "See inner exception")
             End Select
 
         Catch ex As Exception
             m_Certificate = Nothing
             Throw MachineLicenseException.CreateException( _
-                        MachineLicenseException.MachineLicenseExceptionTypes.InvalidCertificate, ex, "See inner exception")
+                        MachineLicenseException.MachineLicenseExceptionTypes.InvalidISCertificate, ex, "See inner exception")
 
         Finally
             If Not isfileStream Is Nothing Then
@@ -2451,7 +2451,7 @@ Public Class ClientLicense
 
             isFile = GetIsolatedStorageFile(StorageMode)
             If IsolatedStorageName = "" Then
-                IsolatedStorageName = LicenseStorageHelper.DefaultCertStorageName(m_ApplicationName)
+                IsolatedStorageName = LicensePathResolver.LicenseFileRelativePath(m_ApplicationName)
             End If
 
             isfileStream = _
@@ -2497,7 +2497,7 @@ Public Class ClientLicense
       Try
          isFile = GetIsolatedStorageFile(StorageMode)
          If IsolatedStorageName = "" Then
-            IsolatedStorageName = LicenseStorageHelper.DefaultCertStorageName(m_ApplicationName)
+            IsolatedStorageName = LicensePathResolver.LicenseFileRelativePath(m_ApplicationName)
          End If
 
          isFile.DeleteFile(IsolatedStorageName)

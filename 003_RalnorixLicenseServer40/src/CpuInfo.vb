@@ -63,7 +63,7 @@ Friend Class CpuInfo
             fromCPU.Append(BaseBoard.Manufacturer) ' Vendor
             fromCPU.Append(BaseBoard.Product) ' Model
 
-            _hwd = Convert.ToBase64String(CryptoHelper.ToByteArray(fromCPU.ToString, False))
+            _hwd = Convert.ToBase64String(LicenseCrypto2.Sha256Hash(fromCPU.ToString, False))
 
             Dim out(0) As String
 

@@ -249,10 +249,10 @@ Friend Class HardDiskInfo
                     ' read yields Nothing.
                     If di.SerialNumber <> "" Then
                         ' Model and serial are joined without a separator, e.g. model "DiskA"
-                        ' and serial "123" give "DiskA123", before CryptoHelper.ToByteArray
+                        ' and serial "123" give "DiskA123", before LicenseCrypto2.Sha256Hash
                         ' and Base64 encoding.
                         t = di.Model & di.SerialNumber
-                        r = Convert.ToBase64String(CryptoHelper.ToByteArray(t, False))
+                        r = Convert.ToBase64String(LicenseCrypto2.Sha256Hash(t, False))
                         AddValue(t, r)
                         v.Add(r)
                     End If

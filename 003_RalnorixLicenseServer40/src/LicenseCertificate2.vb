@@ -98,7 +98,7 @@ Friend Class LicenseCertificate2
                 ' removed.
                 objList = mXml.GetElementsByTagName("SubscriptionExpirationDate")
                 objNode = mXml.CreateElement("SubscriptionExpirationDate")
-                objNode.AppendChild(mXml.CreateTextNode(DateCodec.at(Value, AppPassword)))
+                objNode.AppendChild(mXml.CreateTextNode(DateCodec.EncodeDateXml(Value, AppPassword)))
 
                 ' DateTime.MinValue means no subscription: it is never added, and an existing
                 ' element is removed.
@@ -244,7 +244,7 @@ Friend Class LicenseCertificate2
             ' ExtraData failures are only logged; the certificate is still built with
             ' mExtraInstallData left as Nothing.
             If ExtraData IsNot Nothing Then
-                Dim bytData() As Byte = CryptoHelper.sb(ExtraData, encryptedStuff, Nothing)
+                Dim bytData() As Byte = LicenseCrypto2.Decrypt(ExtraData, encryptedStuff, Nothing)
                 deserializedData = DictionarySerializer.BDeserialize(bytData)
             End If
         Catch ex As Exception
@@ -419,7 +419,7 @@ Friend Class LicenseCertificate2
                 datenodeList = fullXml.GetElementsByTagName("InstallationDateS")
             End If
             Dim installnode As System.Xml.XmlNode = fullXml.CreateElement("InstallKey")
-            installnode.AppendChild(fullXml.CreateTextNode(mk.abn))
+            installnode.AppendChild(fullXml.CreateTextNode(mk.Guid))
 
             datenodeList(0).ParentNode.InsertAfter(installnode, datenodeList(0))
         End If
@@ -543,9 +543,9 @@ Friend Class LicenseCertificate2
 
                 objnode = mXml.CreateElement("CertificateUpdated")
                 nlnode.Item(0).AppendChild(objnode)
-                objnode.AppendChild(mXml.CreateTextNode(DateCodec.at(dtnow, AppPassword)))
+                objnode.AppendChild(mXml.CreateTextNode(DateCodec.EncodeDateXml(dtnow, AppPassword)))
             Else
-                nlnode.Item(0).ReplaceChild(mXml.CreateTextNode(DateCodec.at(dtnow, AppPassword)), nlnode.Item(0).FirstChild)
+                nlnode.Item(0).ReplaceChild(mXml.CreateTextNode(DateCodec.EncodeDateXml(dtnow, AppPassword)), nlnode.Item(0).FirstChild)
             End If
         End If
 
@@ -563,11 +563,12 @@ Friend Class LicenseCertificate2
             ElseIf nlnode.Count = 1 Then
                 eltLicenseInfo = CType(nlnode.Item(0), System.Xml.XmlElement)
                 If eltLicenseInfo.ChildNodes.Count = 1 Then
-                    ' InstallationDate and ExpirationDate are written with DateCodec.ar, while the
-                    ' S-suffixed nodes use DateCodec.at. Keep each node on its own codec.
+                    ' InstallationDate and ExpirationDate are written with
+                    ' DateCodec.EncodeDateBinary, while the S-suffixed nodes use
+                    ' DateCodec.EncodeDateXml. Keep each node on its own codec.
                     InstallTime = dtnow
                     'replace the datetime in object tag with the current datetime
-                    eltLicenseInfo.ReplaceChild(mXml.CreateTextNode(DateCodec.ar(InstallTime, AppPassword)), eltLicenseInfo.FirstChild)
+                    eltLicenseInfo.ReplaceChild(mXml.CreateTextNode(DateCodec.EncodeDateBinary(InstallTime, AppPassword)), eltLicenseInfo.FirstChild)
                 End If
             Else
                 Exit Sub
@@ -582,7 +583,7 @@ Friend Class LicenseCertificate2
                 eltLicenseInfo = CType(nlnode.Item(0), System.Xml.XmlElement)
                 If eltLicenseInfo.ChildNodes.Count = 1 Then
                     InstallTime = dtnow
-                    eltLicenseInfo.ReplaceChild(mXml.CreateTextNode(DateCodec.at(InstallTime, AppPassword)), eltLicenseInfo.FirstChild)
+                    eltLicenseInfo.ReplaceChild(mXml.CreateTextNode(DateCodec.EncodeDateXml(InstallTime, AppPassword)), eltLicenseInfo.FirstChild)
                 End If
             Else
                 Exit Sub
@@ -618,7 +619,7 @@ Friend Class LicenseCertificate2
             eltLicenseInfo = CType(nlnode.Item(0), System.Xml.XmlElement)
             If eltLicenseInfo.ChildNodes.Count = 1 Then
                 'replace the datetime in object tag with the current datetime
-                eltLicenseInfo.ReplaceChild(mXml.CreateTextNode(DateCodec.ar(ExpirationTime, AppPassword)), eltLicenseInfo.FirstChild)
+                eltLicenseInfo.ReplaceChild(mXml.CreateTextNode(DateCodec.EncodeDateBinary(ExpirationTime, AppPassword)), eltLicenseInfo.FirstChild)
             End If
         End If
 
@@ -630,7 +631,7 @@ Friend Class LicenseCertificate2
             eltLicenseInfo = CType(nlnode.Item(0), System.Xml.XmlElement)
             If eltLicenseInfo.ChildNodes.Count = 1 Then
                 'replace the datetime in object tag with the current datetime
-                eltLicenseInfo.ReplaceChild(mXml.CreateTextNode(DateCodec.at(ExpirationTime, AppPassword)), eltLicenseInfo.FirstChild)
+                eltLicenseInfo.ReplaceChild(mXml.CreateTextNode(DateCodec.EncodeDateXml(ExpirationTime, AppPassword)), eltLicenseInfo.FirstChild)
             End If
         Else
             ' ExpirationTime has already changed in memory even when no node is written.
@@ -875,13 +876,13 @@ Friend Class LicenseCertificate2
         End If
 
         objStms = New System.IO.MemoryStream
-        ' The saved XML bytes go through CryptoHelper.sk with the array kept from
+        ' The saved XML bytes go through LicenseCrypto2.Encrypt with the array kept from
         ' CreateFromByteStream.
         mXml.Save(objStms)
         objStms.Flush()
 
         vReturn = objStms.ToArray
-        Return CryptoHelper.sk(vReturn, mEncryptedStuff, Nothing)
+        Return LicenseCrypto2.Encrypt(vReturn, mEncryptedStuff, Nothing)
 
     End Function
     ''' <summary>

@@ -38,9 +38,8 @@ Friend Class LicenseCrypto
     Private Shared pkelock As New StringBuilder
 
     ''' <summary>
-    ''' Specifies the current impersonation level on the last
-    ''' InitRsa call. Set by InitRsa, reset to None by DeInitRsa
-    ''' after the key is cleared.
+    ''' Records that the last InitRsa call set up the key: set by
+    ''' InitRsa, reset to None by DeInitRsa after the key is cleared.
     ''' </summary>
     Private Shared impersonationLevel As TokenImpersonationLevel
 
@@ -120,7 +119,7 @@ Friend Class LicenseCrypto
                 End Try
             End If
 
-            impersonationLevel = WindowsIdentity.GetCurrent.ImpersonationLevel
+            impersonationLevel = TokenImpersonationLevel.Identification ' records that InitRsa succeeded
         End SyncLock
     End Sub
 
@@ -196,7 +195,7 @@ Friend Class LicenseCrypto
     Public Shared Function EncryptDocument(ByVal pkxml As String, ByVal buf As XmlDocument, ByRef encryptedkey As Byte(), ByRef clearkey As Byte()) As Byte()
         Dim ret As Byte()
 
-        ret = CryptoHelper.RJEncryptXML(buf, clearkey)
+        ret = LicenseCrypto2.EncryptXml(buf, clearkey)
 
         Try
             SyncLock pkelock
@@ -250,15 +249,15 @@ Friend Class LicenseCrypto
             clearkey = Nothing
 
             If Not (xmldata Is Nothing) Then
-                b64cert = Convert.ToBase64String(CryptoHelper.RJEncryptXML(xmldata, clearkey))
+                b64cert = Convert.ToBase64String(LicenseCrypto2.EncryptXml(xmldata, clearkey))
             End If
 
             If clearkey Is Nothing Then
-                clearkey = CryptoHelper.GenerateKey() 'if there is no cert, a key still has to be generated
+                clearkey = LicenseCrypto2.GenerateKey() 'if there is no cert, a key still has to be generated
             End If
 
             If (Not extradata Is Nothing) Then
-                sencoded = Convert.ToBase64String(CryptoHelper.bencrypt(DictionarySerializer.BSerialize(extradata), clearkey, Nothing))
+                sencoded = Convert.ToBase64String(LicenseCrypto2.Encrypt(DictionarySerializer.BSerialize(extradata), clearkey, Nothing))
             End If
 
         Catch ex As Exception
@@ -331,6 +330,7 @@ Friend Class LicenseCrypto
         'Try to create a user-based key first
         Try
             tpke = New RSACryptoServiceProvider(length, NewCspParameters(False))
+            tpke.PersistKeyInCsp = False
             keystring = tpke.ToXmlString(True)
             tpke.Clear()
             tpke = Nothing
@@ -420,7 +420,7 @@ Friend Class LicenseCrypto
         End Try
 
         Try
-            doc = CryptoHelper.RJDecryptXML(encodeddata, clearkey)
+            doc = LicenseCrypto2.DecryptXml(encodeddata, clearkey)
 
         Catch ex As Exception
             ServiceSupport.ReportError("Failure on RJDecryptXML. Keylength: " & CStr(clearkey.Length), ex, TraceLevel.Error)
@@ -477,7 +477,7 @@ Friend Class LicenseCrypto
 
         Try
             If mxml.Root.Element("cert").Value <> "" Then
-                cert = CryptoHelper.RJDecryptXML(Convert.FromBase64String(mxml.Root.Element("cert").Value), clearkey)
+                cert = LicenseCrypto2.DecryptXml(Convert.FromBase64String(mxml.Root.Element("cert").Value), clearkey)
             End If
 
 
@@ -490,7 +490,7 @@ Friend Class LicenseCrypto
         Try
             directguid = mxml.Root.Element("directguid").Value
             If mxml.Root.Element("extradata").Value <> "" Then
-                extradata = DictionarySerializer.BDeserialize(CryptoHelper.bdecrypt(Convert.FromBase64String(mxml.Root.Element("extradata").Value), clearkey, Nothing))
+                extradata = DictionarySerializer.BDeserialize(LicenseCrypto2.Decrypt(Convert.FromBase64String(mxml.Root.Element("extradata").Value), clearkey, Nothing))
             End If
         Catch ex2 As Exception
             TraceDiagnostic("Failure on extractdata", ex2, TraceLevel.Error)
@@ -838,4 +838,18 @@ Friend Class LicenseCrypto
         TraceDiagnostic(message, Nothing, level)
     End Sub
 
+End Class
+
+''' <summary>
+''' Hashing that LicenseCrypto2 does not provide.
+''' </summary>
+Friend Class CryptoHelper
+    ''' <summary>
+    ''' MD5 digest of the string's bytes, UTF-8 when useutf8 is set and ASCII otherwise.
+    ''' </summary>
+    Friend Shared Function DoMd5Hash(ByVal str As String, ByVal useutf8 As Boolean) As Byte()
+        Using md5 As MD5 = MD5.Create()
+            Return md5.ComputeHash(LicenseCrypto2.GetStringBytes(str, useutf8))
+        End Using
+    End Function
 End Class

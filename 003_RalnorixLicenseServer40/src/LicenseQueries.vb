@@ -612,7 +612,7 @@ Friend Class LicenseQueries
         If code Is Nothing Then
             sql = "INSERT INTO UniqueInstalls (UniqueInstallGUID, DemoExpiration, InstallationDate, ApplicationName) VALUES ('" & uniqueInstallGuid & "', '" & FormatDate(connection, certificate.CertificateExpirationDate) & "' , '" & FormatDate(connection, certificate.InstallationDate) & "' , '" & Replace(applicationName, "'", "''") & "')"
         Else
-            sql = "INSERT INTO UniqueInstalls (UniqueInstallGUID, DemoExpiration, InstallationDate, CodeGUID, ApplicationName) VALUES ('" & uniqueInstallGuid & "', '" & FormatDate(connection, certificate.CertificateExpirationDate) & "' , '" & FormatDate(connection, certificate.InstallationDate) & " ' , '" & Replace(code.CodeGuid, "'", "''") & "','" & Replace(applicationName, "'", "''") & "')"
+            sql = "INSERT INTO UniqueInstalls (UniqueInstallGUID, DemoExpiration, InstallationDate, CodeGUID, ApplicationName) VALUES ('" & uniqueInstallGuid & "', '" & FormatDate(connection, certificate.CertificateExpirationDate) & "' , '" & FormatDate(connection, certificate.InstallationDate) & " ' , '" & Replace(code.Guid, "'", "''") & "','" & Replace(applicationName, "'", "''") & "')"
         End If
         command.CommandText = sql
         ' The connection must already be open, because this method does not open it. The

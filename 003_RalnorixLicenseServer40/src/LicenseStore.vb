@@ -57,6 +57,11 @@ Friend Class LicenseStore
 #Region "LicenseDataNotify Support"
 
     ''' <summary>
+    ''' The shape of ILicenseDataEntry.LicenseDataEntered, so handlers can be called with BeginInvoke.
+    ''' </summary>
+    Private Delegate Sub LicenseDataEnteredDelegate(ByVal code As String, ByVal typ As DataEntryTypes)
+
+    ''' <summary>
     ''' Notification handlers keyed by the application name exactly as written in configuration. The
     ''' Hashtable compares keys with case.
     ''' </summary>
@@ -313,7 +318,7 @@ Friend Class LicenseStore
             _Connection.Open()
         Catch errinv As InvalidOperationException
             'One likely cause is that the driver doesn't exist
-            If ConnectionType = ConnectionKind.OleDb AndAlso System.IntPtr.Size = 8 Then
+            If ConnectionType = ConnectionKind.MsAccess AndAlso System.IntPtr.Size = 8 Then
                 Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.OleDBOn64Only)
             End If
 
@@ -615,9 +620,9 @@ Friend Class LicenseStore
         CompareAlg = CInt(dr("DefaultCompareAlgorithm"))
 
         'Create encrypted data from the downloaded data
-        encrypteditems = CryptoHelper.v4EncryptItems(
-           CryptoHelper.v4EncodeAppPassword(ApplicationPassword, False),
-           CryptoHelper.v4OurCompatibleAppName(AppName), Nothing)
+        encrypteditems = LicenseCrypto2.Encrypt(
+           LicenseCrypto2.GetStringBytes(ApplicationPassword, False),
+           LicenseCrypto2.HashToKey(AppName), Nothing)
 
         'Create a ResX containing the downloaded data.
         ms = New MemoryStream

@@ -370,7 +370,7 @@ Friend Class LicenseValidator
                 Return DateTime.MinValue
             End If
 
-            Return DateCodec.GetDate(st, pwd)
+            Return DateCodec.DecodeDate(st, pwd)
         Catch ex As Exception
             Throw ex
         End Try
@@ -445,7 +445,7 @@ Friend Class LicenseValidator
             ' No installation key. This is a demo key built from a new GUID
             Dim g As System.Guid = System.Guid.NewGuid
 
-            Return "D," & g.ToString & "," & Convert.ToBase64String(CryptoHelper.Encrypt(g.ToByteArray, CryptoHelper.GetTripleDESKey(AppPassword), Nothing))
+            Return "D," & g.ToString & "," & Convert.ToBase64String(LicenseCrypto2.Encrypt(g.ToByteArray, LicenseCrypto2.HashToKey(AppPassword), Nothing))
         End Get
     End Property
 
@@ -579,15 +579,15 @@ Friend Class LicenseValidator
 
         ' Add dates
         xe = xmldoc.CreateElement("InstallationDate")
-        xe.AppendChild(xmldoc.CreateTextNode(DateCodec.GetString(nowTime, AppPassword)))
+        xe.AppendChild(xmldoc.CreateTextNode(DateCodec.EncodeDateBinary(nowTime, AppPassword)))
         xlicenseinfo.AppendChild(xe)
 
         xe = xmldoc.CreateElement("InstallationDateS")
-        xe.AppendChild(xmldoc.CreateTextNode(DateCodec.GetString2(nowTime, AppPassword)))
+        xe.AppendChild(xmldoc.CreateTextNode(DateCodec.EncodeDateXml(nowTime, AppPassword)))
         xlicenseinfo.AppendChild(xe)
 
         xe = xmldoc.CreateElement("CertificateUpdated")
-        xe.AppendChild(xmldoc.CreateTextNode(DateCodec.GetString2(modtime, AppPassword)))
+        xe.AppendChild(xmldoc.CreateTextNode(DateCodec.EncodeDateXml(modtime, AppPassword)))
         xlicenseinfo.AppendChild(xe)
 
         InstallTime = nowTime
@@ -597,23 +597,23 @@ Friend Class LicenseValidator
             xe = xmldoc.CreateElement("ExpirationDate")
             Dim expdate As DateTime = nowTime.AddDays(DemoDurationDays)
             ExpirationTime = expdate
-            xe.AppendChild(xmldoc.CreateTextNode(DateCodec.GetString(expdate, AppPassword)))
+            xe.AppendChild(xmldoc.CreateTextNode(DateCodec.EncodeDateBinary(expdate, AppPassword)))
             xlicenseinfo.AppendChild(xe)
 
             xe = xmldoc.CreateElement("ExpirationDateS")
-            xe.AppendChild(xmldoc.CreateTextNode(DateCodec.GetString2(expdate, AppPassword)))
+            xe.AppendChild(xmldoc.CreateTextNode(DateCodec.EncodeDateXml(expdate, AppPassword)))
             xlicenseinfo.AppendChild(xe)
         End If
 
         ' If we can, put in the install key element
         If Not (Key Is Nothing) Then
             xe = xmldoc.CreateElement("InstallKey")
-            xe.AppendChild(xmldoc.CreateTextNode(Key.InstallKey))
+            xe.AppendChild(xmldoc.CreateTextNode(Key.Guid))
             xlicenseinfo.AppendChild(xe)
 
             If SubscriptionEndDate <> Nothing Then
                 xe = xmldoc.CreateElement("SubscriptionExpirationDate")
-                xe.AppendChild(xmldoc.CreateTextNode(DateCodec.GetString2(SubscriptionEndDate, AppPassword)))
+                xe.AppendChild(xmldoc.CreateTextNode(DateCodec.EncodeDateXml(SubscriptionEndDate, AppPassword)))
                 xlicenseinfo.AppendChild(xe)
             End If
         End If
@@ -813,16 +813,16 @@ pastdemoexpiration:
             End If
 
             If (instdates <> "") Then
-                InstallTime = DateCodec.GetDate(instdates, AppPassword)
+                InstallTime = DateCodec.DecodeDate(instdates, AppPassword)
             Else
-                InstallTime = DateCodec.GetDate(instdate, AppPassword)
+                InstallTime = DateCodec.DecodeDate(instdate, AppPassword)
             End If
 
             ' Get the most recent update date if possible
             LogMessage("ValidateCertificate update validation", TraceLevel.Verbose)
             Dim lastupdated As String = GetElementText(xlicinfo, "CertificateUpdated")
             If lastupdated <> "" Then
-                CertificateUpdatedDate = DateCodec.GetDate(lastupdated, AppPassword)
+                CertificateUpdatedDate = DateCodec.DecodeDate(lastupdated, AppPassword)
             Else
                 CertificateUpdatedDate = Nothing
             End If
@@ -830,9 +830,9 @@ pastdemoexpiration:
             LogMessage("ValidateCertificate demo validation", TraceLevel.Verbose)
             If (DemoInstall = True) Then ' demo version
                 If exptimes <> "" Then
-                    ExpirationTime = DateCodec.GetDate(exptimes, AppPassword)
+                    ExpirationTime = DateCodec.DecodeDate(exptimes, AppPassword)
                 Else
-                    ExpirationTime = DateCodec.GetDate(exptime, AppPassword)
+                    ExpirationTime = DateCodec.DecodeDate(exptime, AppPassword)
                 End If
 
                 If ((tenow > ExpirationTime) OrElse (DisableExpirationCheck)) Then
@@ -931,7 +931,7 @@ pastdemoexpiration:
             Dim xcd As XmlNodeList = xlicinfo.GetElementsByTagName("CustomInformation")
             If Not xcd Is Nothing AndAlso xcd.Count = 1 Then
                 For Each xe As XmlElement In xcd.Item(0).ChildNodes
-                    Dim itemKey As String = XmlConvert.DecodeName(xe.Attributes.Item("Name").Value)
+                    Dim itemKey As String = XmlConvert.DecodeName(xe.Attributes("Name").Value)
                     Dim value As String = XmlConvert.DecodeName(xe.FirstChild.Value)
                     If CustomDataStore Is Nothing Then
                         CustomDataStore = New Collections.Specialized.StringDictionary
@@ -981,7 +981,7 @@ pastdemoexpiration:
 
                 txt = xn.FirstChild.Value
 
-                ddat = CryptoHelper.Decrypt(Convert.FromBase64String(txt), CryptoHelper.GetTripleDESKey(Me.AppPassword), Nothing)
+                ddat = LicenseCrypto2.Decrypt(Convert.FromBase64String(txt), LicenseCrypto2.HashToKey(Me.AppPassword), Nothing)
                 If ddat(0) <> 0 Then
                     KdVerified = True
                     Return True
@@ -1010,7 +1010,7 @@ pastdemoexpiration:
         End Using
 
         b(0) = CByte(kd)
-        Return x.CreateTextNode(Convert.ToBase64String(CryptoHelper.Encrypt(b, CryptoHelper.GetTripleDESKey(Me.AppPassword), Nothing)))
+        Return x.CreateTextNode(Convert.ToBase64String(LicenseCrypto2.Encrypt(b, LicenseCrypto2.HashToKey(Me.AppPassword), Nothing)))
     End Function
 
 

@@ -309,9 +309,9 @@ Friend Class ServerMetadata
                 names = ftc
             End If
 
-            For Each val In ht
+            For Each item In ht
 
-                Dim entry As DictionaryEntry = val
+                Dim entry As DictionaryEntry = item
 
                 Dim k = entry.Key.ToString()
 
@@ -501,8 +501,8 @@ Friend Class ServerMetadata
         Else
             dict = embeddedmeta
             If embeddedmeta2 IsNot Nothing Then
-                For Each val In embeddedmeta2
-                    Dim dte As DictionaryEntry = val
+                For Each item In embeddedmeta2
+                    Dim dte As DictionaryEntry = item
                     Try
                         ' Add throws on a key the object-level set already has, so on
                         ' duplicate names the keyvalue entries win over the module entries.
@@ -547,6 +547,16 @@ Friend Class ServerMetadata
 
 
 End Class
+
+''' <summary>
+''' The database kinds DatabaseHelper works with. ServiceSupport maps the type names "sql",
+''' "oledb" and "odbc" to MsSQLServer, MsAccess and MySQL; ODBC sources get the MySQL dialect.
+''' </summary>
+Friend Enum ConnectionKind
+    MsSQLServer
+    MsAccess
+    MySQL
+End Enum
 
 ''' <summary>
 ''' Wraps one connection and hides the differences between SQL Server (SqlClient), Access (OLE
@@ -878,4 +888,16 @@ Friend Class DatabaseHelper
         GC.SuppressFinalize(Me)
 
     End Sub
+End Class
+
+''' <summary>
+''' Writes a metadata dictionary as XML for diagnostics.
+''' </summary>
+Friend Class MetadataXmlConverter
+    ''' <summary>
+    ''' An element of the given name holding the dictionary in DictionarySerializer's XML form.
+    ''' </summary>
+    Friend Shared Function kl(ByVal metadata As IDictionary, ByVal name As String) As XElement
+        Return New XElement(XName.Get(name), XElement.Parse(DictionarySerializer.Serialize(metadata)))
+    End Function
 End Class

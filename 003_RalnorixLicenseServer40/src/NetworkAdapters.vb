@@ -131,7 +131,7 @@ Friend Class NetworkAdapters
                 For i As Integer = 0 To ai.AddressLength - 1
                     b.Append(String.Format("{0:X2}", ai.Address(i)))
                 Next
-                s = Convert.ToBase64String(CryptoHelper.ToByteArray(b.ToString, False))
+                s = Convert.ToBase64String(LicenseCrypto2.Sha256Hash(b.ToString, False))
                 If Not (h Is Nothing) Then
                     ' The hex text is the key, so Hashtable.Add throws ArgumentException if
                     ' two adapters report the same address.

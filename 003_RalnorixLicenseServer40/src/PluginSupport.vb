@@ -93,7 +93,7 @@ Friend Class LicensePluginSupport
             ' The install code is derived from the key instance with the application password.
             ' Both the code and its GUID stay Nothing when there is no key instance.
             _installationCode = appInfo.LicenseKeyInstance(_applicationPassword)
-            _installCodeGuid = appInfo.LicenseKeyInstance.abn
+            _installCodeGuid = appInfo.LicenseKeyInstance.Guid
         End If
         ' EnsureInstallCode takes precedence. Otherwise the type follows whether the key instance
         ' produced an install code: no code gives UniqueCode, and a code gives InstallationCode.
@@ -256,7 +256,7 @@ Friend Class LicensePluginSupport
         ' Any failure while parsing the code returns Nothing instead of throwing.
         Try
             Dim code As New InstallationCode2(installcode, _applicationPassword)
-            Return code.abn
+            Return code.Guid
         Catch ex As Exception
             Return Nothing
         End Try
@@ -497,7 +497,7 @@ Friend Class LicensePluginSupport
                 ' Each identifier is written before the array is stored. If one write throws,
                 ' _systemIds keeps its old value, but the identifiers written before it are not
                 ' undone.
-                LicenseStorageHelper.aag(sysid.Name, sysid.Value)
+                LicensePathResolver.ValidateLicenseName(sysid.Name, sysid.Value)
             Next
 
             _systemIds = value

@@ -232,6 +232,39 @@ Public Class ServerDataEntry
     End Function
 
     ''' <summary>
+    ''' Shows the certificate's system identifiers to every IPlugin entry of both groups through
+    ''' PreviewCertificate before the installation is registered. A plug-in that sets
+    ''' CertificateSystemIds replaces them in ce, and True tells the caller to write the new set
+    ''' into the certificate. Blocking results are left to RunPreviewCertificate; a failing
+    ''' plug-in is logged and does not stop the others.
+    ''' </summary>
+    Friend Shared Function PreviewCertSystemIdentifiers(authority As LicenseCertificate2, dbs As LicenseStore, hasActivationID As Boolean, UniqueInstallGUID As String, ByRef ce As Dls.SystemIdentifierInfo()) As Boolean
+        Dim changed As Boolean = False
+        Dim mymanager As Dls.IManagement = Nothing
+        For q = 0 To 1
+            Dim groupname As String = If(q = 0, authority.ApplicationName.ToLower, "~default")
+            If SDEList.ContainsKey(groupname) Then
+                For Each ssd As ServerDataEntry In SDEList(groupname)
+                    If ssd._iplugininterface IsNot Nothing Then
+                        If mymanager Is Nothing Then mymanager = New ServiceSupport(dbs.ConnectionString, dbs.ConnectionType)
+                        Dim myplugininstance As New LicensePluginSupport(authority, dbs, 0, hasActivationID, UniqueInstallGUID, SigningResults.Success, ce) With {.PluginObjectName = ssd._objectname}
+                        Try
+                            ssd._iplugininterface.PreviewCertificate(myplugininstance, mymanager)
+                            If myplugininstance._certificateSystemIdsChanged Then
+                                ce = myplugininstance.CertificateSystemIds
+                                changed = True
+                            End If
+                        Catch ex As Exception
+                            ServiceSupport.ReportError("PreviewCertSystemIdentifiers Error " & ssd._asminfo, ex, TraceLevel.Error)
+                        End Try
+                    End If
+                Next
+            End If
+        Next
+        Return changed
+    End Function
+
+    ''' <summary>
     ''' Calls ProvideServerData2 on every IPlugin entry of both groups. A failing plug-in is
     ''' logged and does not stop the others.
     ''' </summary>

@@ -183,15 +183,15 @@ Public Class ServiceSupport
         If _connectionString = "" OrElse ConnectionTypeName = "" Then Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.MissingConnectionString)
         _connectionTypeName = ConnectionTypeName
 
-        ' Matching ignores case, so "SQL", "Sql" and "sql" all select SqlServer. Any other
+        ' Matching ignores case, so "SQL", "Sql" and "sql" all select MsSQLServer. Any other
         ' name throws InvalidConnectionType.
         Select Case ConnectionTypeName.ToLower
             Case "oledb"
-                _connectionType = ConnectionKind.Oledb
+                _connectionType = ConnectionKind.MsAccess
             Case "sql"
-                _connectionType = ConnectionKind.SqlServer
+                _connectionType = ConnectionKind.MsSQLServer
             Case "odbc"
-                _connectionType = ConnectionKind.Odbc
+                _connectionType = ConnectionKind.MySQL
             Case Else
                 Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidConnectionType)
         End Select
@@ -227,7 +227,7 @@ Public Class ServiceSupport
     ''' making.
     ''' </remarks>
     Public Function HostedInstall(ByVal InstallationCode As String, Optional ByVal alternatepath As String = "") As InstallErrorResults
-        Dim rc As InstallErrorResults = Dls.InstallErrorResults.FatalError
+        Dim rc As InstallErrorResults = InstallErrorResults.FatalError
 
         'Hosted servers don't have a way to specify the installation directory in the config file.
         Dim context As System.Web.HttpContext = Nothing
@@ -1420,7 +1420,7 @@ Public Class ServiceSupport
         ' newdate is compared with the current time, not just the date, so a time earlier
         ' today is rejected.
         If newdate < Now Then 'Registration date must be in the future
-            Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, Nothing, "Expiration Date < Today")
+            Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, DirectCast(Nothing, Exception), "Expiration Date < Today")
         End If
 
         Dim newstream As String = Nothing
@@ -1551,12 +1551,12 @@ Public Class ServiceSupport
         If rObject Is Nothing Then
             Return Nothing
         ElseIf TypeOf (rObject) Is IDictionary Then
-            Return CryptoHelper.EncryptWithSessionKey(DictionarySerializer.BSerialize(DirectCast(rObject, IDictionary)), returnmessage, Nothing)
+            Return LicenseCrypto2.Encrypt(DictionarySerializer.BSerialize(DirectCast(rObject, IDictionary)), returnmessage, Nothing)
         Else
             'Create a single dictionary entry called dlsresult containing the object
             Dim ht As New Hashtable
             ht.Add("dlsresult", rObject)
-            Return CryptoHelper.EncryptWithSessionKey(DictionarySerializer.BSerialize(ht), returnmessage, Nothing)
+            Return LicenseCrypto2.Encrypt(DictionarySerializer.BSerialize(ht), returnmessage, Nothing)
 
         End If
     End Function

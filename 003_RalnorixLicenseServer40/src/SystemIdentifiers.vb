@@ -98,7 +98,7 @@ Friend MustInherit Class SystemIdentifierBase
         Dim validators As IDictionary = DictionarySerializer.Deserialize(serialized)
         For Each value As String In values
             For Each entry As DictionaryEntry In validators
-                If entry.Value.ToString() = value AndAlso Convert.ToBase64String(CryptoHelper.ss(CStr(entry.Key), False)) = value Then
+                If entry.Value.ToString() = value AndAlso Convert.ToBase64String(LicenseCrypto2.Sha256Hash(CStr(entry.Key), False)) = value Then
                     Return True
                 End If
             Next
@@ -140,7 +140,7 @@ Friend Class MachineNameIdentifier
                 Dim machname As String = System.Environment.MachineName
                 ' ContainsAnyValue recomputes this with the same call and second argument; both
                 ' must stay in step or no stored value will match.
-                Dim md() As Byte = CryptoHelper.ss(machname, False)
+                Dim md() As Byte = LicenseCrypto2.Sha256Hash(machname, False)
                 Dim smd As String = Convert.ToBase64String(md)
                 ' Clearing first leaves only the current name in the table.
                 ClearValues()
@@ -230,7 +230,7 @@ Friend Class NicMacIdentifier
                             Next
 
                             ' The License server's other components typically accept values in base 64 format
-                            Dim smd As String = Convert.ToBase64String(CryptoHelper.ss(sb.ToString(), False))
+                            Dim smd As String = Convert.ToBase64String(LicenseCrypto2.Sha256Hash(sb.ToString(), False))
                             macAddresses.Add(smd)
                             AddValue(sb.ToString(), smd)
 
@@ -297,7 +297,7 @@ Friend Class BiosSerialIdentifier
                 Try
                     Dim oval As Object = man("SerialNumber")
                     If oval IsNot Nothing Then
-                        Dim td As Byte() = CryptoHelper.ss(oval.ToString(), False)
+                        Dim td As Byte() = LicenseCrypto2.Sha256Hash(oval.ToString(), False)
                         Dim sd As String = Convert.ToBase64String(td)
                         ClearValues()
                         AddValue(oval.ToString(), sd)
@@ -359,7 +359,7 @@ Friend Class RootVolumeIdentifier
                 ' Hex prints the Integer without leading zeros and negative serials as two's
                 ' complement: &H0012ABCD gives "12ABCD", -1 gives "FFFFFFFF".
                 Dim strID As String = Hex(serNum)
-                Dim bR As Byte() = CryptoHelper.ss(strID, False)
+                Dim bR As Byte() = LicenseCrypto2.Sha256Hash(strID, False)
                 Dim strRes As String = Convert.ToBase64String(bR)
 
                 ClearValues()

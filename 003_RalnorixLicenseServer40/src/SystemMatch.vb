@@ -64,19 +64,19 @@ Public Class SystemMatch
                     ' An exception for one entry is swallowed so the remaining entries are still
                     ' processed.
                     Try
-                        If Not cf.Attributes.Item("application") Is Nothing Then
-                            AppName = cf.Attributes.Item("application").Value
+                        If Not cf.Attributes("application") Is Nothing Then
+                            AppName = cf.Attributes("application").Value
                         End If
-                        If Not cf.Attributes.Item("value") Is Nothing Then
-                            ComponentString = cf.Attributes.Item("value").Value
+                        If Not cf.Attributes("value") Is Nothing Then
+                            ComponentString = cf.Attributes("value").Value
                         End If
                         ' This comparison is case-sensitive, so only application="default" spelled
                         ' exactly supplies excludeDefaultIds, even though registration keys are
                         ' lowercased. A later default entry replaces the list. Items are not
                         ' trimmed, so "A, B" yields "A" and " B".
                         If AppName = "default" _
-                           And Not cf.Attributes.Item("excludeDefaultIds") Is Nothing Then
-                            DefaultExcludeIdsString = cf.Attributes.Item("excludeDefaultIds").Value
+                           And Not cf.Attributes("excludeDefaultIds") Is Nothing Then
+                            DefaultExcludeIdsString = cf.Attributes("excludeDefaultIds").Value
                             Try
                                 DefaultExcludeIds = _
                                     New ArrayList(DefaultExcludeIdsString.Split(New Char() {","}))
