@@ -95,7 +95,7 @@ Friend Class LicenseQueries
         ' makes IsMatch throw.
         SyncLock WordPattern
             If Not WordPattern.IsMatch(ApplicationName) Then
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameterValue, "Application[ApplicationName]")
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, "Application[ApplicationName]")
             End If
 
             Return "SELECT * from Application WHERE (ApplicationName = '" & ApplicationName & "')"
@@ -126,13 +126,13 @@ Friend Class LicenseQueries
         SyncLock ExtendedIdPattern
             ' An empty CodeGUID skips the check, because that search is simply not used.
             If CodeGUID <> "" AndAlso Not ExtendedIdPattern.IsMatch(CodeGUID) Then 'Watch for SQL injection attempt
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameterValue, "InstallationCodes[CodeGUID]")
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, "InstallationCodes[CodeGUID]")
             End If
         End SyncLock
 
         SyncLock UserDefinedPattern
             If UserDefined <> "" AndAlso Not UserDefinedPattern.IsMatch(UserDefined) Then
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameterValue, "InstallationCodes[UserDefined]")
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, "InstallationCodes[UserDefined]")
             End If
         End SyncLock
 
@@ -167,19 +167,19 @@ Friend Class LicenseQueries
         SyncLock WordPattern
             ' The application name is required here, unlike the other two filters.
             If ApplicationName = "" OrElse Not WordPattern.IsMatch(ApplicationName) Then
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameterValue, "InstallationCodes[ApplicationName]")
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, "InstallationCodes[ApplicationName]")
             End If
         End SyncLock
 
         SyncLock UserDefinedPattern
             If UserDefined <> "" AndAlso Not UserDefinedPattern.IsMatch(UserDefined) Then
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameterValue, "InstallationCodes[UserDefined]")
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, "InstallationCodes[UserDefined]")
             End If
         End SyncLock
 
         SyncLock CodeStartPattern
             If CodeFilter <> "" AndAlso Not CodeStartPattern.IsMatch(CodeFilter) Then
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameterValue, "InstallationCodes[] filtered")
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, "InstallationCodes[] filtered")
             End If
         End SyncLock
 
@@ -214,12 +214,12 @@ Friend Class LicenseQueries
     ''' Other positive values join without filtering. DISTINCT collapses the repeated rows a code
     ''' gets from several installs.
     ''' </summary>
-    Friend Shared Function CreateInstallationCodeCommand(ByVal DataService As DbCommandHelper, ByVal ApplicationName As String, ByVal UserDefined As String, ByVal CodeFilter As String, ByVal UniqueInstalls As Integer) As IDbCommand
+    Friend Shared Function CreateInstallationCodeCommand(ByVal DataService As DatabaseHelper, ByVal ApplicationName As String, ByVal UserDefined As String, ByVal CodeFilter As String, ByVal UniqueInstalls As Integer) As IDbCommand
         Dim sql As New System.Text.StringBuilder
         Dim p As IDataParameter
         Dim res As IDbCommand
 
-        res = DataService.NewCommand
+        res = DataService.CreateCommand
 
         sql.Append("SELECT DISTINCT InstallationCodes.* FROM InstallationCodes")
 
@@ -229,7 +229,7 @@ Friend Class LicenseQueries
 
         sql.Append(" WHERE ((InstallationCodes.ApplicationName = @ApplicationName)")
 
-        p = DataService.NewParameter("ApplicationName", DbType.String, ApplicationName)
+        p = DataService.CreateParameter("ApplicationName", DbType.String, ApplicationName)
         res.Parameters.Add(p)
 
         ' Only asterisks become %; no wildcard is appended, so a value without * is matched
@@ -237,14 +237,14 @@ Friend Class LicenseQueries
         If UserDefined <> "" Then
             UserDefined = UserDefined.Replace("*"c, "%"c)
             sql.Append(" AND (InstallationCodes.UserDefined Like @UserDefinedFilter)")
-            p = DataService.NewParameter("UserDefinedFilter", DbType.String, UserDefined)
+            p = DataService.CreateParameter("UserDefinedFilter", DbType.String, UserDefined)
             res.Parameters.Add(p)
         End If
 
         If CodeFilter <> "" Then
             CodeFilter = CodeFilter.Replace("*"c, "%"c)
             sql.Append(" AND (InstallationCodes.CodeStart Like @CodeStartFilter)")
-            p = DataService.NewParameter("CodeStartFilter", DbType.String, CodeFilter)
+            p = DataService.CreateParameter("CodeStartFilter", DbType.String, CodeFilter)
             res.Parameters.Add(p)
         End If
 
@@ -257,7 +257,7 @@ Friend Class LicenseQueries
         sql.Append(")")
         ' Runs after every parameter has been added, since it receives the full parameter
         ' collection.
-        res.CommandText = DataService.ConvertCommandQuery(sql.ToString, res.Parameters)
+        res.CommandText = DataService.PrepareCommandText(sql.ToString, res.Parameters)
         Return res
     End Function
 
@@ -270,7 +270,7 @@ Friend Class LicenseQueries
         ' value adds a row, repeating the install columns.
         SyncLock GuidPattern
             If Not GuidPattern.IsMatch(CodeGUID) Then 'Watch for SQL injection attempt
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidGuidFormat, "InstallationCodes[CodeGUID]")
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidGUID, "InstallationCodes[CodeGUID]")
             End If
         End SyncLock
 
@@ -288,7 +288,7 @@ Friend Class LicenseQueries
     Friend Shared Function GetUniqueInstallQuery(ByVal UniqueInstallGUID As String) As String
         SyncLock GuidPattern
             If Not GuidPattern.IsMatch(UniqueInstallGUID) Then 'Watch for SQL injection attempt
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidGuidFormat, "UniqueInstalls[UniqueInstallGUID]")
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidGUID, "UniqueInstalls[UniqueInstallGUID]")
             End If
         End SyncLock
 
@@ -312,7 +312,7 @@ Friend Class LicenseQueries
         SyncLock GuidPattern
             For Each s In CodeGUIDs
                 If Not GuidPattern.IsMatch(s) Then 'Watch for SQL injection attempt
-                    Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidGuidFormat, "InstallationCodes[CodeGUID]")
+                    Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidGUID, "InstallationCodes[CodeGUID]")
                 End If
             Next s
         End SyncLock
@@ -340,19 +340,19 @@ Friend Class LicenseQueries
     End Function
 
     ' SERVER LICENSE CERTIFICATES
-    Friend Shared Function CreateServerCertificateCommand(ByVal DataService As DbCommandHelper, ByVal CertificateName As String) As IDbCommand
+    Friend Shared Function CreateServerCertificateCommand(ByVal DataService As DatabaseHelper, ByVal CertificateName As String) As IDbCommand
         Dim sql As New System.Text.StringBuilder
         Dim p As IDataParameter
 
         Dim res As IDbCommand
 
-        res = DataService.NewCommand
+        res = DataService.CreateCommand
 
         sql.Append("SELECT * FROM ServerLicenseCertificates WHERE (CertificateName = @certname)")
-        p = DataService.NewParameter("certname", DbType.String, CertificateName)
+        p = DataService.CreateParameter("certname", DbType.String, CertificateName)
         res.Parameters.Add(p)
 
-        res.CommandText = DataService.ConvertCommandQuery(sql.ToString, res.Parameters)
+        res.CommandText = DataService.PrepareCommandText(sql.ToString, res.Parameters)
         Return res
 
     End Function
@@ -365,21 +365,21 @@ Friend Class LicenseQueries
 
         SyncLock WordPattern
             If Not WordPattern.IsMatch(ApplicationName) Then 'Watch for SQL injection attempt
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameterValue, "InstallatioNCodes[ApplicationName]")
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, "InstallatioNCodes[ApplicationName]")
             End If
         End SyncLock
 
         'Check for SQL injection attempts
         For Each si In Identifiers
             If Not Base64Pattern.IsMatch(si.Value) Then
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameterValue, "SystemIdentifiers[Value]")
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, "SystemIdentifiers[Value]")
             End If
         Next si
 
         ' Modifier names that no submitted identifier carries are dropped from the list. Do...Loop
         ' While runs the body once before testing, so an empty non-Nothing list fails at Item(0).
         ' That error, like any other here, is rethrown as InvalidQueryTerm.
-        Dim queryModifiers As ArrayList = SystemMatch.GetQueryModifierList(ApplicationName)
+        Dim queryModifiers As ArrayList = SystemMatch.GetExcludeDemoIdentifiers(ApplicationName)
         Try
             If Not queryModifiers Is Nothing Then
                 ServiceSupport.ReportError("Found query modifiers", TraceLevel.Verbose)
@@ -449,11 +449,11 @@ Friend Class LicenseQueries
                     sql.Append("(SystemIdentifiers.Value='" + si.Value + "')")
                     atLeastOne = True
                 End If
-                ' This really should never happen
-                If Not atLeastOne Then
-                    Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidQueryTerm, Nothing)
-                End If
             Next si
+            ' This really should never happen
+            If Not atLeastOne Then
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidQueryTerm)
+            End If
             sql.Append("))")
         End If
         ' Closes the IN group and the outer WHERE. The "))" above closes the subquery's WHERE and
@@ -471,7 +471,7 @@ Friend Class LicenseQueries
 
         SyncLock ExtendedIdPattern
             If Not ExtendedIdPattern.IsMatch(CodeGUID) Then 'Watch for SQL injection attempt
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameterValue, "InstallationCodes[CodeGUID]")
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, "InstallationCodes[CodeGUID]")
             End If
 
             ' The id restriction applies only to 1–1999 ids. With none, or 2000 or more, the ids
@@ -479,7 +479,7 @@ Friend Class LicenseQueries
             If Not ids Is Nothing AndAlso ids.Count > 0 AndAlso ids.Count < 2000 Then
                 For Each id In ids
                     If id Is Nothing OrElse Not ExtendedIdPattern.IsMatch(id) Then
-                        Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameterValue, "UniqueInstalls[UniqueInstallGUID]")
+                        Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, "UniqueInstalls[UniqueInstallGUID]")
                     End If
                 Next id
             End If
@@ -517,7 +517,7 @@ Friend Class LicenseQueries
 
         SyncLock ExtendedIdPattern
             If Not ExtendedIdPattern.IsMatch(CodeGUID) Then 'Watch for SQL injection attempt
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameterValue, "InstallationCodes[CodeGUID]")
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, "InstallationCodes[CodeGUID]")
             End If
         End SyncLock
         ' Same as BuildInstallSearchQuery without identifiers, giving one row per install.
@@ -533,7 +533,7 @@ Friend Class LicenseQueries
 
         SyncLock ExtendedIdPattern
             If Not ExtendedIdPattern.IsMatch(UniqueInstallGUID) Then 'Watch for SQL injection attempt
-                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameterValue, "CustomData[UniqueInstallGUID]")
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidParameter, "CustomData[UniqueInstallGUID]")
             End If
         End SyncLock
 
@@ -607,7 +607,7 @@ Friend Class LicenseQueries
     ''' count of 0–1 gives Success, 2–4 gives CodeReuseWarning and 5 or more gives CodeReuseBlock. A
     ''' negative WarningCount turns warnings off. With the defaults, any count of 1 or more blocks.
     ''' </summary>
-    Friend Shared Function ResolveInstallMatch(ByVal data As DataSet, ByVal ref As DataSet, ByVal ExactMatch As DataSet, ByVal machineini As InstallationCodeInfo, ByVal ServerDemoIdentifiers As SystemIdentifierInfo(), ByRef sUniqueInstallGUID As String, ByRef IsExactMatch As Boolean, ByVal algorithm As BuiltInMatchAlgorithms, ByRef UniqueInstallCount As Integer, ByVal dataEntryType As DataEntryTypes, Optional ByVal RestrictUniqueInstallGUIDs As ArrayList = Nothing) As SigningResults
+    Friend Shared Function ResolveInstallMatch(ByVal data As DataSet, ByVal ref As DataSet, ByVal ExactMatch As DataSet, ByVal machineini As InstallationCode2, ByVal ServerDemoIdentifiers As SystemIdentifierInfo(), ByRef sUniqueInstallGUID As String, ByRef IsExactMatch As Boolean, ByVal algorithm As BuiltInMatchAlgorithms, ByRef UniqueInstallCount As Integer, ByVal dataEntryType As DataEntryTypes, Optional ByVal RestrictUniqueInstallGUIDs As ArrayList = Nothing) As SigningResults
         Dim s As String
         Dim IntWarning As Integer = 1
         Dim IntExcess As Integer = 1
@@ -733,15 +733,15 @@ Friend Class LicenseQueries
     ''' stores the install without a CodeGUID. Failures surface as exceptions, and the method
     ''' otherwise always returns Success.
     ''' </summary>
-    Friend Shared Function InsertUniqueInstall(ByVal conn As IDbConnection, ByVal provider As ProviderInfo, ByVal AppDataSet As DataSet, ByVal machineini As InstallationCodeInfo, ByVal UserSystemIdentifiers As SystemIdentifierInfo(), ByVal uInfo As InstallationInfo, ByRef UniqueInstallGUID As String) As SigningResults
+    Friend Shared Function InsertUniqueInstall(ByVal conn As IDbConnection, ByVal provider As ConnectionKind, ByVal AppDataSet As DataSet, ByVal machineini As InstallationCode2, ByVal UserSystemIdentifiers As SystemIdentifierInfo(), ByVal uInfo As LicenseCertificate2, ByRef UniqueInstallGUID As String) As SigningResults
         Dim sql As String
         Dim cmd As IDbCommand
-        Dim DataService As DbCommandHelper
+        Dim DataService As DatabaseHelper
         Dim IdName As IDataParameter
         Dim IdValue As IDataParameter
 
         cmd = conn.CreateCommand
-        DataService = New DbCommandHelper(conn, provider)
+        DataService = New DatabaseHelper(conn, provider)
 
         UniqueInstallGUID = System.Guid.NewGuid.ToString
 
@@ -750,18 +750,18 @@ Friend Class LicenseQueries
 
         If machineini Is Nothing Then
             sql = "INSERT INTO UniqueInstalls (UniqueInstallGUID, DemoExpiration, InstallationDate, ApplicationName)" & _
-            " VALUES ('" + UniqueInstallGUID + "', '" + SQLDate(conn, uInfo.DemoExpiration) & "' , '" + SQLDate(conn, uInfo.InstallationDate) & "' , '" + Replace(applicationName, "'", "''") + "')"
+            " VALUES ('" + UniqueInstallGUID + "', '" + SQLDate(conn, uInfo.CertificateExpirationDate) & "' , '" + SQLDate(conn, uInfo.InstallationDate) & "' , '" + Replace(applicationName, "'", "''") + "')"
         Else
 
             sql = "INSERT INTO UniqueInstalls (UniqueInstallGUID, DemoExpiration, InstallationDate, CodeGUID, ApplicationName)" & _
-            " VALUES ('" + UniqueInstallGUID + "', '" + SQLDate(conn, uInfo.DemoExpiration) & "' , '" + SQLDate(conn, uInfo.InstallationDate) + " ' , '" + Replace(machineini.CodeGUID, "'", "''") + "','" + Replace(applicationName, "'", "''") + "')"
+            " VALUES ('" + UniqueInstallGUID + "', '" + SQLDate(conn, uInfo.CertificateExpirationDate) & "' , '" + SQLDate(conn, uInfo.InstallationDate) + " ' , '" + Replace(machineini.Guid, "'", "''") + "','" + Replace(applicationName, "'", "''") + "')"
         End If
         cmd.CommandText = sql
         cmd.ExecuteNonQuery()
 
-        IdName = DataService.NewParameter("nameparam", DbType.String, "")
-        IdValue = DataService.NewParameter("valueparam", DbType.String, "")
-        Dim uniqueParam As IDataParameter = DataService.NewParameter("uniqueparam", DbType.String, UniqueInstallGUID)
+        IdName = DataService.CreateParameter("nameparam", DbType.String, "")
+        IdValue = DataService.CreateParameter("valueparam", DbType.String, "")
+        Dim uniqueParam As IDataParameter = DataService.CreateParameter("uniqueparam", DbType.String, UniqueInstallGUID)
 
         ' One command is reused for every identifier; only the parameter values change on each
         ' pass.
@@ -776,7 +776,7 @@ Friend Class LicenseQueries
             IdValue.Value = s.Value
 
             Dim idsql As String
-            idsql = DataService.ConvertCommandQuery("INSERT INTO SystemIdentifiers ([Name], [Value], UniqueInstallGUID) VALUES ( @nameparam, @valueparam, @uniqueparam )", cmd.Parameters)
+            idsql = DataService.PrepareCommandText("INSERT INTO SystemIdentifiers ([Name], [Value], UniqueInstallGUID) VALUES ( @nameparam, @valueparam, @uniqueparam )", cmd.Parameters)
             cmd.CommandText = idsql
             cmd.ExecuteNonQuery()
         Next s
@@ -822,7 +822,7 @@ Friend Class LicenseQueries
     ''' An empty or Nothing CodeGUID does nothing. A closed connection is opened and closed again,
     ''' and an already open one is left open.
     ''' </summary>
-    Friend Shared Sub UpdateCodeUpdatesDate(ByVal DataService As DbCommandHelper, ByVal CodeGUID As String)
+    Friend Shared Sub UpdateCodeUpdatesDate(ByVal DataService As DatabaseHelper, ByVal CodeGUID As String)
         Dim p As IDataParameter
         Dim p2 As IDataParameter
         Dim updateNeeded As Boolean
@@ -830,17 +830,17 @@ Friend Class LicenseQueries
         If CodeGUID = "" Then Exit Sub
         Dim cmd As IDbCommand
 
-        Dim conn As IDbConnection = DataService.PrimaryConnection
+        Dim conn As IDbConnection = DataService.Connection
 
         updateNeeded = False
 
-        cmd = DataService.PrimaryConnection.CreateCommand
-        p = DataService.NewParameter("newdate", DbType.Date, Now)
-        p2 = DataService.NewParameter("code", DbType.String, CodeGUID)
+        cmd = DataService.Connection.CreateCommand
+        p = DataService.CreateParameter("newdate", DbType.Date, Now)
+        p2 = DataService.CreateParameter("code", DbType.String, CodeGUID)
         cmd.Parameters.Add(p)
         cmd.Parameters.Add(p2)
 
-        Dim sql As String = DataService.ConvertCommandQuery("UPDATE InstallationCodes SET  InstallationCodes.UpdatesDate = @newdate WHERE (InstallationCodes.CodeGUID = @code )", cmd.Parameters)
+        Dim sql As String = DataService.PrepareCommandText("UPDATE InstallationCodes SET  InstallationCodes.UpdatesDate = @newdate WHERE (InstallationCodes.CodeGUID = @code )", cmd.Parameters)
         cmd.CommandText = sql
 
         If conn.State = ConnectionState.Closed Then
@@ -859,18 +859,18 @@ Friend Class LicenseQueries
     ''' conn is not opened here, so the caller must open it. Returns True when at least one row was
     ''' updated.
     ''' </summary>
-    Friend Shared Function UpdateDemoExpiration(ByVal conn As IDbConnection, ByVal DataService As DbCommandHelper, ByVal UniqueInstallGUID As String, ByVal dt As Date) As Boolean
+    Friend Shared Function UpdateDemoExpiration(ByVal conn As IDbConnection, ByVal DataService As DatabaseHelper, ByVal UniqueInstallGUID As String, ByVal dt As Date) As Boolean
         Dim p As IDataParameter
         Dim p2 As IDataParameter
         Dim Cmd As IDbCommand
         Cmd = conn.CreateCommand
 
-        p = DataService.NewParameter("newdate", DbType.Date, dt)
-        p2 = DataService.NewParameter("unique", DbType.String, UniqueInstallGUID)
+        p = DataService.CreateParameter("newdate", DbType.Date, dt)
+        p2 = DataService.CreateParameter("unique", DbType.String, UniqueInstallGUID)
         Cmd.Parameters.Add(p)
         Cmd.Parameters.Add(p2)
 
-        Dim sql As String = DataService.ConvertCommandQuery("UPDATE UniqueInstalls SET UniqueInstalls.DemoExpiration = @newdate WHERE (UniqueInstalls.UniqueInstallGUID = @unique )", Cmd.Parameters)
+        Dim sql As String = DataService.PrepareCommandText("UPDATE UniqueInstalls SET UniqueInstalls.DemoExpiration = @newdate WHERE (UniqueInstalls.UniqueInstallGUID = @unique )", Cmd.Parameters)
         Cmd.CommandText = sql
 
         Dim res As Integer = Cmd.ExecuteNonQuery
