@@ -1,0 +1,1 @@
+<%@ WebService Class="Ralnorix.LicenseServer40.Web.Activator, RalnorixLicenseServer40" %>
