@@ -53,22 +53,3 @@ End Class
 Public Class SiteCollection
     Implements ICollectionFixture(Of ActivationSite)
 End Class
-
-''' <summary>A caller-made NICMAC identifier, as a client on Linux supplies its own.</summary>
-Public Class MacIdentifier
-    Implements ISystemIdentifier
-    Private ReadOnly m_Value As String
-    Public Sub New(value As String)
-        m_Value = value
-    End Sub
-    Public ReadOnly Property Name As String Implements ISystemIdentifier.Name
-        Get
-            Return "NICMAC"
-        End Get
-    End Property
-    Public ReadOnly Property Values As String() Implements ISystemIdentifier.Values
-        Get
-            Return {m_Value}
-        End Get
-    End Property
-End Class

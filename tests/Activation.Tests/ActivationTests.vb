@@ -14,7 +14,7 @@ Public Class ActivationTests
         Dim lic As New ClientLicense(App, Password, PublicKey)
         lic.LicenseServers = {server}
         lic.ExcludeDefaultSystemIdentifiers = True
-        lic.AdditionalSystemIdentifiers = {New MacIdentifier(machine)}
+        lic.AdditionalSystemIdentifiers = {New FixedIdentifier("NICMAC", machine)}
         lic.TimerServerSettings = TimeServerOptions.Disable
         lic.LicenseFilePath = If(licenceFile, Path.Combine(Path.GetTempPath(), App & Guid.NewGuid().ToString("N") & ".lic"))
         Return lic
@@ -109,7 +109,7 @@ Public Class ActivationTests
         Dim edlsc = lic.GetEDLSC()
         ' The certificate's key is encrypted for the application's private key, which its owner holds.
         Dim owner As New ClientLicense(App, Password, ActivationSite.KeyPair(App)) With {.ExcludeDefaultSystemIdentifiers = True, .TimerServerSettings = TimeServerOptions.Disable}
-        owner.AdditionalSystemIdentifiers = {New MacIdentifier("AABBCC000001")}
+        owner.AdditionalSystemIdentifiers = {New FixedIdentifier("NICMAC", "AABBCC000001")}
         Assert.Equal(ValidationStatus.Success, owner.VerifyEDLSC(edlsc))
         Assert.Equal(ValidationStatus.InvalidCertificate, Client().VerifyEDLSC(edlsc))
     End Sub
@@ -122,7 +122,7 @@ Public Class IsolatedStore
     ''' <summary>Stores a signed licence in user isolated storage, verifies it there, and deletes it.</summary>
     Public Function RoundTrip(app As String, password As String, publicKey As String, certificate As String) As String
         Dim lic As New ClientLicense(app, password, publicKey) With {.ExcludeDefaultSystemIdentifiers = True, .TimerServerSettings = TimeServerOptions.Disable}
-        lic.AdditionalSystemIdentifiers = {New MacIdentifier("AABBCC000001")}
+        lic.AdditionalSystemIdentifiers = {New FixedIdentifier("NICMAC", "AABBCC000001")}
         Dim doc As New Xml.XmlDocument()
         doc.LoadXml(certificate)
         Dim results As New List(Of String)

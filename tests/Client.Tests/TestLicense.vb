@@ -1,24 +1,6 @@
 Imports System.Security.Cryptography
 
 ''' <summary>Makes ClientLicense objects as a caller on this machine would: its own identifier, no time server.</summary>
-Public Class FixedIdentifier
-    Implements ISystemIdentifier
-    Private ReadOnly m_Values() As String
-    Public Sub New(ParamArray values() As String)
-        m_Values = values
-    End Sub
-    Public ReadOnly Property Name As String Implements ISystemIdentifier.Name
-        Get
-            Return "NICMAC"
-        End Get
-    End Property
-    Public ReadOnly Property Values As String() Implements ISystemIdentifier.Values
-        Get
-            Return m_Values
-        End Get
-    End Property
-End Class
-
 Public Module TestLicense
     Public ReadOnly KeyPair As String = New RSACryptoServiceProvider(1024).ToXmlString(True)
 
@@ -32,7 +14,7 @@ Public Module TestLicense
     Public Function Create(appName As String, Optional machine As String = "machineA") As ClientLicense
         Dim lic As New ClientLicense(appName, "secret1", PublicKey())
         lic.ExcludeDefaultSystemIdentifiers = True
-        lic.AdditionalSystemIdentifiers = {New FixedIdentifier(machine)}
+        lic.AdditionalSystemIdentifiers = {New FixedIdentifier("NICMAC", machine)}
         lic.TimerServerSettings = TimeServerOptions.Disable
         lic.LicenseFilePath = IO.Path.Combine(IO.Path.GetTempPath(), appName & "-" & Guid.NewGuid().ToString("N") & ".lic")
         Return lic

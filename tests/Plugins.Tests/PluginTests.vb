@@ -36,25 +36,6 @@ Public Class PluginFixture
     End Sub
 End Class
 
-''' <summary>A caller-made system identifier.</summary>
-Friend Class FixedIdentifier
-    Implements ISystemIdentifier
-    Private ReadOnly _name, _value As String
-    Friend Sub New(name As String, value As String)
-        _name = name
-        _value = value
-    End Sub
-    Public ReadOnly Property Name As String Implements ISystemIdentifier.Name
-        Get
-            Return _name
-        End Get
-    End Property
-    Public ReadOnly Property Values As String() Implements ISystemIdentifier.Values
-        Get
-            Return {_value}
-        End Get
-    End Property
-End Class
 
 ''' <summary>
 ''' The example plug-in configured beside the server. The server is unlicensed: the tests begin
