@@ -1,5 +1,5 @@
 ''' <summary>
-''' The library's licence check. No licence for this library is installed, so none is found.
+''' The library's license check. No license for this library is installed, so none is found.
 ''' </summary>
 Friend NotInheritable Class Licenser
 

@@ -2492,7 +2492,7 @@ Public Class ClientLicense
         m_InstallThread = New Thread(AddressOf ActivationThread)
 
         m_InstallThread.Name = "InstallActivationThread"
-        ' The install thread's stack holds no application code, so the licence path is resolved
+        ' The install thread's stack holds no application code, so the license path is resolved
         ' here, on the caller's thread.
         If m_LicenseFileName Is Nothing Then m_LicenseFileName = LicensePathResolver.GuessLicensePath(m_ApplicationName, False)
 

@@ -27,7 +27,7 @@ Public Module Program
         license.AdditionalSystemIdentifiers = {New MacAddressIdentifier()}
         license.TimerServerSettings = TimeServerOptions.Disable
 
-        Dim form As New Form With {.Text = "Licence for " & license.ApplicationName, .Width = 520, .Height = 170}
+        Dim form As New Form With {.Text = "License for " & license.ApplicationName, .Width = 520, .Height = 170}
         Dim entry As New CodeEntryControl With {.License = license, .Left = 10, .Top = 10, .Width = 480, .Height = 26}
         Dim status As New Label With {.Left = 10, .Top = 50, .Width = 480, .Text = license.GetResultDescription(license.VerifyLicense(False))}
         Dim install As New Button With {.Left = 10, .Top = 80, .Width = 120, .Text = "Install", .Enabled = False}

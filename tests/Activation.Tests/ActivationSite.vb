@@ -3,7 +3,7 @@ Imports Server = Ralnorix.LicenseServer40
 
 ''' <summary>
 ''' The activation site (003_RalnorixLicenseServer40/site) under .ci/webhost on 127.0.0.1:18380,
-''' on the database its web.config names, with applications made behind the server's licence
+''' on the database its web.config names, with applications made behind the server's license
 ''' check through its LicenseStore.
 ''' </summary>
 Public Class ActivationSite

@@ -10,21 +10,21 @@ Public Class ActivationTests
         PublicKey = ActivationSite.NewApplication(App, Password)
     End Sub
 
-    Private Function Client(Optional machine As String = "AABBCC000001", Optional licenceFile As String = Nothing, Optional server As String = ActivationSite.Url) As ClientLicense
+    Private Function Client(Optional machine As String = "AABBCC000001", Optional licenseFile As String = Nothing, Optional server As String = ActivationSite.Url) As ClientLicense
         Dim lic As New ClientLicense(App, Password, PublicKey)
         lic.LicenseServers = {server}
         lic.ExcludeDefaultSystemIdentifiers = True
         lic.AdditionalSystemIdentifiers = {New FixedIdentifier("NICMAC", machine)}
         lic.TimerServerSettings = TimeServerOptions.Disable
-        lic.LicenseFilePath = If(licenceFile, Path.Combine(Path.GetTempPath(), App & Guid.NewGuid().ToString("N") & ".lic"))
+        lic.LicenseFilePath = If(licenseFile, Path.Combine(Path.GetTempPath(), App & Guid.NewGuid().ToString("N") & ".lic"))
         Return lic
     End Function
 
-    <Fact> Public Sub InstalledLicenceVerifiesWithRuntimeKey()
+    <Fact> Public Sub InstalledLicenseVerifiesWithRuntimeKey()
         Dim lic = Client()
         Assert.Equal(InstallErrorResults.NoError, lic.InstallLicense(ActivationSite.NewCodes(App, 1)(0), InstallationModes.SyncActivationRequired))
         Assert.True(File.Exists(lic.LicenseFilePath))
-        Dim again = Client(licenceFile:=lic.LicenseFilePath)
+        Dim again = Client(licenseFile:=lic.LicenseFilePath)
         Assert.Equal(ValidationStatus.Success, again.VerifyLicense(False))
         Assert.True(again.Licensed)
         Assert.False(String.IsNullOrEmpty(again.InstallationSerial))
@@ -78,14 +78,14 @@ Public Class ActivationTests
         Dim lic = Client()
         lic.DemoExpiration = 30
         Assert.Equal(InstallErrorResults.NoError, lic.InstallDemo(InstallationModes.SyncActivationRequired))
-        Dim again = Client(licenceFile:=lic.LicenseFilePath)
+        Dim again = Client(licenseFile:=lic.LicenseFilePath)
         again.DemoExpiration = 30
         Assert.Equal(ValidationStatus.Success, again.VerifyLicense(False))
         Assert.True(again.DemoVersion)
         Assert.InRange(again.DemoDaysRemaining, 29, 30)
     End Sub
 
-    <Fact> Public Sub LicenceOnAnotherSystemIsRefused()
+    <Fact> Public Sub LicenseOnAnotherSystemIsRefused()
         Dim lic = Client()
         Assert.Equal(InstallErrorResults.NoError, lic.InstallLicense(ActivationSite.NewCodes(App, 1)(0), InstallationModes.SyncActivationRequired))
         Assert.Equal(ValidationStatus.IncorrectSystem, Client("DDEEFF000001", lic.LicenseFilePath).VerifyLicense(False))
@@ -119,7 +119,7 @@ End Class
 Public Class IsolatedStore
     Inherits MarshalByRefObject
 
-    ''' <summary>Stores a signed licence in user isolated storage, verifies it there, and deletes it.</summary>
+    ''' <summary>Stores a signed license in user isolated storage, verifies it there, and deletes it.</summary>
     Public Function RoundTrip(app As String, password As String, publicKey As String, certificate As String) As String
         Dim lic As New ClientLicense(app, password, publicKey) With {.ExcludeDefaultSystemIdentifiers = True, .TimerServerSettings = TimeServerOptions.Disable}
         lic.AdditionalSystemIdentifiers = {New FixedIdentifier("NICMAC", "AABBCC000001")}

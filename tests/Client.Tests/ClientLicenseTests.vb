@@ -10,12 +10,12 @@ Public Class ClientLicenseTests
         Assert.False(lic.VerifyInstallationCode(""))
     End Sub
 
-    <Fact> Public Sub MissingLicenceIsReportedWithTrace()
+    <Fact> Public Sub MissingLicenseIsReportedWithTrace()
         Dim lic = Create("MissingApp")
         Dim status = lic.VerifyLicense(False)
         Assert.Equal(ValidationStatus.InvalidCertificate, status)
         Assert.False(lic.Licensed)
-        Assert.Equal("No valid licence was found.", lic.GetResultDescription(status))
+        Assert.Equal("No valid license was found.", lic.GetResultDescription(status))
         Assert.Contains("not loaded", lic.GetDiagnosticsText())
         Assert.NotNull(lic.GetDiagnosticsXML().Root)
     End Sub

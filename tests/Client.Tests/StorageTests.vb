@@ -1,9 +1,9 @@
-Public Class LicenceStorageTests
+Public Class LicenseStorageTests
     ''' <summary>
     ''' Runs in a domain without strong-name evidence, as an application's own domain is: the
     ''' test runner's strong name would send ClientLicense to the strong-name store.
     ''' </summary>
-    <Fact> Public Sub DeferredLicenceGoesWhereTheSaveLicenseHandlerSays()
+    <Fact> Public Sub DeferredLicenseGoesWhereTheSaveLicenseHandlerSays()
         Dim domain = AppDomain.CreateDomain("iso", New Security.Policy.Evidence(), AppDomain.CurrentDomain.SetupInformation)
         Try
             Dim scenario = DirectCast(domain.CreateInstanceAndUnwrap(GetType(IsolatedStorageScenario).Assembly.FullName, GetType(IsolatedStorageScenario).FullName), IsolatedStorageScenario)
@@ -13,7 +13,7 @@ Public Class LicenceStorageTests
         End Try
     End Sub
 
-    <Fact> Public Sub DeferredLicenceOnDiskVerifiesAsTempSuccess()
+    <Fact> Public Sub DeferredLicenseOnDiskVerifiesAsTempSuccess()
         Dim lic = Create("DiskApp")
         lic.VerificationMode = VerificationModes.LocalOnly
         Assert.Equal(InstallErrorResults.NoLicenseServers, lic.InstallLicense(New InstallationCode2().Item("secret1"), InstallationModes.SyncAllowDeferred))

@@ -39,7 +39,7 @@ End Class
 
 ''' <summary>
 ''' The example plug-in configured beside the server. The server is unlicensed: the tests begin
-''' behind its licence checks, through LicenseStore, LicenseCertificate2 and ServerDataEntry.
+''' behind its license checks, through LicenseStore, LicenseCertificate2 and ServerDataEntry.
 ''' </summary>
 Public Class PluginTests
     Implements IClassFixture(Of PluginFixture)

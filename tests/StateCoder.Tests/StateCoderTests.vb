@@ -111,7 +111,7 @@ Public Class StateCoderTests
         End Try
         Dim table = listener.GetData.Tables(0)
         Assert.Equal(0, table.Rows.Count)
-        ' A machine's event would add such a row; every machine is refused by the licence check.
+        ' A machine's event would add such a row; every machine is refused by the license check.
         table.Rows.Add("EnterState", Nothing, "Door", "Open, ajar")
         Dim output As New MemoryStream
         listener.DumpCSV(output)
@@ -121,11 +121,11 @@ Public Class StateCoderTests
     End Sub
 
     ' Job 5
-    <Fact> Public Sub MachinesAreRefusedByTheLicenceCheck()
+    <Fact> Public Sub MachinesAreRefusedByTheLicenseCheck()
         For Each make In New Func(Of Object)() {Function() New ArrayMachine(), Function() New AttributeMachine(),
                                                         Function() New UnmanagedArrayMachine(), Function() New UnmanagedAttributeMachine()}
             Dim ex = Assert.Throws(Of StateException)(make)
-            Assert.Equal("No valid licence for Ralnorix StateCoder was found.", ex.Message)
+            Assert.Equal("No valid license for Ralnorix StateCoder was found.", ex.Message)
             Assert.Equal(StateException.GetResourceString("LicenseViolation"), ex.Message)
         Next
     End Sub

@@ -12,7 +12,7 @@ Imports Ralnorix.WebCodeEntry
 Imports Xunit
 
 ' The page the in-process site serves (its web.config maps Default.aspx to it): the control
-' (ID "wce", enabling "btn", licence for password Pw) in a form; it records the control's events.
+' (ID "wce", enabling "btn", license for password Pw) in a form; it records the control's events.
 Public Class HostPage
     Inherits Page
     Public Const Pw = "wcetest1"
@@ -123,7 +123,7 @@ Public Class WebCodeEntryTests
         Assert.Equal({"True,True," & Code, "False,False,"}, web.TakeEvents())
     End Sub
 
-    ' InstallCode is Nothing before the control's Load and for a full code the licence refuses.
+    ' InstallCode is Nothing before the control's Load and for a full code the license refuses.
     <Fact>
     Public Sub InstallCodeIsNothingBeforeLoadAndForInvalidCode()
         Assert.Null(New WebCodeEntryControl().InstallCode)
