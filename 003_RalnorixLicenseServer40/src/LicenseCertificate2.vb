@@ -215,8 +215,8 @@ Friend Class LicenseCertificate2
             Return Nothing
         End Try
 
-        ' Only the first row of the first table is used. An empty table, or a DBNull
-        ' DemoExpirationDays, throws here outside any Try.
+        ' Only the first row of the first table is used. A DBNull DemoExpirationDays throws here
+        ' outside any Try.
         packageData = dsInternal.Tables(0).Rows(0)
         strPrivateKey = packageData("ApplicationPassword").ToString()
         strPublicKey = packageData("SignatureKey").ToString()

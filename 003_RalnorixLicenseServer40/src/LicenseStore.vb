@@ -424,6 +424,10 @@ Friend Class LicenseStore
             ' Look up the application
             dataAdapter.Fill(ds)
 
+            If ds.Tables(0).Rows.Count = 0 Then
+                Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.NoApplication)
+            End If
+
         Catch ex As Exception
             ' Clear out the dataset in question                                     
             If ds IsNot Nothing Then

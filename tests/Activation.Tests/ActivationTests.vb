@@ -10,8 +10,8 @@ Public Class ActivationTests
         PublicKey = ActivationSite.NewApplication(App, Password)
     End Sub
 
-    Private Function Client(Optional machine As String = "AABBCC000001", Optional licenseFile As String = Nothing, Optional server As String = ActivationSite.Url) As ClientLicense
-        Dim lic As New ClientLicense(App, Password, PublicKey)
+    Private Function Client(Optional machine As String = "AABBCC000001", Optional licenseFile As String = Nothing, Optional server As String = ActivationSite.Url, Optional appName As String = Nothing) As ClientLicense
+        Dim lic As New ClientLicense(If(appName, App), Password, PublicKey)
         lic.LicenseServers = {server}
         lic.ExcludeDefaultSystemIdentifiers = True
         lic.AdditionalSystemIdentifiers = {New FixedIdentifier("NICMAC", machine)}
@@ -68,6 +68,9 @@ Public Class ActivationTests
         ActivationSite.NewApplication(other, Password)
         Assert.Equal(InstallErrorResults.InvalidCode, Client().InstallLicense(New InstallationCode2().Item("secret2"), InstallationModes.SyncActivationRequired))
         Assert.Equal(InstallErrorResults.InvalidCode, Client().InstallLicense(ActivationSite.NewCodes(other, 1)(0), InstallationModes.SyncActivationRequired))
+        Dim stranger = Client(appName:="No" & App)
+        Assert.Equal(InstallErrorResults.NoSuchApplication, stranger.InstallLicense(New InstallationCode2().Item(Password), InstallationModes.SyncActivationRequired))
+        Assert.Equal("The license server does not know the application.", stranger.GetResultDescription(InstallErrorResults.NoSuchApplication))
         Dim code = ActivationSite.NewCodes(App, 1)(0)
         Assert.Equal(InstallErrorResults.NoError, Client("AABBCC000001").InstallLicense(code, InstallationModes.SyncActivationRequired))
         Assert.Equal(InstallErrorResults.CodeReuseWarning, Client("AABBCC000002").InstallLicense(code, InstallationModes.SyncActivationRequired))
