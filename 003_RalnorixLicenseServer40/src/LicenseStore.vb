@@ -1261,6 +1261,8 @@ Friend Class LicenseStore
         KeyValidation = SigningResults.Success
 
         'Determine op for onscreen display
+        loadedtype = DataEntryTypes.Installed
+
         If update Then
             loadedtype = DataEntryTypes.Updated
         End If
@@ -1268,8 +1270,6 @@ Friend Class LicenseStore
         If key Is Nothing Then
             loadedtype = DataEntryTypes.InvalidCode
         End If
-
-        loadedtype = DataEntryTypes.Installed
 
         Try
             ' Create a new helper object

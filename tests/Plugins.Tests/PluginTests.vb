@@ -176,13 +176,22 @@ Public Class PluginTests
     End Sub
 
     ' Job 5
-    <Fact> Public Sub NotifyObjectIsToldOfTheRegistration()
-        Dim line = "LicenseDataEntered|" & InstallGuid(Register("PluginApp", NewCode("PluginApp"), "SYSN").Cert) & "|Installed"
-        Dim deadline = Now.AddSeconds(10)
-        While Not Log().Contains(line) AndAlso Now < deadline
-            Thread.Sleep(50)
-        End While
-        Assert.Contains(line, Log())
+    <Fact> Public Sub NotifyObjectIsToldOfTheRegistrationAndTheUpdate()
+        Dim cert = Register("PluginApp", NewCode("PluginApp"), "SYSN").Cert
+        Dim keys = KeyPair("PluginApp"), sessionKey As Byte() = Nothing, clearKey As Byte() = Nothing, result As SigningResults
+        ' The server's UpdateLicense steps on the signed certificate, behind its license check.
+        Using store = NewStore()
+            Dim update = LicenseCertificate2.CreateFromByteStream("PluginApp", LicenseCrypto.EncryptDocument(LicenseCrypto.ExportPublicKeyXml(keys), cert, sessionKey, clearKey), sessionKey, result, store, True)
+            update.RemoveXmlSignature()
+            Assert.NotNull(update.GetSignedBytes(result, store, True))
+        End Using
+        For Each line In {"Installed", "Updated"}.Select(Function(t) "LicenseDataEntered|" & InstallGuid(cert) & "|" & t)
+            Dim deadline = Now.AddSeconds(10)
+            While Not Log().Contains(line) AndAlso Now < deadline
+                Thread.Sleep(50)
+            End While
+            Assert.Contains(line, Log())
+        Next
     End Sub
 
     ' Job 6
