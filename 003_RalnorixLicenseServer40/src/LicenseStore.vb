@@ -81,7 +81,7 @@ Friend Class LicenseStore
             ds = GetApplicationData(AppName)
             If ds.Tables(0).Rows.Count = 1 Then
                 password = ds.Tables(0).Rows(0)("ApplicationPassword").ToString()
-                m_Passwords.Add(AppName.ToLower(), password)
+                m_Passwords(AppName.ToLower()) = password
             End If
         End SyncLock
     End Sub
