@@ -126,7 +126,7 @@ Public Class QueuedStream
         ' When empty, the lock is released before waiting so writers can add data, then
         ' reacquired.
         Threading.Monitor.Enter(m_syncroot)
-        If ms.Length = 0 Then
+        If Not m_isClosed AndAlso ms.Length = 0 Then
             Threading.Monitor.Exit(m_syncroot)
             ' If the stream is empty, the wait handle will be unnsignalled forcing
             ' A thread to sleep on it here and be signalled when data arrives.

@@ -52,6 +52,7 @@ Public Class StateCoderTests
         qs.Close()
         Assert.True(pending.AsyncWaitHandle.WaitOne(5000))
         Assert.Equal(0, qs.EndRead(pending))
+        Assert.Equal(0, qs.Read(buf, 0, 10))
     End Sub
 
     ' Job 3
