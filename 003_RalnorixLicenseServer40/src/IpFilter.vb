@@ -71,6 +71,7 @@ Friend Class IpFilter
 			' now we are going to test are remote address is in any of the given ranges
 			' so cycle through each range to match
 			For Each cr As IpRange In m_IPFilters
+				If cr.StartBytes.Length <> remote.Length Then Continue For
 				'Loop through the 4 bytes of the Ipv4 or the 16 bytes of the Ipv6
 				For i As Integer = 0 To cr.StartBytes.Length - 1
 

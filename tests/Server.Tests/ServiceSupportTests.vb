@@ -79,6 +79,7 @@ Public Class ServiceSupportTests
         Assert.True(s.IsLocalIp("10.200.3.4"))
         Assert.False(s.IsLocalIp("11.0.0.0"))
         Assert.False(s.IsLocalIp("192.168.1.10"))
+        Assert.False(s.IsLocalIp("a00::1"))
     End Sub
 
 End Class
