@@ -192,9 +192,12 @@ Public Class DictionarySerializer
 
         For Each key As Object In m_dictionary.Keys
             Dim value As Object = m_dictionary(key)
+            ' A Nothing value is written as a nil Object. Types other than String carry their
+            ' assembly, so ReadXml finds them outside mscorlib and this assembly too.
+            Dim valuetype As Type = If(value Is Nothing, GetType(Object), value.GetType)
             writer.WriteStartElement("item")
-            writer.WriteElementString("keytype", key.GetType.FullName)
-            writer.WriteElementString("valuetype", value.GetType.FullName)
+            writer.WriteElementString("keytype", If(TypeOf key Is String, key.GetType.FullName, key.GetType.AssemblyQualifiedName))
+            writer.WriteElementString("valuetype", If(TypeOf value Is String, valuetype.FullName, valuetype.AssemblyQualifiedName))
 
             If TypeOf key Is String Then
                 writer.WriteElementString("key", key.ToString)
@@ -206,7 +209,7 @@ Public Class DictionarySerializer
             If TypeOf value Is String Then
                 writer.WriteElementString("value", value.ToString)
             Else
-                Dim svalue As New XmlSerializer(value.GetType)
+                Dim svalue As New XmlSerializer(valuetype)
                 svalue.Serialize(writer, value)
             End If
 

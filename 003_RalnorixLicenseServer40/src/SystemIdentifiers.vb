@@ -192,9 +192,10 @@ Friend Class NicMacIdentifier
             ' unexpected security exceptions due to strong named assemblies in .NET 4 changes
             SyncLock SyncRoot
                 ' The result is shared by all instances for five minutes. A cache hit returns
-                ' before ClearValues and AddValue, so this instance's table is not refilled then.
+                ' before ClearValues and AddValue, so it is taken only while this instance keeps
+                ' no validator table (Cache), which it would leave empty.
                 ' ToArray hands out a copy, so callers cannot change the cache.
-                If _cachedResult IsNot Nothing AndAlso Now.Subtract(_cacheGetTime).TotalMinutes < 5 Then
+                If _cachedResult IsNot Nothing AndAlso Cache Is Nothing AndAlso Now.Subtract(_cacheGetTime).TotalMinutes < 5 Then
                     Return _cachedResult.ToArray()
                 End If
 
@@ -315,6 +316,8 @@ Friend Class BiosSerialIdentifier
                 End Try
             Next
             ' No Win32_BIOS instance gives Nothing.
+            manOC.Dispose()
+            oMs.Dispose()
             Return Nothing
         End Get
     End Property

@@ -1,7 +1,8 @@
 Imports System.Web
 
 ''' <summary>
-''' The web domain as a system identifier, and the match that compares it with stored identifiers.
+''' The web domain and the NIC as system identifiers, the match that compares them with stored
+''' identifiers, and the dictionary form in which validators and extra data travel.
 ''' </summary>
 Public Class DomainTests
 
@@ -31,6 +32,23 @@ Public Class DomainTests
         Assert.False(match.CheckInstallationMatch(Ids("NICMAC", "AAAA"), stored, defaults, DataEntryTypes.Installed))
         Assert.True(match.CheckInstallationMatch(Ids("NICMAC", "AAAA"), stored, defaults, DataEntryTypes.SystemData))
         Assert.False(match.CheckInstallationMatch(Ids("NICMAC", "BBBB"), stored, defaults, DataEntryTypes.SystemData))
+    End Sub
+
+    <Fact> Public Sub EveryNicIdentifierKeepsItsValidators()
+        Dim first = New NicMacIdentifier().Validators
+        Assert.NotEmpty(first)
+        Assert.Equal(first.Count, New NicMacIdentifier().Validators.Count)
+    End Sub
+
+    Public Class Seat
+        Public Number As Integer
+    End Class
+
+    <Fact> Public Sub DictionaryRoundTripsValuesOfTheCallersTypesAndNothing()
+        Dim back = DictionarySerializer.BDeserialize(DictionarySerializer.BSerialize(New Hashtable From {{"seat", New Seat With {.Number = 7}}, {"none", Nothing}}))
+        Assert.Equal(7, DirectCast(back("seat"), Seat).Number)
+        Assert.True(back.Contains("none"))
+        Assert.Null(back("none"))
     End Sub
 
 End Class
