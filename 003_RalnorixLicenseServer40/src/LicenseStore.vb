@@ -1041,7 +1041,7 @@ Friend Class LicenseStore
         Dim meta As New ServerMetadata(Me)
 
         Try
-            Dim extensionIndex As Integer = meta.GetOrCreateExtension(PluginInfo, True)
+            Dim extensionIndex As Integer = meta.GetOrCreateExtension(PluginInfo, False)
             ' A negative extension index means no extension exists for the plugin, and the result
             ' is Nothing.
             If extensionIndex < 0 Then
@@ -1058,12 +1058,12 @@ Friend Class LicenseStore
 
     Public Sub SetServerMetaVariable(ByVal PluginInfo As String, ByVal appname As String, ByVal keyvalue As String, ByVal embed As Boolean, ByVal MetaName As String, ByVal MetaValue As Object)
         Dim meta As New ServerMetadata(Me)
-        ' The install GUID is derived from the key text and the application's password before the
-        ' write.
-        Dim installGuid As String = GetInstallCode(appname, keyvalue)
 
         Try
-            Dim extensionIndex As Integer = meta.GetOrCreateExtension(PluginInfo, False)
+            ' The install GUID is derived from the key text and the application's password before
+            ' the write.
+            Dim installGuid As String = GetInstallCode(appname, keyvalue)
+            Dim extensionIndex As Integer = meta.GetOrCreateExtension(PluginInfo, True)
             meta.SetServerMetaVariable(extensionIndex, appname, keyvalue, MetaName, MetaValue, embed, installGuid)
         Catch ex As Exception
             Throw ex
@@ -1147,6 +1147,7 @@ Friend Class LicenseStore
                 If customdata.ContainsKey(name) Then
                     'Existing name with a (possibly) new value: Do an update
                     dr.Item("CustomValue") = customdata(name)
+                    If customdata(name).Length > 255 Then dr.Item("CustomValue") = customdata(name).Substring(0, 255)
                     consumedNames.Add(name)
                 Else
                     'Leftover (orphaned) name: Delete it
@@ -1187,6 +1188,7 @@ Friend Class LicenseStore
 
             Return SigningResults.Success
         Catch ex As Exception
+            Throw ex
         Finally
             If ds IsNot Nothing Then ds.Clear()
             If uc IsNot Nothing Then uc.Dispose()
@@ -1558,6 +1560,7 @@ Friend Class LicenseStore
                             IdentityCertificate = DemoMatch
 
                             KeyValidation = GetSubscriptionSigningResult(source, KeyValidation)
+                            ReturnValidation = ServerDataEntry.RunPreviewCertificate(source, Me, update, DemoExpirationCount, IdentityCertificate, InstallMatchGUIDString, DemoMatch, KeyValidation, identifiers)
                             If ReturnValidation <> SigningResults.Success Then Return ReturnValidation
                             LicenseQueries.ReassignUniqueInstall(_Connection, DemoMatch, AppName, key.Guid)
 

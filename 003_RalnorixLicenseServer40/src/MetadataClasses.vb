@@ -44,7 +44,7 @@ Friend Class ServerMetadata
         Dim rows As Integer = da.Fill(ds)
 
         If rows = 0 Then
-            If add Then
+            If Not add Then
                 Return -1
             End If
 

@@ -77,7 +77,7 @@ Friend Class LicensePluginSupport
             'Build metadata in XML format
             .Add(If(_installCodeServerData Is Nothing, Nothing, MetadataXmlConverter.kl(_installCodeServerData, "InstallCodeServerData")))
             .Add(If(_uniqueCodeServerData Is Nothing, Nothing, MetadataXmlConverter.kl(_uniqueCodeServerData, "UniqueCodeServerData")))
-            .Add(If(_installCodePluginData Is Nothing, Nothing, MetadataXmlConverter.kl(_installCodePluginData, "InstallCodeServerData")))
+            .Add(If(_installCodePluginData Is Nothing, Nothing, MetadataXmlConverter.kl(_installCodePluginData, "InstallCodePluginData")))
             .Add(If(_uniqueCodePluginData Is Nothing, Nothing, MetadataXmlConverter.kl(_uniqueCodePluginData, "UniqueCodePluginData")))
         End With
         Return re
@@ -329,8 +329,9 @@ Friend Class LicensePluginSupport
 
             With New ServerMetadata(New DatabaseHelper(DatabaseHelper.CreateConnection(_connectionString, _connectionType), _connectionType))
                 Try
-                    ' Reading passes False, while SaveServerMetadata passes True.
-                    Dim id As Integer = .GetOrCreateExtension(PluginObjectName, False)
+                    ' Reading creates the extension as SaveServerMetadata does, so the id is never
+                    ' negative (which LoadServerMetaData would take as every extension).
+                    Dim id As Integer = .GetOrCreateExtension(PluginObjectName, True)
                     .LoadServerMetaData(id, _applicationName, _installationCode, _installCodeServerData, _installCodePluginData)
                 Catch ex As Exception
                     Throw ex
@@ -352,7 +353,7 @@ Friend Class LicensePluginSupport
 
             With New ServerMetadata(New DatabaseHelper(DatabaseHelper.CreateConnection(_connectionString, _connectionType), _connectionType))
                 Try
-                    Dim id As Integer = .GetOrCreateExtension(PluginObjectName, False)
+                    Dim id As Integer = .GetOrCreateExtension(PluginObjectName, True)
                     .LoadServerMetaData(id, _applicationName, _installationCode, _installCodeServerData, _installCodePluginData)
                 Catch ex As Exception
                     Throw ex
@@ -376,7 +377,7 @@ Friend Class LicensePluginSupport
 
             With New ServerMetadata(New DatabaseHelper(DatabaseHelper.CreateConnection(_connectionString, _connectionType), _connectionType))
                 Try
-                    Dim id As Integer = .GetOrCreateExtension(PluginObjectName, False)
+                    Dim id As Integer = .GetOrCreateExtension(PluginObjectName, True)
                     .LoadServerMetaData(id, _applicationName, _uniqueInstallGuid, _uniqueCodeServerData, _uniqueCodePluginData)
                 Catch ex As Exception
                     Throw ex
@@ -398,7 +399,7 @@ Friend Class LicensePluginSupport
 
             With New ServerMetadata(New DatabaseHelper(DatabaseHelper.CreateConnection(_connectionString, _connectionType), _connectionType))
                 Try
-                    Dim id As Integer = .GetOrCreateExtension(PluginObjectName, False)
+                    Dim id As Integer = .GetOrCreateExtension(PluginObjectName, True)
                     .LoadServerMetaData(id, _applicationName, _uniqueInstallGuid, _uniqueCodeServerData, _uniqueCodePluginData)
                 Catch ex As Exception
                     Throw ex

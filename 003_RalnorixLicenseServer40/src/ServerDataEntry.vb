@@ -161,8 +161,8 @@ Public Class ServerDataEntry
             End If
         End If
 
-        ' If neither group produced data, serverdata is Nothing and Convert.ToBase64String
-        ' throws ArgumentNullException.
+        ' If neither group produced data, the result is Nothing.
+        If serverdata Is Nothing Then Return Nothing
         Return Convert.ToBase64String(serverdata)
     End Function
 
@@ -322,9 +322,10 @@ Public Class ServerDataEntry
                     End If
                 Next
             End If
+            If serverdatatouse IsNot Nothing Then Exit For
         Next
 
-        If serverdatatouse Is Nothing Then
+        If serverdatatouse Is Nothing OrElse serverdatatouse._iplugininterface Is Nothing Then
             Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidPluginObject, objectname)
         Else
             Dim ae As New LicensePluginSupport(appv, appname, verb, d1, d2, sdd)
@@ -372,7 +373,7 @@ Public Class ServerDataEntry
             If serverdatatouse IsNot Nothing Then Exit For
         Next
 
-        If serverdatatouse Is Nothing Then
+        If serverdatatouse Is Nothing OrElse serverdatatouse._iplugininterface Is Nothing Then
             Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidPluginObject, objectname)
         Else
             Dim ss As New LicensePluginSupport(appv, appname, serverpacket, serverexe, sdd)
@@ -593,7 +594,7 @@ Public Class ServerDataEntry
             For Each se As ServerDataEntry In SDEList(appname)
                 ' This comparison is case-sensitive, unlike the object lookup in
                 ' RunExternalCommand.
-                If se._objectname = whichdiadiag Then
+                If se._objectname = whichdiadiag AndAlso se._iplugininterface IsNot Nothing Then
                     x = New XElement(plugindiaginfo)
                     ' Each application group that loaded the object adds its own element.
                     ' ProvideDiagnosticInfo is called once per group with that group's

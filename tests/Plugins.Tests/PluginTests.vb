@@ -82,8 +82,9 @@ Public Class PluginTests
     Private Shared Function Register(app As String, code As String, system As String, Optional domain As String = Nothing, Optional block As Boolean = False) As Registration
         Dim ids As New List(Of ISystemIdentifier) From {New FixedIdentifier("NICMAC", system)}
         If domain IsNot Nothing Then ids.Add(New FixedIdentifier("DLS_domaininfo2", domain))
-        Dim request As New LicenseValidator(New InstallationCode2(code, Password), app, Password, BuiltInMatchAlgorithms.newdefault, Nothing)
+        Dim request As New LicenseValidator(If(code Is Nothing, Nothing, New InstallationCode2(code, Password)), app, Password, BuiltInMatchAlgorithms.newdefault, Nothing)
         request.SetSystemIdentifiers(ids.ToArray(), True)
+        If code Is Nothing Then request.DemoExpiration = 30
         request.CustomData = New StringDictionary From {{"customer", "acme"}}
         If block Then request.CustomData("block") = "yes"
         Dim keys = KeyPair(app), clearKey As Byte() = Nothing, r As New Registration
@@ -111,6 +112,9 @@ Public Class PluginTests
         Dim passed = Register("PluginApp", code, "SYSA")
         Assert.Equal(SigningResults.Success, passed.Result)
         Assert.Equal(2, Log().Count(Function(l) l = "PreviewCertificate|PluginApp|" & code & "|InstallationCode"))
+        ' A code entered on a machine that holds a demo install is previewed as well.
+        Assert.Equal(SigningResults.Success, Register("PluginApp", Nothing, "SYSD").Result)
+        Assert.Equal(SigningResults.PluginBlock, Register("PluginApp", NewCode("PluginApp"), "SYSD", block:=True).Result)
 
         ' The unlicensed server signs without server data or metadata (LicenseCertificate2.OkToRegister
         ' embeds them only when ServerLicenseLevel > 0). Behind that check, its steps on this request:
@@ -120,6 +124,7 @@ Public Class PluginTests
         Using store = NewStore(), metadata As New ServerMetadata(store)
             Dim authority = LicenseCertificate2.CreateFromByteStream("PluginApp", passed.Stream, passed.SessionKey, result, store, False)
             Dim serverData = ServerDataEntry.GetServerDataBase64("PluginApp", uid, code, authority.CustomDataSnapshot)
+            Assert.Null(ServerDataEntry.GetServerDataBase64("PlainApp", uid, code, authority.CustomDataSnapshot))
             ServerDataEntry.ProvideServerData2(authority, store, 0, False, uid, SigningResults.Success, Nothing)
             Assert.Equal(LicenseCrypto.VerifyDocResults.Success, LicenseCrypto.VerifyDocument(LicenseCrypto.ExportPublicKeyXml(keys), passed.Cert, content))
             doc.AppendChild(doc.ImportNode(content, True))

@@ -87,6 +87,9 @@ Public Class StoreTests
             Assert.Null(store.GetServerMetaVariable("OtherPlugin", app, code, "Seats", embed))
             store.SetServerMetaVariable("TestPlugin", app, code, True, "Seats", Nothing)
             Assert.Null(store.GetServerMetaVariable("TestPlugin", app, code, "Seats", embed))
+            Using metadata As New ServerMetadata(store)
+                Assert.True(metadata.GetOrCreateExtension(Db.NewAppName(), True) >= 0)
+            End Using
         End Using
     End Sub
 
@@ -94,10 +97,10 @@ Public Class StoreTests
     ''' Sends a client's request for the given system through the activation call and returns the
     ''' certificate the server signed, decrypted as the client would, or Nothing.
     ''' </summary>
-    Private Shared Function Activate(server As ServiceSupport, app As String, keyPair As String, code As InstallationCode2, system As String, ByRef result As SigningResults) As XmlDocument
+    Private Shared Function Activate(server As ServiceSupport, app As String, keyPair As String, code As InstallationCode2, system As String, ByRef result As SigningResults, Optional customer As String = "acme") As XmlDocument
         Dim request As New LicenseValidator(code, app, Password, BuiltInMatchAlgorithms.newdefault, Nothing)
         request.SetSystemIdentifiers({New FixedIdentifier("NICMAC", system)}, True)
-        request.CustomData = New StringDictionary From {{"Customer", "acme"}}
+        request.CustomData = New StringDictionary From {{"Customer", customer}}
         If code Is Nothing Then request.DemoExpiration = 30
         Dim sessionKey As Byte() = Nothing, clearKey As Byte() = Nothing, plugin As Integer
         Dim stream = LicenseCrypto.EncryptDocument(LicenseCrypto.ExportPublicKeyXml(keyPair), request.CreateLicenseDocument(), sessionKey, clearKey)
@@ -143,6 +146,13 @@ Public Class StoreTests
             Dim installs = store.GetInstallKeyInfo(app, code).Tables(0).Rows.Cast(Of DataRow)
             Assert.Equal(2, installs.Select(Function(r) r("UniqueInstallGUID")).Distinct().Count())
             Assert.All(installs, Sub(r) Assert.Equal({"customer", "acme"}, {r("CustomName"), r("CustomValue")}))
+        End Using
+        ' A reinstall stores its new custom data, cut to 255 characters as a new entry is.
+        Activate(server, app, keyPair, key, "SYSTEMA", result, New String("x"c, 300))
+        Assert.Equal(SigningResults.Success, result)
+        Using store = NewStore()
+            Dim reinstalled = store.GetInstallKeyInfo(app, code).Tables(0).Select("UniqueInstallGUID = '" & first.GetElementsByTagName("GUID")(0).InnerText & "'").Single()
+            Assert.Equal(New String("x"c, 255), reinstalled("CustomValue"))
         End Using
     End Sub
 
