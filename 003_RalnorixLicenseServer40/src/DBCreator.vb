@@ -103,7 +103,7 @@ Public Class DBCreator
         ' The column is added before the rows are read, so the adapter query below can select and
         ' fill CodeStart.
         sb.Append("ALTER TABLE InstallationCodes")
-        sb.Append(" ADD CodeStart varchar(5) NOT NULL")
+        sb.Append(" ADD CodeStart varchar(5) NOT NULL DEFAULT ''")
         dbCommand.CommandText = sb.ToString
         dbCommand.ExecuteNonQuery()
 

@@ -113,7 +113,7 @@ Public Class DLSTraceListener
         For Each tl As TraceListener In ts.Listeners
             If TypeOf tl Is DLSTraceListener Then
                 For Each de As DiagnosticLogEntry In log
-                    DirectCast(tl, DLSTraceListener).Logentries.Enqueue(de)
+                    tl.Write(de)
                 Next
             Else
                 For Each de As DiagnosticLogEntry In log

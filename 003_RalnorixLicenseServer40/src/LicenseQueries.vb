@@ -513,8 +513,8 @@ Friend Class LicenseQueries
             End If
         End If
         If codeTable.Rows.Count = 0 Then
-            ' Without code rows, the count is the number of key rows, not the number of
-            ' distinct installs.
+            ' Without code rows, the count is the number of key rows, which hold one row per
+            ' install of the code (BuildInstallsForCodeQuery).
             installCount = keyTable.Rows.Count
             ServiceSupport.ReportError("GetInstallMatch: No matching rows found for install key", TraceLevel.Info)
             ServiceSupport.ReportError("GetInstallMatch: Found " & installCount.ToString() & " other matching rows for install key", TraceLevel.Info)
@@ -549,8 +549,8 @@ Friend Class LicenseQueries
                 End If
             End If
         Next index
-        ' Every key row whose install is not in matched is added, and others is not checked
-        ' for repeats. Several rows for one install are therefore each counted.
+        ' Every key row whose install is not in matched is added. Key rows hold one row per
+        ' install, so each other install is counted once.
         For Each row As DataRow In keyTable.Rows
             rowGuid = row("UniqueInstallGUID").ToString()
             If Not matched.Contains(rowGuid) Then
@@ -687,19 +687,20 @@ Friend Class LicenseQueries
         Dim sql As String = helper.PrepareCommandText("UPDATE InstallationCodes SET  InstallationCodes.UpdatesDate = @newdate WHERE (InstallationCodes.CodeGUID = @code )", command.Parameters)
         command.CommandText = sql
         ' The connection is opened only if it was closed, and only a connection opened here is
-        ' closed again. A caller's open connection stays open. If ExecuteNonQuery throws, a
-        ' connection opened here stays open.
+        ' closed again, also when ExecuteNonQuery throws. A caller's open connection stays open.
         If connection.State = ConnectionState.Closed Then
             connection.Open()
             opened = True
         End If
 
-        command.ExecuteNonQuery()
-
-        If opened = True Then
-            connection.Close()
-        End If
-        command.Dispose()
+        Try
+            command.ExecuteNonQuery()
+        Finally
+            If opened = True Then
+                connection.Close()
+            End If
+            command.Dispose()
+        End Try
     End Sub
 
     ''' <summary>

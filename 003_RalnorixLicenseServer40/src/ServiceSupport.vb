@@ -373,8 +373,11 @@ Public Class ServiceSupport
                 ' taken before the run, so only entries from this point on are returned.
                 Dim OldLevel As SourceLevels = m_Trace.Switch.Level
                 m_Trace.Switch.Level = m_Trace.Switch.Level Or SourceLevels.Information
-                AdditionalDiagnostics()
-                m_Trace.Switch.Level = OldLevel
+                Try
+                    AdditionalDiagnostics()
+                Finally
+                    m_Trace.Switch.Level = OldLevel
+                End Try
                 ' The upper bound is Date.MaxValue, so any entry written after starttime is
                 ' included, including entries from other callers in that window.
                 Return GetServerLog(starttime, Date.MaxValue)
@@ -535,9 +538,9 @@ Public Class ServiceSupport
                 'of the class 
                 ValidateApplicationCount()
             End If
-        Catch ex As MachineLicenseException When ex.ExceptionType = MachineLicenseException.MachineLicenseExceptionTypes.ServerDisabledOnSingleLicense
-            ' Only the single-license exception is caught here. This lets the store be
-            ' disposed before that exception is rethrown.
+        Catch ex As Exception
+            ' The store is disposed before any exception, such as the single-license one, is
+            ' rethrown.
             m.Dispose()
             Throw ex
         End Try
@@ -816,7 +819,7 @@ Public Class ServiceSupport
             Next
             ' AcceptChanges marks the copied rows as unchanged, so the result carries no
             ' pending changes.
-            alldata.AcceptChanges()
+            If alldata IsNot Nothing Then alldata.AcceptChanges()
             Return alldata
         Catch ex As Exception
             Throw ex

@@ -203,12 +203,14 @@ Public Class SystemMatch
         Dim ApplicationElement As XName = BaseNamespace.GetName("application")
         Dim MatchObjectElement As XName = BaseNamespace.GetName("matchobject")
 
-        Dim XDoc As XElement = New XElement(RootName, _
-                                            From MatchObject In SystemMatchObjects.Keys _
-                                            Select New XElement(MatchName, New XAttribute(DefaultAttr, "application"), _
-                                                          New XElement(ApplicationElement, MatchObject), _
-                                                          New XElement(MatchObjectElement, SystemMatchObjects(MatchObject).GetType.FullName)))
-        Return XDoc
+        SyncLock SystemMatchObjects.SyncRoot
+            Dim XDoc As XElement = New XElement(RootName, _
+                                                From MatchObject In SystemMatchObjects.Keys _
+                                                Select New XElement(MatchName, New XAttribute(DefaultAttr, "application"), _
+                                                              New XElement(ApplicationElement, MatchObject), _
+                                                              New XElement(MatchObjectElement, SystemMatchObjects(MatchObject).GetType.FullName)))
+            Return XDoc
+        End SyncLock
     End Function
 #End Region
 
@@ -312,7 +314,7 @@ Public Class SystemMatch
         Dim MFuncs As Object
 
         ' Retrieve object from hashtable which maps application name to class
-        SyncLock SystemMatchObjects
+        SyncLock SystemMatchObjects.SyncRoot
             ' Same precedence as CheckInstallationMatch: application, then "default", then
             ' DefMatch.
             If SystemMatchObjects.Contains(AppName.ToLower) Then
