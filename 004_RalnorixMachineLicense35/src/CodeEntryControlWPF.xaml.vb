@@ -10,8 +10,8 @@ Partial Public Class CodeEntryControlWPF
     Inherits UserControl
 
     ''' <summary>
-    ''' Six boxes in on-screen order. They are filled on the first Loaded by ConnectEditContext and
-    ''' are Nothing before that.
+    ''' Six boxes in on-screen order. ConnectEditContext fills them in New, so the properties and
+    ''' ClearText can use them before the first Loaded.
     ''' </summary>
     Private teboxes(5) As TextBox
     Private lines(4) As Line
@@ -44,6 +44,7 @@ Partial Public Class CodeEntryControlWPF
     Public Sub New()
         ' This call is required by the designer.
         InitializeComponent()
+        ConnectEditContext()
     End Sub
 
     <System.ComponentModel.Browsable(False), _
@@ -167,8 +168,8 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
 
         AddHandler menupaste.Click, AddressOf PasteMenuHandler
 
-        ' Loaded can fire again when the control is re-parented. The mapping and menu are assigned
-        ' only the first time.
+        ' New calls this, and Loaded again each time it fires (also on re-parenting). The mapping
+        ' and menu are assigned only the first time.
         If teboxes(0) Is Nothing Then
             teboxes(0) = Entry1
             teboxes(1) = Entry2
@@ -389,8 +390,9 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
             End If
 
             ' Other keys (Delete, arrows) go to the TextBox. Any text change then reaches
-            ' CheckText through TextChanged.
-            e.Handled = False
+            ' CheckText through TextChanged. A paste done above stays handled, so the TextBox
+            ' does not paste the clipboard text as well.
+            e.Handled = pasting
             Exit Sub
         Catch
         Finally
