@@ -43,19 +43,19 @@ Partial Class CodeEntryControl
         'FirstEntryBox
         '
         Me.FirstEntryBox.CharacterCasing = System.Windows.Forms.CharacterCasing.Upper
-        Me.FirstEntryBox.Location = New System.Drawing.Point(56, 0)
+        Me.FirstEntryBox.Location = New System.Drawing.Point(0, 0)
         Me.FirstEntryBox.MaxLength = 5
         Me.FirstEntryBox.Name = "txtEntry1"
-        Me.FirstEntryBox.Size = New System.Drawing.Size(40, 20)
+        Me.FirstEntryBox.Size = New System.Drawing.Size(48, 20)
         Me.FirstEntryBox.TabIndex = 0
         '
         'SecondEntryBox
         '
         Me.SecondEntryBox.CharacterCasing = System.Windows.Forms.CharacterCasing.Upper
-        Me.SecondEntryBox.Location = New System.Drawing.Point(0, 0)
+        Me.SecondEntryBox.Location = New System.Drawing.Point(56, 0)
         Me.SecondEntryBox.MaxLength = 5
         Me.SecondEntryBox.Name = "txtEntry2"
-        Me.SecondEntryBox.Size = New System.Drawing.Size(48, 20)
+        Me.SecondEntryBox.Size = New System.Drawing.Size(40, 20)
         Me.SecondEntryBox.TabIndex = 1
         '
         'ThirdEntryBox
