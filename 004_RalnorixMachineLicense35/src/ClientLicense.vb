@@ -124,7 +124,6 @@ Public Class ClientLicense
 
         'Required for Windows.Forms Class Composition Designer support
         Container.Add(Me)
-        InitializeTraceCapability()
 
     End Sub
 
@@ -1632,9 +1631,8 @@ Public Class ClientLicense
             Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.ClientConfigurationError, ex, Nothing)
         End Try
 
-        ' The loop below does not stop at the first success. Every server is called, and each
-        ' non-null reply replaces result. activatesuccess only records that at least one
-        ' server answered without an exception.
+        ' The loop below stops at the first server that answers without an exception, so the
+        ' command runs once. activatesuccess records that one did.
         activator = New ActivationCaller
         activator.Timeout = m_ServerTimeoutSecs
         activator.AllowAutoRedirect = True
@@ -1662,6 +1660,7 @@ Public Class ClientLicense
                 End If
                 Trace("Update complete at: " & activator.Url & " at " & Now.ToString, TraceLevel.Verbose)
                 activatesuccess = True
+                Exit For
             Catch ex As Exception
                 Trace("Exception on Activation server " & activator.Url, ex, TraceLevel.Error)
             End Try
