@@ -201,6 +201,7 @@ Class NetworkTimeClient
             client.ConnectTimeout = timeoutMS
             client.Connect(ep)
         Catch ex As Exception
+            client.Close()
             Return Nothing
         End Try
 
