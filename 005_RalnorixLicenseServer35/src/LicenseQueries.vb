@@ -756,34 +756,36 @@ Friend Class LicenseQueries
             sql = "INSERT INTO UniqueInstalls (UniqueInstallGUID, DemoExpiration, InstallationDate, CodeGUID, ApplicationName)" & _
             " VALUES ('" + UniqueInstallGUID + "', '" + SQLDate(conn, uInfo.CertificateExpirationDate) & "' , '" + SQLDate(conn, uInfo.InstallationDate) + " ' , '" + Replace(machineini.Guid, "'", "''") + "','" + Replace(applicationName, "'", "''") + "')"
         End If
-        cmd.CommandText = sql
-        cmd.ExecuteNonQuery()
-
-        IdName = DataService.CreateParameter("nameparam", DbType.String, "")
-        IdValue = DataService.CreateParameter("valueparam", DbType.String, "")
-        Dim uniqueParam As IDataParameter = DataService.CreateParameter("uniqueparam", DbType.String, UniqueInstallGUID)
-
-        ' One command is reused for every identifier; only the parameter values change on each
-        ' pass.
-        cmd.Parameters.Clear()
-        cmd.Parameters.Add(IdName)
-        cmd.Parameters.Add(IdValue)
-        cmd.Parameters.Add(uniqueParam)
-
-        Dim s As SystemIdentifierInfo
-        For Each s In UserSystemIdentifiers
-            IdName.Value = s.Name
-            IdValue.Value = s.Value
-
-            Dim idsql As String
-            idsql = DataService.PrepareCommandText("INSERT INTO SystemIdentifiers ([Name], [Value], UniqueInstallGUID) VALUES ( @nameparam, @valueparam, @uniqueparam )", cmd.Parameters)
-            cmd.CommandText = idsql
+        Try
+            cmd.CommandText = sql
             cmd.ExecuteNonQuery()
-        Next s
 
-        cmd.Dispose()
+            IdName = DataService.CreateParameter("nameparam", DbType.String, "")
+            IdValue = DataService.CreateParameter("valueparam", DbType.String, "")
+            Dim uniqueParam As IDataParameter = DataService.CreateParameter("uniqueparam", DbType.String, UniqueInstallGUID)
 
-        DataService.Dispose()
+            ' One command is reused for every identifier; only the parameter values change on each
+            ' pass.
+            cmd.Parameters.Clear()
+            cmd.Parameters.Add(IdName)
+            cmd.Parameters.Add(IdValue)
+            cmd.Parameters.Add(uniqueParam)
+
+            Dim s As SystemIdentifierInfo
+            For Each s In UserSystemIdentifiers
+                IdName.Value = s.Name
+                IdValue.Value = s.Value
+
+                Dim idsql As String
+                idsql = DataService.PrepareCommandText("INSERT INTO SystemIdentifiers ([Name], [Value], UniqueInstallGUID) VALUES ( @nameparam, @valueparam, @uniqueparam )", cmd.Parameters)
+                cmd.CommandText = idsql
+                cmd.ExecuteNonQuery()
+            Next s
+        Finally
+            cmd.Dispose()
+
+            DataService.Dispose()
+        End Try
 
         Return SigningResults.Success
 
@@ -847,11 +849,14 @@ Friend Class LicenseQueries
             conn.Open()
             updateNeeded = True
         End If
-        cmd.ExecuteNonQuery()
-        If updateNeeded Then
-            conn.Close()
-        End If
-        cmd.Dispose()
+        Try
+            cmd.ExecuteNonQuery()
+        Finally
+            If updateNeeded Then
+                conn.Close()
+            End If
+            cmd.Dispose()
+        End Try
 
     End Sub
 
