@@ -124,6 +124,7 @@ Public Class ClientLicense
 
         'Required for Windows.Forms Class Composition Designer support
         Container.Add(Me)
+        InitializeTraceCapability()
 
     End Sub
 
@@ -185,6 +186,9 @@ Public Class ClientLicense
     ''' server timeout, so every constructor must call it.
     ''' </summary>
     Private Sub InitializeTraceCapability()
+        ' Me.New() has already set up the container constructor's listener; a second one would
+        ' stay on the shared crypto trace after Dispose.
+        If _traceListener IsNot Nothing Then Exit Sub
         _traceListener = New DLSTraceListener()
         m_Trace.Listeners.Add(_traceListener)
         LicenseCrypto.LicenseTrace.Listeners.Add(_traceListener)
