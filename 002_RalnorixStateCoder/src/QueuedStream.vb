@@ -100,9 +100,9 @@ Public Class QueuedStream
 
         Try
             Threading.Monitor.Enter(m_syncroot)
-            ' Returns -1 when empty instead of blocking. The lock is released before
-            ' MyBase.ReadByte, which reads through Read.
-            If ms.Length = 0 Then
+            ' Returns -1 once closed. Otherwise MyBase.ReadByte reads through Read, which
+            ' blocks while the stream is empty; the lock is released before it.
+            If m_isClosed Then
                 Return -1
             End If
 
@@ -255,7 +255,7 @@ Public Class QueuedStream
         Threading.Monitor.Enter(m_syncroot)
         Dim taskobj As New QSTaskInfo(buffer, offset, count, callback, state, Me)
 
-        If ms.Length > 0 Then
+        If Not m_isClosed AndAlso ms.Length > 0 Then
             Try
                 ' Read reenters the reentrant monitor and does not block, because ms is not
                 ' empty.
@@ -346,9 +346,8 @@ Public Class QueuedStream
 
         Dim retval As QSTaskInfo = CType(asyncResult, QSTaskInfo)
 
-        ' EndRead does not wait. An unfinished read has its thread aborted, and readresult,
-        ' still 0, is returned.
-        If Not retval.IsCompleted Then retval.waittask.Abort()
+        ' EndRead waits until an unfinished read completes, then returns its readresult.
+        If Not retval.IsCompleted Then retval.doneevent.WaitOne()
 
         Return retval.readresult
     End Function

@@ -48,11 +48,15 @@ Public Class StateCoderTests
         qs.Write(New Byte() {1, 2, 3}, 0, 3)
         Assert.True(reader.Wait(5000))
         Assert.Equal(New Byte() {1, 2, 3}, buf.Take(reader.Result).ToArray())
+        Dim early = qs.BeginRead(buf, 0, 10, Nothing, Nothing)
+        Task.Delay(50).ContinueWith(Sub(t) qs.Write(New Byte() {4, 5}, 0, 2))
+        Assert.Equal(2, qs.EndRead(early))
         Dim pending = qs.BeginRead(buf, 0, 10, Nothing, Nothing)
         qs.Close()
         Assert.True(pending.AsyncWaitHandle.WaitOne(5000))
         Assert.Equal(0, qs.EndRead(pending))
         Assert.Equal(0, qs.Read(buf, 0, 10))
+        Assert.Equal(0, qs.EndRead(qs.BeginRead(buf, 0, 10, Nothing, Nothing)))
     End Sub
 
     ' Job 3
@@ -159,11 +163,15 @@ Public Class StateCoderTests
         Refused("CantCallStartRead", Sub() Call New ParsingStreamReader(New QueuedStream, New ParsingClass(ParsingType.LineBreak)).StartRead())
     End Sub
 
-    <Fact> Public Sub QueuedStreamKeepsUnreadBytesAndReadByteDoesNotBlock()
+    <Fact> Public Sub QueuedStreamKeepsUnreadBytesAndReadByteWaitsForData()
         Dim qs As New QueuedStream, buf(1) As Byte
         qs.Write(New Byte() {1, 2, 3}, 0, 3)
         Assert.Equal(2, qs.Read(buf, 0, 2))
         Assert.Equal(3, qs.ReadByte())
+        Dim one = Task.Run(Function() qs.ReadByte())
+        qs.Write(New Byte() {4}, 0, 1)
+        Assert.Equal(4, one.Result)
+        qs.Close()
         Assert.Equal(-1, qs.ReadByte())
     End Sub
 
