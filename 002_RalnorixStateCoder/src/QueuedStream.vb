@@ -81,8 +81,10 @@ Public Class QueuedStream
 
     Public Overrides ReadOnly Property Length() As Long
         Get
-            ' The count of unread bytes, read without taking the lock.
-            Return ms.Length
+            ' The count of unread bytes, read under the lock, as Read replaces ms.
+            SyncLock m_syncroot
+                Return ms.Length
+            End SyncLock
         End Get
     End Property
 
@@ -124,15 +126,15 @@ Public Class QueuedStream
     Public Overrides Function Read(ByVal buffer As Byte(), ByVal offset As Integer, ByVal count As Integer) As Integer
 
         ' When empty, the lock is released before waiting so writers can add data, then
-        ' reacquired.
+        ' reacquired; the wait is repeated while another reader took the data first.
         Threading.Monitor.Enter(m_syncroot)
-        If Not m_isClosed AndAlso ms.Length = 0 Then
+        While Not m_isClosed AndAlso ms.Length = 0
             Threading.Monitor.Exit(m_syncroot)
             ' If the stream is empty, the wait handle will be unnsignalled forcing
             ' A thread to sleep on it here and be signalled when data arrives.
             msready.WaitOne()
             Threading.Monitor.Enter(m_syncroot)
-        End If
+        End While
 
         Try
             ' After Close every read returns 0, which signals end of stream.
@@ -209,7 +211,7 @@ Public Class QueuedStream
             msready.Set()
 
         Catch ex As Exception
-
+            Throw
         Finally
             Threading.Monitor.Exit(m_syncroot)
         End Try
