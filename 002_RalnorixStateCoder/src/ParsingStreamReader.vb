@@ -283,11 +283,16 @@ Public NotInheritable Class ParsingStreamReader
 
     Public Sub StopRead()
 
-        ' Queues the final text and the end marker, then detaches the stream without closing
-        ' it. RetrieveMessage does not restart reads once m_baseStream is Nothing.
-        ProcessBytes(0)
+        ' Under the lock that ReadProc, BrokenProc and RetrieveMessage take: queues the bytes
+        ' still collected in ReadSingleChars mode, the final text and the end marker, then
+        ' detaches the stream without closing it. RetrieveMessage does not restart reads once
+        ' m_baseStream is Nothing.
+        SyncLock que
+            BrokenProc(Nothing)
+            ProcessBytes(0)
 
-        m_baseStream = Nothing
+            m_baseStream = Nothing
+        End SyncLock
 
     End Sub
 

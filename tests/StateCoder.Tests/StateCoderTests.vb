@@ -160,6 +160,15 @@ Public Class StateCoderTests
         r.StopRead()
         Assert.Equal("tail", r.RetrieveMessage())
         Assert.Null(r.RetrieveMessage())
+        ' Bytes still collected one by one when the stream ends come before the end marker.
+        Dim bytewise As New QueuedStream
+        bytewise.Write(Encoding.UTF8.GetBytes("x;y;"), 0, 4)
+        Dim s As New ParsingStreamReader(bytewise, New ParsingClass(AddressOf Semicolon), ParsingStreamReaderFlags.ReadSingleChars)
+        bytewise.Close()
+        For Each expected In {"x", "y", Nothing}
+            Assert.True(Ready(s))
+            Assert.Equal(expected, s.RetrieveMessage())
+        Next
         Refused("CantCallStartRead", Sub() Call New ParsingStreamReader(New QueuedStream, New ParsingClass(ParsingType.LineBreak)).StartRead())
     End Sub
 
