@@ -19,6 +19,12 @@ Public Class StreamMessageSource
     End Sub
 
     Private Sub EndRead(ByVal ar As System.IAsyncResult)
+        ' BeginRead holds the lock until masync is set, so a completion on another thread waits
+        ' for it. A read that completes synchronously also calls back from inside
+        ' mstream.BeginRead, before masync is set; that call returns and BeginRead ends the read.
+        SyncLock Me
+            If ar IsNot masync Then Return
+        End SyncLock
         Try
             ' Each completion replaces the previous error, so RetrieveMessage returns Nothing
             ' after a successful operation.
@@ -31,6 +37,10 @@ Public Class StreamMessageSource
     End Sub
 
     Private Sub EndWrite(ByVal ar As System.IAsyncResult)
+        ' As in EndRead, so each write is ended once.
+        SyncLock Me
+            If ar IsNot masync Then Return
+        End SyncLock
         Try
             merror = Nothing
             mstream.EndWrite(ar)
@@ -72,11 +82,13 @@ Public Class StreamMessageSource
         End If
 
 
-        masync = mstream.BeginRead(Buffer, Offset, Count, AddressOf EndRead, Nothing)
+        SyncLock Me
+            masync = mstream.BeginRead(Buffer, Offset, Count, AddressOf EndRead, Nothing)
 
-        If masync.CompletedSynchronously Then
-            EndRead(masync)
-        End If
+            If masync.CompletedSynchronously Then
+                EndRead(masync)
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -96,11 +108,13 @@ Public Class StreamMessageSource
         End If
 
 
-        masync = mstream.BeginWrite(Buffer, Offset, Count, AddressOf EndWrite, Nothing)
+        SyncLock Me
+            masync = mstream.BeginWrite(Buffer, Offset, Count, AddressOf EndWrite, Nothing)
 
-        If masync.CompletedSynchronously Then
-            EndWrite(masync)
-        End If
+            If masync.CompletedSynchronously Then
+                EndWrite(masync)
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -110,10 +124,12 @@ Public Class StreamMessageSource
     ''' <remarks></remarks>
     Public ReadOnly Property MessageReady() As Boolean Implements IMessageSource.MessageReady
         Get
-            If masync Is Nothing Then
+            ' Read once, as the completion routine clears it on another thread.
+            Dim ar As IAsyncResult = masync
+            If ar Is Nothing Then
                 Return True
             Else
-                Return masync.IsCompleted
+                Return ar.IsCompleted
             End If
         End Get
     End Property
@@ -126,17 +142,19 @@ Public Class StreamMessageSource
     ''' <remarks></remarks>
     Public ReadOnly Property MessageReadySignal() As System.Threading.WaitHandle Implements IMessageSource.MessageReadySignal
         Get
-            ' With nothing pending, a new pre-set event is returned so a waiter returns at once.
-            ' While an operation is pending, the stream's own wait handle is used.
-            If masync Is Nothing Then
-                mbr = New System.Threading.ManualResetEvent(True)
+            ' With nothing pending, a pre-set event, made once and kept until an operation
+            ' starts, is returned so a waiter returns at once. While an operation is pending,
+            ' the stream's own wait handle is used.
+            Dim ar As IAsyncResult = masync
+            If ar Is Nothing Then
+                If mbr Is Nothing Then mbr = New System.Threading.ManualResetEvent(True)
                 Return mbr
             Else
                 If Not (mbr Is Nothing) Then
                     mbr.Close()
                     mbr = Nothing
                 End If
-                Return masync.AsyncWaitHandle
+                Return ar.AsyncWaitHandle
             End If
         End Get
     End Property
