@@ -47,20 +47,21 @@ Public NotInheritable Class ProcessMessageSource
         exited = False
         dtandled = False
 
-        ' Exited is raised only when EnableRaisingEvents is True.
-        pr.EnableRaisingEvents = True
         AddHandler pr.Exited, AddressOf ProcessDone
         ' attached tells Dispose to unhook the handler and dispose pr.
         attached = True
+        ' Exited is raised only when EnableRaisingEvents is True, and at once if the process
+        ' has exited since the check above, so the handler is attached first.
+        pr.EnableRaisingEvents = True
 
         Try
             ' The description is captured now, because Process.ToString can throw
-            ' InvalidOperationException once the process has gone. If Exited has already
-            ' fired, an empty string is kept.
+            ' InvalidOperationException once the process has gone. If it has exited, even
+            ' before Exited has fired, an empty string is kept.
             str = pr.ToString()
         Catch ae As InvalidOperationException
 
-            If exited Then
+            If pr.HasExited Then
                 '' Process has aleady exited before it managed to return this.
                 str = ""
             Else
@@ -104,14 +105,14 @@ Public NotInheritable Class ProcessMessageSource
             Return
         End If
 
-        pr.EnableRaisingEvents = True
         AddHandler pr.Exited, AddressOf ProcessDone
         attached = True
+        pr.EnableRaisingEvents = True
 
         Try
             str = pr.ToString()
         Catch ae As InvalidOperationException
-            If exited Then
+            If pr.HasExited Then
                 '' Process has aleady exited before it managed to return this.
                 str = ""
             Else
@@ -130,22 +131,30 @@ Public NotInheritable Class ProcessMessageSource
 
     Private Sub ProcessDone(ByVal o As Object, ByVal ar As System.EventArgs)
         ' Runs on the thread that raises Process.Exited, not on the thread that constructed
-        ' this source.
-        exited = True
-        RemoveHandler pr.Exited, AddressOf ProcessDone
-        ' After this, Dispose no longer disposes pr, because attached is False.
-        attached = False
-        SetExistingWaitHandle(True)
+        ' this source, and under the lock of the process o, which Dispose takes too. Once
+        ' Dispose has run, attached is False and nothing is left to signal.
+        SyncLock o
+            If Not attached Then Return
+            exited = True
+            RemoveHandler pr.Exited, AddressOf ProcessDone
+            ' After this, Dispose no longer disposes pr, because attached is False.
+            attached = False
+            SetExistingWaitHandle(True)
+        End SyncLock
     End Sub
 
     Public Overrides Sub Dispose()
-        MyBase.Dispose()
-        If attached Then
-            RemoveHandler pr.Exited, AddressOf ProcessDone
-            pr.Dispose()
-            pr = Nothing
-            attached = False
-        End If
+        ' Takes the lock ProcessDone runs under, so the event is not closed nor pr cleared while
+        ' it runs. pr is Nothing only after an earlier Dispose.
+        SyncLock If(CObj(pr), Me)
+            MyBase.Dispose()
+            If attached Then
+                RemoveHandler pr.Exited, AddressOf ProcessDone
+                pr.Dispose()
+                pr = Nothing
+                attached = False
+            End If
+        End SyncLock
     End Sub
 
     Public Overrides ReadOnly Property MessageReady() As Boolean
