@@ -9,6 +9,7 @@ Public NotInheritable Class AlarmMessageSource
 
     Private m_pollingtimer As Timer
     Private m_msgready As Boolean
+    Private m_disposed As Boolean
 
     ''' <summary>
     ''' Creates a new timer message source. Note that the message 
@@ -50,18 +51,26 @@ Public NotInheritable Class AlarmMessageSource
     End Sub
 
     Public Overrides Sub Dispose()
-        MyBase.Dispose()
-        If Not m_pollingtimer Is Nothing Then
-            m_pollingtimer.Dispose()
-            m_pollingtimer = Nothing
-        End If
+        ' Under the lock TimerHandler takes: a tick already running finishes first, and a later
+        ' one finds m_disposed set and leaves the closed event alone.
+        SyncLock Me
+            m_disposed = True
+            MyBase.Dispose()
+            If Not m_pollingtimer Is Nothing Then
+                m_pollingtimer.Dispose()
+                m_pollingtimer = Nothing
+            End If
+        End SyncLock
     End Sub
 
     Private Sub TimerHandler(ByVal o As Object)
         ' The flag is set before the signal, so a waiter woken by the handle sees MessageReady
         ' as True.
-        m_msgready = True
-        SetExistingWaitHandle(True)
+        SyncLock Me
+            If m_disposed Then Return
+            m_msgready = True
+            SetExistingWaitHandle(True)
+        End SyncLock
     End Sub
 
     Public Overrides Function RetrieveMessage() As Object
