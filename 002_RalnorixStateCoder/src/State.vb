@@ -82,10 +82,11 @@ Public MustInherit Class State
             End If
 
         Catch ex As Exception
-            ' An unexpected error in the state machine can be ignored 
-            ' especially if it happens to be the next state is terminated while advancestate is 
-            ' executing before it returns
-
+            ' Any other failure, e.g. from the transition monitor or the registration of the
+            ' machine, reaches the caller instead of passing for a completed transition. The
+            ' machine passes one from EnterState, or from a message on its managed thread, to
+            ' its current state.
+            Throw
         End Try
 
     End Sub
