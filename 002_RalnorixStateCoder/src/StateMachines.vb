@@ -151,6 +151,10 @@ Public MustInherit Class StateMachineBase
         End If
 
         mEndStateFlag = False
+        ' A completion signal set when the machine finished is cleared for the next run.
+        SyncLock SyncRoot
+            If m_CompleteSignal IsNot Nothing Then m_CompleteSignal.Reset()
+        End SyncLock
 
         If tracer.OnReset Then
             Trace.WriteLine(New StateCoderTraceEvent(SCTraceSwitch.TraceOptions.Reset, Me, Nothing, Nothing, Nothing), "StateCoder")
@@ -177,11 +181,11 @@ Public MustInherit Class StateMachineBase
         End If
 
         'Notify if we have a completion signal and we are blocked
-        If m_CompleteSignal IsNot Nothing Then
-            SyncLock SyncRoot
+        SyncLock SyncRoot
+            If m_CompleteSignal IsNot Nothing Then
                 m_CompleteSignal.Set()
-            End SyncLock
-        End If
+            End If
+        End SyncLock
 
         If Not eventdone Then
             RaiseEndStateEvent(Me)
@@ -311,7 +315,7 @@ Public MustInherit Class StateMachineBase
 
 
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
-        SyncLock Me
+        SyncLock SyncRoot
             If Not (m_CompleteSignal Is Nothing) Then
                 m_CompleteSignal.Close()
                 m_CompleteSignal = Nothing
@@ -343,9 +347,8 @@ Public MustInherit Class StateMachineBase
                     ' signal registers the object for finalization again.
                     GC.ReRegisterForFinalize(Me)
                 End If
+                Return m_CompleteSignal
             End SyncLock
-
-            Return m_CompleteSignal
         End Get
     End Property
 
@@ -514,9 +517,10 @@ Public MustInherit Class UnmanagedStateMachine
     Public Overloads Sub SendMessage(ByVal msg As Object, ByVal source As IMessageSource)
         'If Me.State is nothing the machine hasn't been initialized. This should be handled transparently.
 
-        If Not m_initialized Then
-            ' The first message enters the initial state before it is delivered, so no separate
-            ' start call is needed. If entering fails, the next message tries again.
+        If Not m_initialized OrElse mCurrentState Is Nothing Then
+            ' The first message, and the first after Reset, enters the initial state before it
+            ' is delivered, so no separate start call is needed. If entering fails, the next
+            ' message tries again.
             If mCurrentState Is Nothing Then
                 DoSetState(mInitialState)
                 m_initialized = True
