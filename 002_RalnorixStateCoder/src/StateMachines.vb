@@ -717,6 +717,10 @@ Public MustInherit Class StateMachine
             Return mActiveMessageSources
         End Get
         Set(ByVal value As IMessageSource())
+            ' A finished machine refuses new sources before any old one is touched.
+            If mEndStateFlag AndAlso value IsNot Nothing Then
+                Throw New StateException("InvalidMessageSource")
+            End If
             ' Old sources flagged AutoDispose are disposed before being replaced. Any failure,
             ' including a source that is not IDisposable, is ignored.
             If mActiveMessageSources IsNot Nothing Then
@@ -735,9 +739,6 @@ Public MustInherit Class StateMachine
             mActiveMessageSources = value
             If value Is Nothing Then
                 Return
-            End If
-            If mEndStateFlag AndAlso value IsNot Nothing Then
-                Throw New StateException("InvalidMessageSource")
             End If
         End Set
     End Property
@@ -790,7 +791,7 @@ Public MustInherit Class StateMachine
                         ' When that inner delegate targets a Control, it is also run synchronously
                         ' through Control.Invoke.
                         Dim multi As MulticastDelegate = DirectCast(handler.Target, MulticastDelegate)
-                        If multi.Target.GetType().IsSubclassOf(GetType(Control)) Then
+                        If multi.Target IsNot Nothing AndAlso multi.Target.GetType().IsSubclassOf(GetType(Control)) Then
                             Dim frm As Control = CType(multi.Target, Control)
                             frm.Invoke(multi, New Object() {sender})
                             trusted = True 'We can't just BeginInvoke with a work queue storm problem
