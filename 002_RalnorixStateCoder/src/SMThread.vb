@@ -52,6 +52,8 @@ Friend Class SMThread
                         End If
                     End SyncLock
                 Else
+                    ' A group drained while this thread was busy ends here instead of sleeping.
+                    If mShuttingDown Then Exit Do
                     'sleep until a machine is added
                     Try
                         isWaiting = True
@@ -74,7 +76,8 @@ Friend Class SMThread
 
             MsgReady = False
 
-            Do
+            ' Tested first: the list may be empty here, e.g. after an interrupt or a removal.
+            Do While i < MyMachines.Count
 
                 SM = CType(MyMachines.Item(i), StateMachine)
 
@@ -175,7 +178,7 @@ Friend Class SMThread
                 End If
 
                 i += 1
-            Loop While i < MyMachines.Count
+            Loop
 
             ' Aborts machines removed during this pass before the thread blocks.
             ProcessKillMachines()
@@ -324,10 +327,11 @@ Friend Class SMThread
         SyncLock MyMachines.SyncRoot
             'just add it and wake us up
             MyMachines.Add(SM)
-            ' Interrupt is only sent while this thread is blocked in its own wait. Otherwise
-            ' it would stay pending and break the next blocking call inside a machine's
-            ' handler.
-            If (CType(MyThread.ThreadState, Integer) And CType(System.Threading.ThreadState.WaitSleepJoin, Integer)) <> 0 AndAlso isWaiting Then
+            ' Interrupt is only sent while this thread is in its own wait, or has set isWaiting
+            ' and is about to block, where the pending interrupt ends the wait at once.
+            ' Otherwise it would stay pending and break the next blocking call inside a
+            ' machine's handler.
+            If isWaiting Then
                 MyThread.Interrupt()
             End If
             ' The thread starts with its first machine. Spinning until it leaves Unstarted,
@@ -357,7 +361,7 @@ Friend Class SMThread
             MyKillMachines.Add(SM)
         End If
         MyMachines.Remove(SM)
-        If (CType(MyThread.ThreadState, Integer) And CType(System.Threading.ThreadState.WaitSleepJoin, Integer)) <> 0 AndAlso isWaiting Then
+        If isWaiting Then
             MyThread.Interrupt()
         End If
 
@@ -391,7 +395,7 @@ Friend Class SMThread
         End SyncLock
 
         mShuttingDown = True
-        If (CType(MyThread.ThreadState, Integer) And CType(System.Threading.ThreadState.WaitSleepJoin, Integer)) <> 0 AndAlso isWaiting Then
+        If isWaiting Then
             MyThread.Interrupt()
         End If
         If Not tAlarm Is Nothing Then
