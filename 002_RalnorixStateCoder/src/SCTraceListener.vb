@@ -163,10 +163,10 @@ Public Class SCTraceListener
                     ' DBNull values from unset fields take the else branch and become "".
                     If TypeOf value Is String Then
                         strValue = CStr(value)
-                        ' Commas become spaces instead of being escaped. Quotes and line
-                        ' breaks, such as those in an exception's ToString, are written
-                        ' unchanged.
-                        strValue = strValue.Replace(","c, " "c)
+                        ' Commas become spaces instead of being escaped. Quotes are doubled,
+                        ' and line breaks, such as those in an exception's ToString, stay
+                        ' inside the quoted field.
+                        strValue = strValue.Replace(","c, " "c).Replace("""", """""")
                         sw.Write(""""c & strValue & """"c)
                     Else
                         sw.Write("""""")

@@ -59,12 +59,15 @@ End Class
         Dim MyAttributes() As Object = Type.GetCustomAttributes(False)
         Dim curattr As Object
         For Each curattr In MyAttributes
+            ' A class marked both initial and final throws, in whichever order the two
+            ' attributes come.
             If TypeOf curattr Is InitialStateAttribute Then
+                If StateType = 2 Then
+                    Throw New StateException("InitialAndEndMatch")
+                End If
                 StateType = 1
             End If
             If TypeOf curattr Is FinalStateAttribute Then
-                ' Throws if StateType is already 1 when the final attribute is met, as when
-                ' the initial attribute came first.
                 If StateType = 1 Then
                     Throw New StateException("InitialAndEndMatch")
                 End If

@@ -313,21 +313,26 @@ Public NotInheritable Class StateManager
         sb.Append("Shared threads:")
         sb.Append(vbCrLf)
         Dim mt As SMThread
-        For Each mt In mThreadPool
-            sb.Append("  Index: " & mThreadPool.IndexOf(mt))
-            sb.Append(vbCrLf)
-            sb.Append(mt.GetThreadInfo())
-            sb.Append(vbCrLf)
-        Next
+        ' Both lists are enumerated under their locks, as threads are added and removed meanwhile.
+        SyncLock mThreadPool.SyncRoot
+            For Each mt In mThreadPool
+                sb.Append("  Index: " & mThreadPool.IndexOf(mt))
+                sb.Append(vbCrLf)
+                sb.Append(mt.GetThreadInfo())
+                sb.Append(vbCrLf)
+            Next
+        End SyncLock
 
         sb.Append("Exclusive threads:")
         sb.Append(vbCrLf)
-        For Each mt In mNewThreads
-            sb.Append("Index: " & mNewThreads.IndexOf(mt))
-            sb.Append(vbCrLf)
-            sb.Append(mt.GetThreadInfo())
-            sb.Append(vbCrLf)
-        Next
+        SyncLock mNewThreads.SyncRoot
+            For Each mt In mNewThreads
+                sb.Append("Index: " & mNewThreads.IndexOf(mt))
+                sb.Append(vbCrLf)
+                sb.Append(mt.GetThreadInfo())
+                sb.Append(vbCrLf)
+            Next
+        End SyncLock
 
         Trace.WriteLine(sb.ToString(), "StateManager")
     End Sub
