@@ -614,33 +614,35 @@ Friend Class LicenseQueries
         Else
             sql = "INSERT INTO UniqueInstalls (UniqueInstallGUID, DemoExpiration, InstallationDate, CodeGUID, ApplicationName) VALUES ('" & uniqueInstallGuid & "', '" & FormatDate(connection, certificate.CertificateExpirationDate) & "' , '" & FormatDate(connection, certificate.InstallationDate) & " ' , '" & Replace(code.Guid, "'", "''") & "','" & Replace(applicationName, "'", "''") & "')"
         End If
-        command.CommandText = sql
-        ' The connection must already be open, because this method does not open it. The
-        ' inserts are not wrapped in a transaction. An exception in the identifier loop leaves
-        ' the UniqueInstalls row and any earlier identifier rows in place and skips the
-        ' Dispose calls.
-        command.ExecuteNonQuery()
-
-        Dim nameParameter As IDataParameter = helper.CreateParameter("nameparam", DbType.String, "")
-        Dim valueParameter As IDataParameter = helper.CreateParameter("valueparam", DbType.String, "")
-        Dim uniqueParameter As IDataParameter = helper.CreateParameter("uniqueparam", DbType.String, uniqueInstallGuid)
-        ' The same command carried the install insert, so its parameters are cleared before
-        ' reuse. The three parameter objects are created once, and only their values change
-        ' for each identifier.
-        command.Parameters.Clear()
-        command.Parameters.Add(nameParameter)
-        command.Parameters.Add(valueParameter)
-        command.Parameters.Add(uniqueParameter)
-
-        For Each identifier As SystemIdentifierInfo In identifiers
-            nameParameter.Value = identifier.Name
-            valueParameter.Value = identifier.Value
-            Dim str As String = helper.PrepareCommandText("INSERT INTO SystemIdentifiers ([Name], [Value], UniqueInstallGUID) VALUES ( @nameparam, @valueparam, @uniqueparam )", command.Parameters)
-            command.CommandText = str
+        Try
+            command.CommandText = sql
+            ' The connection must already be open, because this method does not open it. The
+            ' inserts are not wrapped in a transaction. An exception in the identifier loop leaves
+            ' the UniqueInstalls row and any earlier identifier rows in place.
             command.ExecuteNonQuery()
-        Next identifier
-        command.Dispose()
-        helper.Dispose()
+
+            Dim nameParameter As IDataParameter = helper.CreateParameter("nameparam", DbType.String, "")
+            Dim valueParameter As IDataParameter = helper.CreateParameter("valueparam", DbType.String, "")
+            Dim uniqueParameter As IDataParameter = helper.CreateParameter("uniqueparam", DbType.String, uniqueInstallGuid)
+            ' The same command carried the install insert, so its parameters are cleared before
+            ' reuse. The three parameter objects are created once, and only their values change
+            ' for each identifier.
+            command.Parameters.Clear()
+            command.Parameters.Add(nameParameter)
+            command.Parameters.Add(valueParameter)
+            command.Parameters.Add(uniqueParameter)
+
+            For Each identifier As SystemIdentifierInfo In identifiers
+                nameParameter.Value = identifier.Name
+                valueParameter.Value = identifier.Value
+                Dim str As String = helper.PrepareCommandText("INSERT INTO SystemIdentifiers ([Name], [Value], UniqueInstallGUID) VALUES ( @nameparam, @valueparam, @uniqueparam )", command.Parameters)
+                command.CommandText = str
+                command.ExecuteNonQuery()
+            Next identifier
+        Finally
+            command.Dispose()
+            helper.Dispose()
+        End Try
 
         Return SigningResults.Success
     End Function
