@@ -142,11 +142,6 @@ Public Class QueuedStream
                 Return 0
             End If
 
-
-            If ms.Length = 0 Then
-                Return Read(buffer, offset, count)
-            End If
-
             ' note: This may be slow.
             ms.Seek(0, SeekOrigin.Begin)
             Dim bytesread As Integer = ms.Read(buffer, offset, count)
