@@ -2,7 +2,7 @@ Imports System.IO
 Imports Server = Ralnorix.LicenseServer40
 
 ''' <summary>
-''' The activation site (003_RalnorixLicenseServer40/site) under .ci/webhost on 127.0.0.1:18380,
+''' The activation site (RalnorixLicenseServer40/site) under .ci/webhost on 127.0.0.1:18380,
 ''' on the database its web.config names, with applications made behind the server's license
 ''' check through its LicenseStore.
 ''' </summary>
@@ -11,12 +11,12 @@ Public Class ActivationSite
 
     Public Const Url As String = "http://127.0.0.1:18380"
     Private Shared ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../.."))
-    Public Shared ReadOnly ConnectionString As String = XDocument.Load(Path.Combine(Root, "003_RalnorixLicenseServer40/site/web.config")).
+    Public Shared ReadOnly ConnectionString As String = XDocument.Load(Path.Combine(Root, "RalnorixLicenseServer40/site/web.config")).
         Descendants("add").Single(Function(e) e.@key = "ConnectionString").@value
 
     Public Sub New()
         Call New Server.ServiceSupport(ConnectionString, "odbc", "127.0.0.1").CreateOrVerifyDB()
-        Assert.True(WebHost("start 003_RalnorixLicenseServer40/site 18380"))
+        Assert.True(WebHost("start RalnorixLicenseServer40/site 18380"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
