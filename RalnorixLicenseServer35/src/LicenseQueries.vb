@@ -467,7 +467,7 @@ Friend Class LicenseQueries
     Friend Shared Function BuildInstallSearchQuery(ByVal CodeGUID As String, ByVal ids As ArrayList) As String
         Dim sql As String
         Dim first As Boolean
-        Dim i As System.Text.StringBuilder, id As String
+        Dim idFilter As System.Text.StringBuilder, id As String
 
         SyncLock ExtendedIdPattern
             If Not ExtendedIdPattern.IsMatch(CodeGUID) Then 'Watch for SQL injection attempt
@@ -491,20 +491,20 @@ Friend Class LicenseQueries
         " WHERE ((UniqueInstalls.CodeGUID='" & CodeGUID & "')"
 
         If Not ids Is Nothing AndAlso ids.Count > 0 AndAlso ids.Count < 2000 Then
-            i = New System.Text.StringBuilder
+            idFilter = New System.Text.StringBuilder
 
-            i.Append(" AND (")
+            idFilter.Append(" AND (")
             first = True
             For Each id In ids
-                If first = False Then i.Append(" OR ")
+                If first = False Then idFilter.Append(" OR ")
                 first = False
 
-                i.Append(" UniqueInstalls.UniqueInstallGUID = '")
-                i.Append(Replace(id, "'", "''"))
-                i.Append("'")
+                idFilter.Append(" UniqueInstalls.UniqueInstallGUID = '")
+                idFilter.Append(Replace(id, "'", "''"))
+                idFilter.Append("'")
             Next id
-            i.Append(")")
-            sql = sql + i.ToString
+            idFilter.Append(")")
+            sql = sql + idFilter.ToString
         End If
 
         sql = sql + ")"
