@@ -508,7 +508,7 @@ Friend Class LicenseQueries
         End If
 
         sql = sql + ")"
-        ServiceSupport.ReportError("GetInstallSearchString: " & sql.ToString, TraceLevel.Verbose)
+        ServiceSupport.ReportError("GetInstallSearchString: " & sql, TraceLevel.Verbose)
         Return sql
     End Function
 
@@ -525,7 +525,7 @@ Friend Class LicenseQueries
         " FROM (InstallationCodes INNER JOIN UniqueInstalls ON InstallationCodes.CodeGUID = UniqueInstalls.CodeGUID)" & _
         " WHERE (UniqueInstalls.CodeGUID='" + CodeGUID + "')"
 
-        ServiceSupport.ReportError("GetInstallSearchString2: " & s.ToString, TraceLevel.Verbose)
+        ServiceSupport.ReportError("GetInstallSearchString2: " & s, TraceLevel.Verbose)
         Return s
     End Function
 
