@@ -608,7 +608,7 @@ Friend Class LicenseQueries
     ''' negative WarningCount turns warnings off. With the defaults, any count of 1 or more blocks.
     ''' </summary>
     Friend Shared Function ResolveInstallMatch(ByVal data As DataSet, ByVal ref As DataSet, ByVal ExactMatch As DataSet, ByVal machineini As InstallationCode2, ByVal ServerDemoIdentifiers As SystemIdentifierInfo(), ByRef sUniqueInstallGUID As String, ByRef IsExactMatch As Boolean, ByVal algorithm As BuiltInMatchAlgorithms, ByRef UniqueInstallCount As Integer, ByVal dataEntryType As DataEntryTypes, Optional ByVal RestrictUniqueInstallGUIDs As ArrayList = Nothing) As SigningResults
-        Dim s As String
+        Dim applicationName As String
         Dim IntWarning As Integer = 1
         Dim IntExcess As Integer = 1
         Dim i As Integer
@@ -644,7 +644,7 @@ Friend Class LicenseQueries
             Exit Function
         End If
 
-        s = DataTable.Rows(0)("ApplicationName").ToString
+        applicationName = DataTable.Rows(0)("ApplicationName").ToString
         Dim lastGuid As String = Nothing
 
         GUIDs = New ArrayList
@@ -700,14 +700,14 @@ Friend Class LicenseQueries
                 ' A demo match is tested before an installation match, and the first install
                 ' accepted by either returns Success. A demo match leaves IsExactMatch unchanged;
                 ' only an installation match sets it.
-                If SystemMatch.CheckDemoMatch(s, ServerDemoIdentifiers, SystemIdentifiers, algorithm, dataEntryType) Then
+                If SystemMatch.CheckDemoMatch(applicationName, ServerDemoIdentifiers, SystemIdentifiers, algorithm, dataEntryType) Then
                     'Applies to all application types
                     sUniqueInstallGUID = lastGuid
                     ResolveInstallMatch = SigningResults.Success
                     Exit Function
                 End If
 
-                If SystemMatch.CheckInstallationMatch(s, ServerDemoIdentifiers, SystemIdentifiers, algorithm, dataEntryType) Then
+                If SystemMatch.CheckInstallationMatch(applicationName, ServerDemoIdentifiers, SystemIdentifiers, algorithm, dataEntryType) Then
                     'These cases only apply to full installation applications
                     sUniqueInstallGUID = lastGuid
                     IsExactMatch = True
