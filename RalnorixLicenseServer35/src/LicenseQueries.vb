@@ -607,7 +607,7 @@ Friend Class LicenseQueries
     ''' count of 0–1 gives Success, 2–4 gives CodeReuseWarning and 5 or more gives CodeReuseBlock. A
     ''' negative WarningCount turns warnings off. With the defaults, any count of 1 or more blocks.
     ''' </summary>
-    Friend Shared Function ResolveInstallMatch(ByVal data As DataSet, ByVal ref As DataSet, ByVal ExactMatch As DataSet, ByVal machineini As InstallationCode2, ByVal ServerDemoIdentifiers As SystemIdentifierInfo(), ByRef sUniqueInstallGUID As String, ByRef IsExactMatch As Boolean, ByVal algorithm As BuiltInMatchAlgorithms, ByRef UniqueInstallCount As Integer, ByVal dataEntryType As DataEntryTypes, Optional ByVal RestrictUniqueInstallGUIDs As ArrayList = Nothing) As SigningResults
+    Friend Shared Function ResolveInstallMatch(ByVal data As DataSet, ByVal ref As DataSet, ByVal ExactMatch As DataSet, ByVal installationCode As InstallationCode2, ByVal ServerDemoIdentifiers As SystemIdentifierInfo(), ByRef sUniqueInstallGUID As String, ByRef IsExactMatch As Boolean, ByVal algorithm As BuiltInMatchAlgorithms, ByRef UniqueInstallCount As Integer, ByVal dataEntryType As DataEntryTypes, Optional ByVal RestrictUniqueInstallGUIDs As ArrayList = Nothing) As SigningResults
         Dim applicationName As String
         Dim IntWarning As Integer = 1
         Dim IntExcess As Integer = 1
@@ -729,11 +729,11 @@ Friend Class LicenseQueries
     End Function
 
     ''' <summary>
-    ''' The new GUID is assigned to the ByRef argument before any insert runs. A missing machineini
+    ''' The new GUID is assigned to the ByRef argument before any insert runs. A missing installation code
     ''' stores the install without a CodeGUID. Failures surface as exceptions, and the method
     ''' otherwise always returns Success.
     ''' </summary>
-    Friend Shared Function InsertUniqueInstall(ByVal conn As IDbConnection, ByVal provider As ConnectionKind, ByVal AppDataSet As DataSet, ByVal machineini As InstallationCode2, ByVal UserSystemIdentifiers As SystemIdentifierInfo(), ByVal uInfo As LicenseCertificate2, ByRef UniqueInstallGUID As String) As SigningResults
+    Friend Shared Function InsertUniqueInstall(ByVal conn As IDbConnection, ByVal provider As ConnectionKind, ByVal AppDataSet As DataSet, ByVal installationCode As InstallationCode2, ByVal UserSystemIdentifiers As SystemIdentifierInfo(), ByVal uInfo As LicenseCertificate2, ByRef UniqueInstallGUID As String) As SigningResults
         Dim sql As String
         Dim cmd As IDbCommand
         Dim DataService As DatabaseHelper
@@ -748,13 +748,13 @@ Friend Class LicenseQueries
         Dim applicationName As String = AppDataSet.Tables(0).Rows(0)("ApplicationName").ToString
         Dim DemoExpirationDays As Integer = CInt(AppDataSet.Tables(0).Rows(0)("DemoExpirationDays"))
 
-        If machineini Is Nothing Then
+        If installationCode Is Nothing Then
             sql = "INSERT INTO UniqueInstalls (UniqueInstallGUID, DemoExpiration, InstallationDate, ApplicationName)" & _
             " VALUES ('" + UniqueInstallGUID + "', '" + SQLDate(conn, uInfo.CertificateExpirationDate) & "' , '" + SQLDate(conn, uInfo.InstallationDate) & "' , '" + Replace(applicationName, "'", "''") + "')"
         Else
 
             sql = "INSERT INTO UniqueInstalls (UniqueInstallGUID, DemoExpiration, InstallationDate, CodeGUID, ApplicationName)" & _
-            " VALUES ('" + UniqueInstallGUID + "', '" + SQLDate(conn, uInfo.CertificateExpirationDate) & "' , '" + SQLDate(conn, uInfo.InstallationDate) + " ' , '" + Replace(machineini.Guid, "'", "''") + "','" + Replace(applicationName, "'", "''") + "')"
+            " VALUES ('" + UniqueInstallGUID + "', '" + SQLDate(conn, uInfo.CertificateExpirationDate) & "' , '" + SQLDate(conn, uInfo.InstallationDate) + " ' , '" + Replace(installationCode.Guid, "'", "''") + "','" + Replace(applicationName, "'", "''") + "')"
         End If
         Try
             cmd.CommandText = sql
