@@ -827,14 +827,14 @@ Friend Class LicenseQueries
     Friend Shared Sub UpdateCodeUpdatesDate(ByVal DataService As DatabaseHelper, ByVal CodeGUID As String)
         Dim p As IDataParameter
         Dim p2 As IDataParameter
-        Dim updateNeeded As Boolean
+        Dim openedHere As Boolean
 
         If CodeGUID = "" Then Exit Sub
         Dim cmd As IDbCommand
 
         Dim conn As IDbConnection = DataService.Connection
 
-        updateNeeded = False
+        openedHere = False
 
         cmd = DataService.Connection.CreateCommand
         p = DataService.CreateParameter("newdate", DbType.Date, Now)
@@ -847,12 +847,12 @@ Friend Class LicenseQueries
 
         If conn.State = ConnectionState.Closed Then
             conn.Open()
-            updateNeeded = True
+            openedHere = True
         End If
         Try
             cmd.ExecuteNonQuery()
         Finally
-            If updateNeeded Then
+            If openedHere Then
                 conn.Close()
             End If
             cmd.Dispose()
