@@ -32,22 +32,22 @@ Public Class EnabledControlIDConverter
     Public Overrides Function GetStandardValues(ByVal context As ITypeDescriptorContext) As StandardValuesCollection
         Dim controls As New List(Of String)()
 
-        If (Not (context) Is Nothing) Then
+        If context IsNot Nothing Then
             Dim designer As WebFormsRootDesigner = Nothing
             Dim host As IDesignerHost = CType(context.GetService(GetType(IDesignerHost)), IDesignerHost)
-            If (Not (host) Is Nothing) Then
+            If host IsNot Nothing Then
                 Dim root As IComponent = host.RootComponent
-                If (Not (root) Is Nothing) Then
+                If root IsNot Nothing Then
                     designer = TryCast(host.GetDesigner(root), WebFormsRootDesigner)
                 End If
             End If
             ' Controls are listed only while the designer view is unlocked. Outside the
             ' designer the list is empty.
-            If ((Not (designer) Is Nothing) AndAlso Not designer.IsDesignerViewLocked) Then
+            If (designer IsNot Nothing AndAlso Not designer.IsDesignerViewLocked) Then
                 Dim comps As ComponentCollection = context.Container.Components
                 For Each comp As Object In comps
                     Dim webcontrol As WebControl = TryCast(comp, WebControl)
-                    If (Not (webcontrol) Is Nothing) Then
+                    If webcontrol IsNot Nothing Then
                         ' The entry control itself is left out, since it should not enable or
                         ' disable itself.
                         If (comp IsNot context.Instance) Then
