@@ -72,7 +72,7 @@ Friend Class NetworkAdapters
         status = GetAdaptersInfo(IntPtr.Zero, l)
         ' 111 is ERROR_BUFFER_OVERFLOW, the expected answer to the sizing call. Any other
         ' status, such as no adapters present, falls through to return Nothing.
-        If status = 111 Then ' buffer overflow.
+        If status = ERROR_BUFFER_OVERFLOW Then ' buffer overflow.
             pStruct = Marshal.AllocCoTaskMem(l)
 
             ' Zeroize the allocated buffer -- also ensures termination
