@@ -31,9 +31,9 @@ Friend Class NetworkAdapters
 
     ''' <summary>
     ''' Called twice: first with a null buffer so the API writes the required byte count into
-    ''' p1, then again with a buffer of that size.
+    ''' sizePointer, then again with a buffer of that size.
     ''' </summary>
-    Private Declare Function GetAdaptersInfo Lib "IPHLPAPI.DLL" (p0 As IntPtr, ByRef p1 As Integer) As Integer
+    Private Declare Function GetAdaptersInfo Lib "IPHLPAPI.DLL" (adapterInfo As IntPtr, ByRef sizePointer As Integer) As Integer
 
 
     ''' <summary>

@@ -328,9 +328,9 @@ Friend Class RootVolumeIdentifier
     Inherits SystemIdentifierBase
 
     ''' <summary>
-    ''' Only the serial-number output p3 is used; the buffers and sizes are passed as 0.
+    ''' Only the serial-number output lpVolumeSerialNumber is used; the buffers and sizes are passed as 0.
     ''' </summary>
-    Private Declare Auto Function GetVolumeInformation Lib "kernel32" (ByVal p0 As String, ByVal p1 As Integer, ByVal p2 As Integer, ByRef p3 As Integer, ByVal p4 As Integer, ByVal p5 As Integer, ByVal p6 As Integer, ByVal p7 As Integer) As Integer
+    Private Declare Auto Function GetVolumeInformation Lib "kernel32" (ByVal lpRootPathName As String, ByVal lpVolumeNameBuffer As Integer, ByVal nVolumeNameSize As Integer, ByRef lpVolumeSerialNumber As Integer, ByVal lpMaximumComponentLength As Integer, ByVal lpFileSystemFlags As Integer, ByVal lpFileSystemNameBuffer As Integer, ByVal nFileSystemNameSize As Integer) As Integer
 
     Public Overrides ReadOnly Property Name() As String
         Get
