@@ -68,21 +68,21 @@ Public Class domainidentifier
     ''' <summary>
     ''' Return a DNS style machine name based on this servers perspective of the request.
     ''' </summary>
-    ''' <param name="a">HTTPRequest code</param>
+    ''' <param name="req">HTTPRequest code</param>
     ''' <returns>Fully qualifid machine name by which domain was accessed or "" if it
     ''' could not determine the name by which the user accessed this server.</returns>
-    Private Shared Function Domainhost(a As HttpRequest) As String
+    Private Shared Function Domainhost(req As HttpRequest) As String
 
 
-        If a Is Nothing Then
+        If req Is Nothing Then
             Return "" 'No request information? No access!
         End If
 
         Dim result As String = ""
         '1. Try to get the original requested machine. i.e. the DNS name used to access
         'the site without any internal forwarding.
-        If Not a.ServerVariables("HTTP_X_FORWARDED_HOST") Is Nothing Then
-            result = a.ServerVariables("HTTP_X_FORWARDED_HOST")
+        If Not req.ServerVariables("HTTP_X_FORWARDED_HOST") Is Nothing Then
+            result = req.ServerVariables("HTTP_X_FORWARDED_HOST")
         End If
 
         'If there is no X_Forwarded_Host then try the host header.
@@ -90,23 +90,23 @@ Public Class domainidentifier
         '2. The host_name tried the actual DNS machine name. This may be an alias so we use the HTTP Host header sent by 
         ' the client
         If (result = "") Then
-            If Not a.Headers.Item("Host") Is Nothing Then
-                result = a.Headers.Item("Host")
+            If Not req.Headers.Item("Host") Is Nothing Then
+                result = req.Headers.Item("Host")
             End If
         End If
 
         '2.5 if there isn't a host header (HTTP/1.0 or else a system with it turned off), we'll try the environment 
         '   variable HTTP_HOST. Internet Information Server appears to set this even if the header isn't sent
         If (result = "") Then
-            If Not a.ServerVariables("HTTP_HOST") Is Nothing Then
-                result = a.ServerVariables("HTTP_HOST")
+            If Not req.ServerVariables("HTTP_HOST") Is Nothing Then
+                result = req.ServerVariables("HTTP_HOST")
             End If
         End If
 
         '3. Finally fall back to the host of the request URL
         If (result = "") Then
             'If it is not sent, use this machine name.
-            result = a.Url.Host
+            result = req.Url.Host
         End If
 
 
