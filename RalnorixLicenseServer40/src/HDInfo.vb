@@ -16,7 +16,7 @@ Friend Class DiskDrive
     Private _type As String
     Private _serial As String
     Private _deviceID As String
-    Private _manu As String
+    Private _manufacturer As String
     Private _signature As String
 
     Public Property Model As String
@@ -57,10 +57,10 @@ Friend Class DiskDrive
 
     Public Property Manufacturer As String
         Get
-            Return _manu
+            Return _manufacturer
         End Get
         Set(ByVal Value As String)
-            _manu = Value
+            _manufacturer = Value
         End Set
     End Property
 
@@ -207,13 +207,13 @@ Friend Class HardDiskInfo
             End If
 
             Dim i As Integer
-            Dim s As ArrayList = Nothing
+            Dim drives As ArrayList = Nothing
 
             ' Up to six attempts. Any exception moves on to the next attempt, and a successful
-            ' call exits the loop; if all fail, s stays Nothing.
+            ' call exits the loop; if all fail, drives stays Nothing.
             For i = 0 To 5
                 Try
-                    s = DiskDrive.GetDiskDrives
+                    drives = DiskDrive.GetDiskDrives
                 Catch cox As ManagementException
                     If cox.ErrorCode = ManagementStatus.Timedout And (i < 4) Then
                         Continue For
@@ -243,8 +243,8 @@ Friend Class HardDiskInfo
             ' Return the set of information available from the disks
             ClearValues()
 
-            If Not (s Is Nothing) Then
-                For Each di As DiskDrive In s
+            If Not (drives Is Nothing) Then
+                For Each di As DiskDrive In drives
                     ' Disks with no serial are skipped, so a machine whose serials cannot be
                     ' read yields Nothing.
                     If di.SerialNumber <> "" Then
