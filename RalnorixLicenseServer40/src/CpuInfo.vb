@@ -10,7 +10,7 @@ Imports System.Security.Permissions
 Friend Class CpuInfo
     Inherits SystemIdentifierBase
 
-    Private _hwd As String
+    Private _cpuHash As String
 
     Private Declare Auto Sub GetSystemInfo Lib "kernel32" _
            Alias "GetSystemInfo" (<[In](), Out()> _
@@ -63,14 +63,14 @@ Friend Class CpuInfo
             fromCPU.Append(BaseBoard.Manufacturer) ' Vendor
             fromCPU.Append(BaseBoard.Product) ' Model
 
-            _hwd = Convert.ToBase64String(LicenseCrypto2.Sha256Hash(fromCPU.ToString, False))
+            _cpuHash = Convert.ToBase64String(LicenseCrypto2.Sha256Hash(fromCPU.ToString, False))
 
             Dim out(0) As String
 
             ClearValues()
-            AddValue(fromCPU.ToString, _hwd)
+            AddValue(fromCPU.ToString, _cpuHash)
 
-            out(0) = _hwd
+            out(0) = _cpuHash
             Return out
         End Get
 
