@@ -50,7 +50,7 @@ Friend Class NetworkAdapters
         ' hex address to encoded value.
         If Not (h Is Nothing) Then h.Clear()
 
-        Dim l As Integer = 0
+        Dim bufferSize As Integer = 0
         Dim pStruct As IntPtr
         Dim ps As PermissionSet = Nothing
         Dim status As Integer
@@ -69,35 +69,35 @@ Friend Class NetworkAdapters
         ' The way we read the completion status should ensure that the APP should
         ' not be vulnerable to an overflow issue
 
-        status = GetAdaptersInfo(IntPtr.Zero, l)
+        status = GetAdaptersInfo(IntPtr.Zero, bufferSize)
         ' 111 is ERROR_BUFFER_OVERFLOW, the expected answer to the sizing call. Any other
         ' status, such as no adapters present, falls through to return Nothing.
         If status = ERROR_BUFFER_OVERFLOW Then ' buffer overflow.
-            pStruct = Marshal.AllocCoTaskMem(l)
+            pStruct = Marshal.AllocCoTaskMem(bufferSize)
 
             ' Zeroize the allocated buffer -- also ensures termination
-            For i As Integer = 0 To l - 1
+            For i As Integer = 0 To bufferSize - 1
                 Marshal.WriteByte(pStruct, i, 0)
             Next
 
             Dim arr As New ArrayList
             ' If the adapter set changes between the two calls this can fail; then no entry is
             ' read and an empty array is returned.
-            status = GetAdaptersInfo(pStruct, l)
+            status = GetAdaptersInfo(pStruct, bufferSize)
             If status = 0 Then
                 Dim thisp As IntPtr = pStruct
-                Dim sta As AdapterInfo
+                Dim adapter As AdapterInfo
 
                 ' Now populate the AdapterInfo structure and walk the linked list
                 Do
                     ' PtrToStructure copies each entry into a managed AdapterInfo, but Next
                     ' still points into pStruct, so the walk must finish before the buffer is
                     ' freed.
-                    sta = DirectCast(Marshal.PtrToStructure(thisp, GetType(AdapterInfo)), AdapterInfo)
+                    adapter = DirectCast(Marshal.PtrToStructure(thisp, GetType(AdapterInfo)), AdapterInfo)
 
-                    adStr = GetMacAddr(sta, h)
+                    adStr = GetMacAddr(adapter, h)
                     If Not (adStr Is Nothing) Then arr.Add(adStr)
-                    thisp = sta.Next
+                    thisp = adapter.Next
                 Loop While (thisp <> IntPtr.Zero)
             End If
 
