@@ -20,7 +20,7 @@ Public Structure Word32
     Shared Sub New()
         mask = Int32.MaxValue
         mask <<= 1
-        mask = mask Or CType(1, Int64)
+        mask = mask Or 1L
         _umask = Convert.ToUInt64(mask)
     End Sub
 
@@ -70,25 +70,22 @@ Public Structure Word32
     End Operator
 
     Public Shared Widening Operator CType(ByVal u As UInt32) As Word32
-        Dim u32 As Word32 = New Word32(u)
-        Return u32
+        Return New Word32(u)
     End Operator
 
     Public Shared Operator +(ByVal x As Word32, ByVal y As Word32) As Word32
         ' The sum is formed in 64 bits and then masked: &HFFFFFFFF + 2 gives 1.
         Dim add As UInt64 = x.n
         add = add + y.n
-        Dim u32 As New Word32(add)
-        Return u32
+        Return New Word32(add)
     End Operator
 
     Public Shared Operator -(ByVal x As Word32, ByVal y As Word32) As Word32
         ' The difference is signed 64-bit so it can go negative before wrapping: 1 - 2 gives
         ' &HFFFFFFFF.
         Dim add As Int64 = x.n
-        add = add - CType(y.n, Int64)
-        Dim u32 As New Word32(add)
-        Return u32
+        add = add - y.n
+        Return New Word32(add)
     End Operator
 
     Public Shared Operator Xor(ByVal x As Word32, ByVal y As Word32) As Word32
