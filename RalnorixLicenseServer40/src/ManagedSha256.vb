@@ -2,7 +2,7 @@
 ''' SHA256 hash algorithm implemented in managed code using Word32 arithmetic.
 ''' </summary>
 ''' <remarks></remarks>
-Public Class si256managed
+Public Class ManagedSha256
 	Inherits System.Security.Cryptography.SHA256
 
 	'Vars 
@@ -339,4 +339,4 @@ Public Class si256managed
          &H682E6FF3UI, &H748F82EEUI, &H78A5636FUI, &H84C87814UI, &H8CC70208UI, _
          &H90BEFFFAUI, &HA4506CEBUI, &HBEF9A3F7UI, &HC67178F2UI}
 
-End Class 'si256managed
+End Class 'ManagedSha256
