@@ -14,7 +14,7 @@ Public Class ManagedSha256
 	''' </summary>
 	Private count As Long
 	Private buffer(63) As Byte
-    Private _s(63) As Word32
+    Private mSchedule(63) As Word32
 
 	Public Sub New()
 		' Set the initial hash state
@@ -80,12 +80,12 @@ Public Class ManagedSha256
 
 		Dim pState As Word32()
 		Dim pbuffer As Byte()
-        Dim pS() As Word32
+        Dim pSchedule() As Word32
 
         ' These name the same arrays, so the transform updates mState and buffer in place.
         pState = mState
 		pbuffer = buffer
-		pS = _s
+		pSchedule = mSchedule
 
 		' Top up a partly filled buffer to a full block first, so later full blocks start at
 		' offset 0.
@@ -94,7 +94,7 @@ Public Class ManagedSha256
 			partInBase += (64 - bufferLen)
 			partInLen -= (64 - bufferLen)
 
-			SHA256Transform(pS, pState, pbuffer)
+			SHA256Transform(pSchedule, pState, pbuffer)
 			bufferLen = 0
 		End If
 
@@ -103,7 +103,7 @@ Public Class ManagedSha256
 			System.Buffer.BlockCopy(partIn, partInBase, buffer, 0, 64)
 			partInBase += 64
 			partInLen -= 64
-			SHA256Transform(pS, pState, pbuffer)
+			SHA256Transform(pSchedule, pState, pbuffer)
 		End While
 
 		' A tail of fewer than 64 bytes waits in the buffer for the next call or for the padding.
@@ -146,8 +146,8 @@ Public Class ManagedSha256
         '
 
         System.Array.Clear(buffer, 0, buffer.Length)
-        ' _s is rebuilt for every block, so clearing it only drops data from the last block.
-        System.Array.Clear(_s, 0, _s.Length)
+        ' mSchedule is rebuilt for every block, so clearing it only drops data from the last block.
+        System.Array.Clear(mSchedule, 0, mSchedule.Length)
 
     End Sub 'Initialize
 
@@ -170,11 +170,11 @@ Public Class ManagedSha256
     End Function 'MAJ
 
     ''' <summary>
-    ''' Rotate right by y bits: SOR(&amp;H1UI, 1) = &amp;H80000000UI.
+    ''' Rotate right by y bits: RotateRight(&amp;H1UI, 1) = &amp;H80000000UI.
     ''' </summary>
-    Private Shared Function SOR(ByVal x As UInt32, ByVal y As Integer) As UInt32
+    Private Shared Function RotateRight(ByVal x As UInt32, ByVal y As Integer) As UInt32
         Return ((x >> y) Or (x << (32 - y)))
-    End Function 'SOR
+    End Function 'RotateRight
 
     Private Shared Sub SHA256ExpandMessageBlocks(ByVal data() As Word32)
         Dim t As Integer
@@ -274,19 +274,19 @@ Public Class ManagedSha256
     End Sub 'SHA256Transform
 
     Private Shared Function Sigma1(ByVal x As Word32) As Word32
-        Return CType(SOR(x, 7) Xor SOR(x, 18), Word32) Xor (x >> 3)
+        Return CType(RotateRight(x, 7) Xor RotateRight(x, 18), Word32) Xor (x >> 3)
     End Function 'Sigma1
 
     Private Shared Function Sum0(ByVal x As Word32) As Word32
-        Return CType(SOR(x, 2) Xor SOR(x, 13) Xor SOR(x, 22), Word32)
+        Return CType(RotateRight(x, 2) Xor RotateRight(x, 13) Xor RotateRight(x, 22), Word32)
     End Function 'Sum0
 
     Private Shared Function Sigma0(ByVal x As Word32) As Word32
-        Return CType(SOR(x, 17) Xor SOR(x, 19), Word32) Xor (x >> 10)
+        Return CType(RotateRight(x, 17) Xor RotateRight(x, 19), Word32) Xor (x >> 10)
     End Function 'Sigma0
 
     Private Shared Function Sum1(ByVal x As Word32) As UInt32
-        Return SOR(x, 6) Xor SOR(x, 11) Xor SOR(x, 25)
+        Return RotateRight(x, 6) Xor RotateRight(x, 11) Xor RotateRight(x, 25)
     End Function 'Sum1
 
     ''' <summary>
