@@ -103,7 +103,7 @@ Public Structure Word32
     Private Shared _mask As Int64
 End Structure
 
-Public Class si256managed
+Partial Public Class si256managed
     Inherits SHA256
 
 #Region "Initialization"
