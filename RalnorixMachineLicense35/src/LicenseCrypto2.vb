@@ -24,7 +24,7 @@ Friend Class LicenseCrypto2
     'crypto, in which case we should use the AES library rather than the Rijndael managed implementation.
     '   
     Private Shared m_UseFIPS As Boolean = False
-    Private Shared m_Usesi256 As Boolean = False
+    Private Shared m_UseManagedSha256 As Boolean = False
     Private Shared m_DidCheck As Boolean = False
 
     ''' <summary>
@@ -49,8 +49,8 @@ Friend Class LicenseCrypto2
                 Try
                     Dim sha As New SHA256CryptoServiceProvider
                 Catch ex2 As PlatformNotSupportedException
-                    LicenseCrypto.LogDiagnostic("m_Usesi256 set to True after error ", ex2, TraceLevel.Info)
-                    m_Usesi256 = True
+                    LicenseCrypto.LogDiagnostic("m_UseManagedSha256 set to True after error ", ex2, TraceLevel.Info)
+                    m_UseManagedSha256 = True
                 End Try
             Finally
                 m_DidCheck = True
@@ -578,7 +578,7 @@ Friend Class LicenseCrypto2
     ''' <returns>Returns 32 byte buffer containing the hash.</returns>
     Friend Shared Function Sha256Hash(ByVal str As String, Optional ByVal useutf8 As Boolean = False) As Byte()
 
-        If m_Usesi256 Then Return Sha256ManagedHash(str, useutf8)
+        If m_UseManagedSha256 Then Return Sha256ManagedHash(str, useutf8)
 
         If UseFips Then
             Return Sha256CspHash(str, useutf8)
@@ -608,7 +608,7 @@ Friend Class LicenseCrypto2
     End Function
 
     Friend Shared Function Sha256ManagedHash(ByVal str As String, Optional ByVal useutf8 As Boolean = False) As Byte()
-        Dim sha256 As New si256managed
+        Dim sha256 As New ManagedSha256
         sha256.ComputeHash(GetStringBytes(str, useutf8))
         Dim ret As Byte() = sha256.Hash
         sha256.Clear()

@@ -103,7 +103,7 @@ Public Structure Word32
     Private Shared _mask As Int64
 End Structure
 
-Partial Public Class si256managed
+Partial Public Class ManagedSha256
     Inherits SHA256
 
 #Region "Initialization"

@@ -5,7 +5,7 @@ Imports System.Security.Cryptography
 ''' where the Microsoft implementations are unavailable due to strict
 ''' FIPS 140 Compliance.
 ''' </summary>
-Partial Public Class si256managed
+Partial Public Class ManagedSha256
     Inherits SHA256
 
     ''' <summary>
