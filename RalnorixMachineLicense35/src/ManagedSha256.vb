@@ -17,7 +17,7 @@ Partial Public Class ManagedSha256
     Private Sub HashData(ByVal array As Byte(), ByVal ibStart As Integer, ByVal cbSize As Integer)
         Dim bufferRemaining As Integer
 
-        Dim count As Integer = CType(cbSize, Integer)
+        Dim count As Integer = cbSize
         Dim srcOffset As Integer = ibStart
         bufferRemaining = CType(m_bufferValid And CLng(63), Integer)
 
@@ -139,30 +139,19 @@ Partial Public Class ManagedSha256
     ''' </summary>
     ''' <param name="w"></param>
     Private Shared Function sigma0(ByVal w As Word32) As Word32
-        Dim val As Word32
-
-        val = CType(Rorup(w, 7) Xor Rorup(w, 18), Word32) Xor (w >> 3)
-        Return val
+        Return CType(Rorup(w, 7) Xor Rorup(w, 18), Word32) Xor (w >> 3)
     End Function
 
     Private Shared Function bigsigma0(ByVal w As Word32) As Word32
-        Dim val As Word32
-
-        val = CType(Rorup(w, 2) Xor Rorup(w, 13) Xor Rorup(w, 22), Word32)
-        Return val
+        Return CType(Rorup(w, 2) Xor Rorup(w, 13) Xor Rorup(w, 22), Word32)
     End Function
 
     Private Shared Function sigma1(ByVal w As Word32) As Word32
-        Dim val As Word32
-
-        val = CType(Rorup(w, 17) Xor Rorup(w, 19), Word32) Xor (w >> 10)
-        Return val
+        Return CType(Rorup(w, 17) Xor Rorup(w, 19), Word32) Xor (w >> 10)
     End Function
 
     Private Shared Function bigsigma1(ByVal w As Word32) As UInt32
-        Dim val As UInt32
-        val = Rorup(w, 6) Xor Rorup(w, 11) Xor Rorup(w, 25)
-        Return val
+        Return Rorup(w, 6) Xor Rorup(w, 11) Xor Rorup(w, 25)
     End Function
 
     ''' <summary>

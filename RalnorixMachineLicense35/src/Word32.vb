@@ -65,8 +65,7 @@ Public Structure Word32
     End Operator
 
     Public Shared Widening Operator CType(ByVal a As UInt32) As Word32
-        Dim ret As New Word32(a)
-        Return ret
+        Return New Word32(a)
     End Operator
 
     Public Shared Operator +(ByVal a As Word32, ByVal b As Word32) As Word32
@@ -74,8 +73,7 @@ Public Structure Word32
         Dim u As UInt64 = a.defval
 
         u += b.defval
-        Dim ret As New Word32(u)
-        Return ret
+        Return New Word32(u)
     End Operator
 
     Public Shared Operator -(ByVal a As Word32, ByVal b As Word32) As Word32
@@ -83,8 +81,7 @@ Public Structure Word32
         Dim u As Int64 = a.defval
 
         u -= b.defval
-        Dim ret As New Word32(u)
-        Return ret
+        Return New Word32(u)
     End Operator
 
     Public Shared Operator Xor(ByVal a As Word32, ByVal b As Word32) As Word32
@@ -210,10 +207,7 @@ Partial Public Class ManagedSha256
     End Function
 
     Private Shared Function Rorup(ByVal w As UInt32, ByVal n As Integer) As UInt32
-        Dim res As UInt32
-
-        res = w >> n Or w << (32 - n)
-        Return res
+        Return w >> n Or w << (32 - n)
     End Function
 
 
