@@ -139,19 +139,19 @@ Partial Public Class ManagedSha256
     ''' </summary>
     ''' <param name="w"></param>
     Private Shared Function sigma0(ByVal w As Word32) As Word32
-        Return CType(Rorup(w, 7) Xor Rorup(w, 18), Word32) Xor (w >> 3)
+        Return CType(RotateRight(w, 7) Xor RotateRight(w, 18), Word32) Xor (w >> 3)
     End Function
 
     Private Shared Function bigsigma0(ByVal w As Word32) As Word32
-        Return CType(Rorup(w, 2) Xor Rorup(w, 13) Xor Rorup(w, 22), Word32)
+        Return CType(RotateRight(w, 2) Xor RotateRight(w, 13) Xor RotateRight(w, 22), Word32)
     End Function
 
     Private Shared Function sigma1(ByVal w As Word32) As Word32
-        Return CType(Rorup(w, 17) Xor Rorup(w, 19), Word32) Xor (w >> 10)
+        Return CType(RotateRight(w, 17) Xor RotateRight(w, 19), Word32) Xor (w >> 10)
     End Function
 
     Private Shared Function bigsigma1(ByVal w As Word32) As UInt32
-        Return Rorup(w, 6) Xor Rorup(w, 11) Xor Rorup(w, 25)
+        Return RotateRight(w, 6) Xor RotateRight(w, 11) Xor RotateRight(w, 25)
     End Function
 
     ''' <summary>

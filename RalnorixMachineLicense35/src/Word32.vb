@@ -206,7 +206,7 @@ Partial Public Class ManagedSha256
         Return (x And y) Xor (x And z) Xor (y And z)
     End Function
 
-    Private Shared Function Rorup(ByVal w As UInt32, ByVal n As Integer) As UInt32
+    Private Shared Function RotateRight(ByVal w As UInt32, ByVal n As Integer) As UInt32
         Return w >> n Or w << (32 - n)
     End Function
 
