@@ -4,7 +4,7 @@ Imports System.Security.Cryptography
 <StructLayout(LayoutKind.Sequential)> _
 Public Structure Word32
 
-    Private defval As UInt32
+    Private _value As UInt32
 
     Shared Sub New()
         _mask = Int32.MaxValue
@@ -20,23 +20,23 @@ Public Structure Word32
     End Property
 
     Public Sub New(ByVal u As UInt32)
-        defval = u
+        _value = u
     End Sub
 
     Public Sub New(ByVal u As UInt64)
-        defval = Convert.ToUInt32(u And _umask)
+        _value = Convert.ToUInt32(u And _umask)
     End Sub
 
     Public Sub New(ByVal u As Int64)
-        defval = Convert.ToUInt32(u And _mask)
+        _value = Convert.ToUInt32(u And _mask)
     End Sub
 
     Public Sub New(ByVal u As Int32)
-        defval = Convert.ToUInt32(u And _mask)
+        _value = Convert.ToUInt32(u And _mask)
     End Sub
 
     Public Shared Operator =(ByVal a As Word32, ByVal b As Word32) As Boolean
-        If a.defval = b.defval Then
+        If a._value = b._value Then
             Return True
         Else
             Return False
@@ -44,7 +44,7 @@ Public Structure Word32
     End Operator
 
     Public Shared Operator <>(ByVal a As Word32, ByVal b As Word32) As Boolean
-        If a.defval <> b.defval Then
+        If a._value <> b._value Then
             Return True
         Else
             Return False
@@ -52,16 +52,16 @@ Public Structure Word32
     End Operator
 
     Public Shared Operator <<(ByVal a As Word32, ByVal b As Integer) As Word32
-        Return CType(a.defval << b, Word32)
+        Return CType(a._value << b, Word32)
     End Operator
 
     Public Shared Operator >>(ByVal a As Word32, ByVal b As Integer) As Word32
-        Return CType(a.defval >> b, Word32)
+        Return CType(a._value >> b, Word32)
     End Operator
 
 
     Public Shared Widening Operator CType(ByVal a As Word32) As UInt32
-        Return a.defval
+        Return a._value
     End Operator
 
     Public Shared Widening Operator CType(ByVal a As UInt32) As Word32
@@ -70,30 +70,30 @@ Public Structure Word32
 
     Public Shared Operator +(ByVal a As Word32, ByVal b As Word32) As Word32
         'Uses the limited unsigned values to perform a maths operation without overflow errors.
-        Dim u As UInt64 = a.defval
+        Dim u As UInt64 = a._value
 
-        u += b.defval
+        u += b._value
         Return New Word32(u)
     End Operator
 
     Public Shared Operator -(ByVal a As Word32, ByVal b As Word32) As Word32
         'Uses the limited signed values to perform a maths operation without overflow errors.
-        Dim u As Int64 = a.defval
+        Dim u As Int64 = a._value
 
-        u -= b.defval
+        u -= b._value
         Return New Word32(u)
     End Operator
 
     Public Shared Operator Xor(ByVal a As Word32, ByVal b As Word32) As Word32
-        Return CType(a.defval Xor b.defval, Word32)
+        Return CType(a._value Xor b._value, Word32)
     End Operator
 
     Public Shared Operator And(ByVal a As Word32, ByVal b As Word32) As Word32
-        Return CType(a.defval And b.defval, Word32)
+        Return CType(a._value And b._value, Word32)
     End Operator
 
     Public Shared Operator Or(ByVal a As Word32, ByVal b As Word32) As Word32
-        Return CType(a.defval Or b.defval, Word32)
+        Return CType(a._value Or b._value, Word32)
     End Operator
 
     Private Shared _umask As UInt64
