@@ -283,8 +283,7 @@ Class LicensePathResolver
         suffix = suffix.Replace(IO.Path.AltDirectorySeparatorChar, "_")
         suffix = suffix.Replace(":", "_")
 
-        Dim unvirtualized As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) & "\" & suffix
-        Return unvirtualized
+        Return System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) & "\" & suffix
     End Function
 
 
