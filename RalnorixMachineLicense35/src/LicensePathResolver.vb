@@ -32,13 +32,13 @@ Class LicensePathResolver
         Dim assemblyName As String
 
         Do
-            Dim st As New Diagnostics.StackFrame(count)
-            assemblyName = st.GetMethod.ReflectedType.Assembly.GetName().Name
+            Dim frame As New Diagnostics.StackFrame(count)
+            assemblyName = frame.GetMethod.ReflectedType.Assembly.GetName().Name
 
             ' Assemblies are compared by simple name, so another assembly with this library's
             ' simple name would be skipped.
             If assemblyName <> thisAssemblyName Then
-                Return st.GetMethod.ReflectedType.Assembly
+                Return frame.GetMethod.ReflectedType.Assembly
             End If
 
             count = count + 1
@@ -69,16 +69,16 @@ Class LicensePathResolver
         Dim asm As Reflection.Assembly
         Dim result As String = Nothing
 
-        Dim tracedirectory As Boolean = False
+        Dim licenseFileFound As Boolean = False
 
         Try
             asm = Reflection.Assembly.GetExecutingAssembly
             If asm.Location <> "" AndAlso asm.Location.ToLower.IndexOf("temporary asp.net files") >= 0 Then
                 TraceDiagnostic("Web application install", Nothing, TraceLevel.Verbose)
-                result = GuessLicensePath(asm, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bin"), licenseName, suppressDirectoryCreate, tracedirectory)
+                result = GuessLicensePath(asm, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bin"), licenseName, suppressDirectoryCreate, licenseFileFound)
             Else
                 asm = GetCallingAssembly()
-                result = GuessLicensePath(asm, Nothing, licenseName, suppressDirectoryCreate, tracedirectory)
+                result = GuessLicensePath(asm, Nothing, licenseName, suppressDirectoryCreate, licenseFileFound)
             End If
 
             TraceDiagnostic("GuessLicensePath returns " & result, Nothing, TraceLevel.Verbose)
@@ -89,7 +89,7 @@ Class LicensePathResolver
         End Try
     End Function
 
-    Friend Shared Function GuessLicensePath(ByVal thisAsm As Reflection.Assembly, ByVal altdirectory As String, ByVal licenseName As String, ByVal suppressDirectoryCreate As Boolean, ByRef tracedirectory As Boolean) As String
+    Friend Shared Function GuessLicensePath(ByVal thisAsm As Reflection.Assembly, ByVal altdirectory As String, ByVal licenseName As String, ByVal suppressDirectoryCreate As Boolean, ByRef licenseFileFound As Boolean) As String
 
         Dim result As String = Nothing
         ' The slots hold the designer folder (0), the Location folder (1), the CodeBase folder
@@ -99,7 +99,7 @@ Class LicensePathResolver
 
         ' Set to False whenever the path returned has no existing file or nothing is returned
         ' at all.
-        tracedirectory = True
+        licenseFileFound = True
 
         If DlsProvider._activeContext IsNot Nothing Then
             'We're in a designer.
@@ -112,18 +112,18 @@ Class LicensePathResolver
                 TraceDiagnostic("GetPathOfAssembly returns " & result, Nothing, TraceLevel.Verbose)
 
                 If result <> "" Then
-                    Dim dl As New Uri(result)
+                    Dim assemblyUri As New Uri(result)
                     ' The DirectoryInfo wraps the assembly's file path, so Parent is the
                     ' folder holding the assembly.
-                    Dim thispath As New IO.DirectoryInfo(dl.LocalPath)
+                    Dim thispath As New IO.DirectoryInfo(assemblyUri.LocalPath)
 
-                    Dim licensefn As New IO.FileInfo(thispath.Parent.FullName & "\" & licenseName & ".dlsc")
+                    Dim licenseFile As New IO.FileInfo(thispath.Parent.FullName & "\" & licenseName & ".dlsc")
 
                     selectedEvidence(0) = thispath.Parent.FullName
                     TraceDiagnostic("Parent path " & thispath.Parent.FullName, Nothing, TraceLevel.Verbose)
 
-                    If IO.File.Exists(licensefn.FullName) Then
-                        Return licensefn.FullName
+                    If IO.File.Exists(licenseFile.FullName) Then
+                        Return licenseFile.FullName
                     End If
 
                     'Continue if we don't find it there - another trick might work.
@@ -173,22 +173,22 @@ Class LicensePathResolver
         ' CodeBase is a file URI, so Uri.LocalPath turns it into a file path first.
         If thisAsm.CodeBase <> "" Then
             result = thisAsm.CodeBase
-            Dim dl As Uri
+            Dim assemblyUri As Uri
             Dim thispath As IO.DirectoryInfo
-            Dim licensefn As IO.FileInfo
+            Dim licenseFile As IO.FileInfo
 
             Try
-                dl = New Uri(result)
-                thispath = New IO.DirectoryInfo(dl.LocalPath)
+                assemblyUri = New Uri(result)
+                thispath = New IO.DirectoryInfo(assemblyUri.LocalPath)
 
-                licensefn = New IO.FileInfo(thispath.Parent.FullName & "\" & licenseName & ".dlsc")
+                licenseFile = New IO.FileInfo(thispath.Parent.FullName & "\" & licenseName & ".dlsc")
 
                 selectedEvidence(2) = thispath.Parent.FullName
 
                 TraceDiagnostic("Checking by codeBase " & selectedEvidence(2), Nothing, TraceLevel.Verbose)
 
-                If IO.File.Exists(licensefn.FullName) Then
-                    Return licensefn.FullName
+                If IO.File.Exists(licenseFile.FullName) Then
+                    Return licenseFile.FullName
                 End If
             Catch ex As Exception
             End Try
@@ -228,13 +228,13 @@ Class LicensePathResolver
                         Try
                             TraceDiagnostic("Creating directory " & finalEvidence, Nothing, TraceLevel.Verbose)
                             IO.Directory.CreateDirectory(finalEvidence)
-                            tracedirectory = False
+                            licenseFileFound = False
                             Return result
                         Catch ex As Exception
                         End Try
                     Else
                         If Not IO.File.Exists(result) Then
-                            tracedirectory = False ' No license file here.... 
+                            licenseFileFound = False ' No license file here.... 
                         End If
                         Return result
                     End If
@@ -254,20 +254,20 @@ Class LicensePathResolver
 
 
         Try
-            Dim dl = New Uri(result)
-            Dim thispath As New IO.DirectoryInfo(dl.LocalPath)
+            Dim assemblyUri = New Uri(result)
+            Dim thispath As New IO.DirectoryInfo(assemblyUri.LocalPath)
 
-            Dim licensefn As New IO.FileInfo(thispath.Parent.FullName & "\" & licenseName & ".dlsc")
-            If Not IO.File.Exists(licensefn.FullName) Then
-                tracedirectory = False
+            Dim licenseFile As New IO.FileInfo(thispath.Parent.FullName & "\" & licenseName & ".dlsc")
+            If Not IO.File.Exists(licenseFile.FullName) Then
+                licenseFileFound = False
             End If
 
-            Return licensefn.FullName
+            Return licenseFile.FullName
         Catch ex As Exception
 
         End Try
 
-        tracedirectory = False
+        licenseFileFound = False
         Return Nothing
 
     End Function
@@ -318,8 +318,8 @@ Class LicensePathResolver
         Next
     End Sub
 
-    Friend Shared Sub ValidateLicenseName(ByVal ns As String, ByVal key As String)
-        ValidateLicenseNames(ns, New String() {key})
+    Friend Shared Sub ValidateLicenseName(ByVal name As String, ByVal key As String)
+        ValidateLicenseNames(name, New String() {key})
     End Sub
 
 End Class
