@@ -2647,12 +2647,9 @@ Public Class ClientLicense
     ''' </summary>
     Friend Shared Function DecryptServerData(ByVal encryptkey As String, ByVal iv As Byte(), ByVal data As String) As String
 
-        Dim ivu As UnicodeEncoding
         Dim decryptmem, encrypted As Byte()
-        Dim decryptstring As String
         Dim symiv(15) As Byte
 
-        ivu = New UnicodeEncoding
         Try
             ' Pad to size and convert to hash
             Dim encryptkeyhash As Byte() = CryptSHA1(encryptkey)
@@ -2661,25 +2658,21 @@ Public Class ClientLicense
             ' EncryptedKeyData position.
             Array.Copy(encryptkeyhash, 2, symiv, 0, 16)
 
-            Dim streng As String
+            Dim base64Text As String
             Dim decoded As Byte()
-            Dim re As New UnicodeEncoding
+            Dim unicode As New UnicodeEncoding
             decoded = System.Convert.FromBase64String(data)
-            streng = re.GetChars(decoded)
-            encrypted = System.Convert.FromBase64String(streng)
+            base64Text = unicode.GetChars(decoded)
+            encrypted = System.Convert.FromBase64String(base64Text)
 
             decryptmem = CryptDecode(encrypted, symiv, iv)
 
             If decryptmem Is Nothing Then
-                decryptstring = Nothing
-                Return decryptstring
+                Return Nothing
             End If
 
             ' Decoded as ASCII, so only 7-bit text survives the round trip.
-            streng = GetString(decryptmem)
-            decryptstring = streng
-
-            Return decryptstring
+            Return GetString(decryptmem)
         Catch ex As Exception
             ' Swallow everything and register decrypt failure
             Return Nothing
@@ -2695,12 +2688,10 @@ Public Class ClientLicense
 
     Friend Shared Function EncryptServerDataBytes(ByVal encryptkey As String, ByVal iv As Byte(), ByVal serverdatastring As String) As Byte()
 
-        Dim ivu As UnicodeEncoding
         Dim encrypted As Byte()
-        Dim streng As String
+        Dim base64Text As String
         Dim symiv(15) As Byte
 
-        ivu = New UnicodeEncoding
         Try
             ' Pad to size and convert to hash
             Dim encryptkeyhash As Byte() = CryptSHA1(encryptkey)
@@ -2713,13 +2704,13 @@ Public Class ClientLicense
 
             If encrypted Is Nothing Then Return Nothing
 
-            streng = Convert.ToBase64String(encrypted)
+            base64Text = Convert.ToBase64String(encrypted)
 
             Dim encoded As Byte()
-            Dim re As New UnicodeEncoding
+            Dim unicode As New UnicodeEncoding
             ' The result is the UTF-16 bytes of the Base64 text, twice its length: a 16-byte
             ' ciphertext gives 24 Base64 characters and 48 bytes.
-            encoded = re.GetBytes(streng)
+            encoded = unicode.GetBytes(base64Text)
 
             Return encoded
 
