@@ -2003,8 +2003,8 @@ Public Class ClientLicense
                     ' When no file exists, a DemoInstallOnRegisteredSystem result becomes
                     ' DemoInstallOnPrevRegisteredSystem before the write.
                     If DontOverwrite Then
-                        Dim c As New FileInfo(sle.LicenseFilePath)
-                        If (c.Exists) Then
+                        Dim licenseFile As New FileInfo(sle.LicenseFilePath)
+                        If (licenseFile.Exists) Then
                             ' file exists and we don't want to replace it
                             Trace("Exiting SafeLicenseFile - file exists and DontOverwrite specified", TraceLevel.Info)
                             Exit Sub
@@ -2038,9 +2038,9 @@ Public Class ClientLicense
                     Dim myisostore As System.IO.IsolatedStorage.IsolatedStorageFile = GetIsoStorageFile(sle.SaveLicenseMode)
 
                     If DontOverwrite Then
-                        Dim reqstart As String() = myisostore.GetFileNames(sle.IsolatedStorageName)
+                        Dim fileNames As String() = myisostore.GetFileNames(sle.IsolatedStorageName)
 
-                        If reqstart IsNot Nothing AndAlso reqstart.Length > 0 Then
+                        If fileNames IsNot Nothing AndAlso fileNames.Length > 0 Then
                             ' file exists and we don't want to replace it
                             Trace("Exiting SafeLicenseFile - isolated storage file exists and DontOverwrite specified", TraceLevel.Info)
                             Exit Sub
@@ -2188,15 +2188,15 @@ Public Class ClientLicense
                     Trace("Unable to assert Isolated Storage permission during MachineLicense KillRecentTempCert", TraceLevel.Verbose)
                 End Try
                 Try
-                    Dim FInfo As System.IO.IsolatedStorage.IsolatedStorageFile = GetIsoStorageFile(m_InstalledTempCertParams.SaveLicenseMode)
+                    Dim isoStore As System.IO.IsolatedStorage.IsolatedStorageFile = GetIsoStorageFile(m_InstalledTempCertParams.SaveLicenseMode)
 
-                    Dim req As String() = FInfo.GetFileNames(m_InstalledTempCertParams.IsolatedStorageName)
-                    If req IsNot Nothing AndAlso req.Length > 0 Then
-                        FInfo.DeleteFile(m_InstalledTempCertParams.IsolatedStorageName)
+                    Dim fileNames As String() = isoStore.GetFileNames(m_InstalledTempCertParams.IsolatedStorageName)
+                    If fileNames IsNot Nothing AndAlso fileNames.Length > 0 Then
+                        isoStore.DeleteFile(m_InstalledTempCertParams.IsolatedStorageName)
                     End If
 
-                    FInfo.Close()
-                    FInfo.Dispose()
+                    isoStore.Close()
+                    isoStore.Dispose()
                 Catch ex As Exception
                     Trace("KillRecentTempCert failed to delete isolated storage temp file: " & m_InstalledTempCertParams.IsolatedStorageName, TraceLevel.Warning)
                 End Try
