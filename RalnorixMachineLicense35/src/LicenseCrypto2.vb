@@ -64,20 +64,20 @@ Friend Class LicenseCrypto2
     ''' <summary>
     ''' Decrypt a block of data symmetrically
     ''' </summary>
-    ''' <param name="KeyBuffer">Buffer containing the encrypted data</param>
+    ''' <param name="dataBuffer">Buffer containing the encrypted data</param>
     ''' <param name="key">The encryption key.</param>
     ''' <param name="vector">Optional vector.</param>
-    Friend Shared Function Decrypt(ByVal KeyBuffer As Byte(), ByVal key As Byte(), Optional ByVal vector As Byte() = Nothing) As Byte()
+    Friend Shared Function Decrypt(ByVal dataBuffer As Byte(), ByVal key As Byte(), Optional ByVal vector As Byte() = Nothing) As Byte()
 
         If UseFips Then
-            Return DecryptAes(KeyBuffer, key, vector)
+            Return DecryptAes(dataBuffer, key, vector)
         End If
 
         Dim rm As RijndaelManaged = Nothing
         Try
             rm = New RijndaelManaged()
 
-            Return DecryptWith(rm, KeyBuffer, key, vector)
+            Return DecryptWith(rm, dataBuffer, key, vector)
         Catch ex As Exception
             Throw ex
         Finally
@@ -90,11 +90,11 @@ Friend Class LicenseCrypto2
     ''' <summary>
     ''' Decrypt a block of data symmetrically using AES
     ''' </summary>
-    ''' <param name="KeyBuffer">Buffer containing the encrypted data</param>
+    ''' <param name="dataBuffer">Buffer containing the encrypted data</param>
     ''' <param name="key">The encryption key.</param>
     ''' <param name="vector">Optional vector.</param>
     <SecuritySafeCritical()> _
-    Friend Shared Function DecryptAes(ByVal KeyBuffer As Byte(), ByVal key As Byte(), Optional ByVal vector As Byte() = Nothing) As Byte()
+    Friend Shared Function DecryptAes(ByVal dataBuffer As Byte(), ByVal key As Byte(), Optional ByVal vector As Byte() = Nothing) As Byte()
 
         Dim acsp As AesCryptoServiceProvider = Nothing
         Try
@@ -105,7 +105,7 @@ Friend Class LicenseCrypto2
         Try
             acsp = New AesCryptoServiceProvider()
 
-            Return DecryptWith(acsp, KeyBuffer, key, vector)
+            Return DecryptWith(acsp, dataBuffer, key, vector)
         Catch ex As Exception
             Throw ex
         Finally
@@ -119,10 +119,10 @@ Friend Class LicenseCrypto2
     ''' Generic symmetric decryption using the provided algorithm.
     ''' </summary>
     ''' <param name="sa">Symmetric Algorithm</param>
-    ''' <param name="KeyBuffer">Buffer containing the encrypted data</param>
+    ''' <param name="dataBuffer">Buffer containing the encrypted data</param>
     ''' <param name="key">The encryption key.</param>
     ''' <param name="vector">Optional vector.</param>
-    Friend Shared Function DecryptWith(ByVal sa As SymmetricAlgorithm, ByVal KeyBuffer As Byte(), ByVal key As Byte(), Optional ByVal vector As Byte() = Nothing) As Byte()
+    Friend Shared Function DecryptWith(ByVal sa As SymmetricAlgorithm, ByVal dataBuffer As Byte(), ByVal key As Byte(), Optional ByVal vector As Byte() = Nothing) As Byte()
         Dim decryptorTransform As ICryptoTransform = Nothing
 
         Try
@@ -146,8 +146,8 @@ Friend Class LicenseCrypto2
             ' Create a decryptor to perform the stream transform.
             decryptorTransform = sa.CreateDecryptor()
 
-            Dim memStream As New MemoryStream(KeyBuffer)
-            Dim BufferLen As Integer = KeyBuffer.Length
+            Dim memStream As New MemoryStream(dataBuffer)
+            Dim BufferLen As Integer = dataBuffer.Length
 
             Dim decryptStream As New CryptoStream(memStream, decryptorTransform, CryptoStreamMode.Read)
 
@@ -388,23 +388,23 @@ Friend Class LicenseCrypto2
     ''' <summary>
     ''' Encrypt a block of data symmetrically.
     ''' </summary>
-    ''' <param name="KeyBuffer">Data to encrypt.</param>
+    ''' <param name="dataBuffer">Data to encrypt.</param>
     ''' <param name="key">The encryption key.</param>
     ''' <param name="vector">Optonal vector. Normally uses an internal default vector.</param>
     ''' <remarks>Returns Nothing on failure.</remarks>
-    Friend Shared Function Encrypt(ByVal KeyBuffer As Byte(), ByVal key As Byte(), Optional ByVal vector As Byte() = Nothing) As Byte()
+    Friend Shared Function Encrypt(ByVal dataBuffer As Byte(), ByVal key As Byte(), Optional ByVal vector As Byte() = Nothing) As Byte()
 
         Dim rm As RijndaelManaged = Nothing
 
         If UseFips Then
-            Return EncryptAes(KeyBuffer, key, vector)
+            Return EncryptAes(dataBuffer, key, vector)
         End If
 
         ' Create an instance of the algorithm and set the key to use.
         Try
             rm = New RijndaelManaged()
 
-            Return EncryptWith(rm, KeyBuffer, key, vector)
+            Return EncryptWith(rm, dataBuffer, key, vector)
         Catch ex As Exception
             Return Nothing
         Finally
@@ -418,12 +418,12 @@ Friend Class LicenseCrypto2
     ''' <summary>
     ''' Encrypt a block of data symmetrically using AES.
     ''' </summary>
-    ''' <param name="KeyBuffer">Data to encrypt.</param>
+    ''' <param name="dataBuffer">Data to encrypt.</param>
     ''' <param name="key">The encryption key.</param>
     ''' <param name="vector">Optonal vector. Normally uses an internal default vector.</param>
     ''' <remarks>Returns Nothing on failure.</remarks>
     <SecuritySafeCritical()> _
-    Friend Shared Function EncryptAes(ByVal KeyBuffer As Byte(), ByVal key As Byte(), Optional ByVal vector As Byte() = Nothing) As Byte()
+    Friend Shared Function EncryptAes(ByVal dataBuffer As Byte(), ByVal key As Byte(), Optional ByVal vector As Byte() = Nothing) As Byte()
         Dim acsp As AesCryptoServiceProvider = Nothing
         Try
             GetSerializationPermissions().Assert()
@@ -433,7 +433,7 @@ Friend Class LicenseCrypto2
         Try
             acsp = New AesCryptoServiceProvider()
 
-            Return EncryptWith(acsp, KeyBuffer, key, vector)
+            Return EncryptWith(acsp, dataBuffer, key, vector)
         Catch ex As Exception
             Return Nothing
         Finally
@@ -448,10 +448,10 @@ Friend Class LicenseCrypto2
     ''' Encrypt a block of data using generic symmetric crypto.
     ''' </summary>
     ''' <param name="sa">Symmetric Algorithm</param>
-    ''' <param name="KeyBuffer">Data to encrypt.</param>
+    ''' <param name="dataBuffer">Data to encrypt.</param>
     ''' <param name="key">The encryption key.</param>
     ''' <param name="vector">Optonal vector. Normally uses an internal default vector.</param>
-    Friend Shared Function EncryptWith(ByVal sa As SymmetricAlgorithm, ByVal KeyBuffer As Byte(), ByVal key As Byte(), Optional ByVal vector As Byte() = Nothing) As Byte()
+    Friend Shared Function EncryptWith(ByVal sa As SymmetricAlgorithm, ByVal dataBuffer As Byte(), ByVal key As Byte(), Optional ByVal vector As Byte() = Nothing) As Byte()
 
         Dim encryptorTransform As ICryptoTransform = Nothing
         Dim cstream As CryptoStream = Nothing
@@ -481,7 +481,7 @@ Friend Class LicenseCrypto2
             cstream = New CryptoStream(memstream, encryptorTransform, _
                 CryptoStreamMode.Write)
 
-            cstream.Write(KeyBuffer, 0, KeyBuffer.Length)
+            cstream.Write(dataBuffer, 0, dataBuffer.Length)
             cstream.Flush()
             cstream.FlushFinalBlock()
 
