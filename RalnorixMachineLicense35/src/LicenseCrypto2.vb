@@ -542,8 +542,7 @@ Friend Class LicenseCrypto2
         'Generate a random key.
         sa.GenerateKey()
 
-        Dim key As Byte() = sa.Key
-        Return key
+        Return sa.Key
     End Function
 
     ''' <summary>
