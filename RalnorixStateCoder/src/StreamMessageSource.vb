@@ -10,7 +10,7 @@ Public Class StreamMessageSource
 
     Private mstream As Stream
     Private masync As IAsyncResult
-    Private mbr As System.Threading.WaitHandle
+    Private mreadyevent As System.Threading.WaitHandle
     Private merror As Exception
     Private mbytesread As Integer
 
@@ -147,12 +147,12 @@ Public Class StreamMessageSource
             ' the stream's own wait handle is used.
             Dim ar As IAsyncResult = masync
             If ar Is Nothing Then
-                If mbr Is Nothing Then mbr = New System.Threading.ManualResetEvent(True)
-                Return mbr
+                If mreadyevent Is Nothing Then mreadyevent = New System.Threading.ManualResetEvent(True)
+                Return mreadyevent
             Else
-                If Not (mbr Is Nothing) Then
-                    mbr.Close()
-                    mbr = Nothing
+                If Not (mreadyevent Is Nothing) Then
+                    mreadyevent.Close()
+                    mreadyevent = Nothing
                 End If
                 Return ar.AsyncWaitHandle
             End If
@@ -194,8 +194,8 @@ Public Class StreamMessageSource
     End Function
 
     Public Sub Dispose() Implements System.IDisposable.Dispose
-        If Not (mbr Is Nothing) Then
-            mbr.Close()
+        If Not (mreadyevent Is Nothing) Then
+            mreadyevent.Close()
         End If
 
         If Not (mstream Is Nothing) Then
