@@ -33,11 +33,11 @@ Public NotInheritable Class ParsingClass
     Implements IMessageParser
 
     ''' <summary>
-    ''' paq serves the LineBreak and Custom modes, and rex serves the RegularExpression mode
+    ''' parseNext serves the LineBreak and Custom modes, and rex serves the RegularExpression mode
     ''' only.
     ''' </summary>
-    Private paq As ParseNextFunction
-    Private ptp As ParsingType
+    Private parseNext As ParseNextFunction
+    Private parseMode As ParsingType
     Private rex As Regex
 
     ''' <summary>
@@ -55,7 +55,7 @@ Public NotInheritable Class ParsingClass
         Dim newchars As String
         Dim start As Integer
 
-        Select Case ptp
+        Select Case parseMode
 
             Case ParsingType.LineBreak, ParsingType.Custom
 
@@ -65,7 +65,7 @@ Public NotInheritable Class ParsingClass
                     ' means no message. The returned length can be shorter than start -
                     ' lastpos because delimiters are skipped. For example, "ab\r\ncd" from 0
                     ' returns 2 with start 4 and queues "ab".
-                    remaining = paq(Chars, lastpos, start)
+                    remaining = parseNext(Chars, lastpos, start)
                     If start = lastpos Then
                         Exit Do
                     End If
@@ -116,13 +116,13 @@ Public NotInheritable Class ParsingClass
 
     Public Sub New(ByVal ParseType As ParsingType)
 
-        ptp = ParseType
+        parseMode = ParseType
 
         ' Only LineBreak is accepted here. Custom and RegularExpression have their own
         ' constructors, and any other value throws.
         Select Case ParseType
             Case ParsingType.LineBreak
-                paq = New ParseNextFunction(AddressOf ParseLineBreak)
+                parseNext = New ParseNextFunction(AddressOf ParseLineBreak)
             Case Else
                 Throw New StateException("IllegalParameterValue")
         End Select
@@ -131,8 +131,8 @@ Public NotInheritable Class ParsingClass
 
     Public Sub New(ByVal CustomParser As ParseNextFunction)
 
-        ptp = ParsingType.Custom
-        paq = CustomParser
+        parseMode = ParsingType.Custom
+        parseNext = CustomParser
 
     End Sub
 
@@ -141,7 +141,7 @@ Public NotInheritable Class ParsingClass
     ''' </summary>
     Public Sub New(ByVal Pattern As String, Optional ByVal options As RegexOptions = RegexOptions.None)
 
-        ptp = ParsingType.RegularExpression
+        parseMode = ParsingType.RegularExpression
         rex = New Regex(Pattern, options)
 
     End Sub
