@@ -6,14 +6,14 @@ Imports System.Resources
 <Serializable()> Public Class StateException
     Inherits ApplicationException
 
-    Private Shared wrm As ResourceManager
+    Private Shared resManager As ResourceManager
 
     Private Shared Sub InitResManager()
         ' Created on first use and shared by every StateException instance.
-        If wrm Is Nothing Then
+        If resManager Is Nothing Then
             ' Looks up the resource set "Ralnorix.StateCoder.Strings" in this library's
             ' assembly.
-            wrm = New ResourceManager("Ralnorix.StateCoder.Strings", System.Reflection.Assembly.GetExecutingAssembly)
+            resManager = New ResourceManager("Ralnorix.StateCoder.Strings", System.Reflection.Assembly.GetExecutingAssembly)
         End If
     End Sub
 
@@ -27,7 +27,7 @@ Imports System.Resources
         ' A missing resource file throws and is ignored, and a missing key gives Nothing. Both
         ' fall back to the key, since Nothing compares equal to "".
         Try
-            retval = wrm.GetString(message)
+            retval = resManager.GetString(message)
         Catch
         End Try
 
