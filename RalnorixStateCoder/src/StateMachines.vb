@@ -760,15 +760,15 @@ Public MustInherit Class StateMachine
         ' An exception from any handler ends the loop, so later handlers are not called, and it is
         ' not passed to the caller.
         Try
-            Dim obt As Type = GetType(StateMachineBase)
+            Dim baseType As Type = GetType(StateMachineBase)
             ' Reads the private field VB keeps for the base class's ReachedEndState event to get
             ' its handler list, because a derived class cannot raise the base class event
             ' directly. The result is Nothing when no handler is attached.
-            Dim fe As Object = obt.InvokeMember("ReachedEndStateEvent", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.GetField, Nothing, Me, Nothing)
+            Dim fieldValue As Object = baseType.InvokeMember("ReachedEndStateEvent", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.GetField, Nothing, Me, Nothing)
 
-            If Not (fe Is Nothing) Then
-                Dim rse As MulticastDelegate = CType(fe, MulticastDelegate)
-                Dim handlers() As [Delegate] = rse.GetInvocationList()
+            If Not (fieldValue Is Nothing) Then
+                Dim eventDelegate As MulticastDelegate = CType(fieldValue, MulticastDelegate)
+                Dim handlers() As [Delegate] = eventDelegate.GetInvocationList()
                 Dim handler As [Delegate]
 
                 ' A handler whose target is a Control runs through Control.Invoke, so it executes
