@@ -8,10 +8,10 @@ Public NotInheritable Class ProcessMessageSource
 
     Private pr As Diagnostics.Process
 
-    Private str As String
+    Private description As String
 
     Private exited As Boolean
-    Private dtandled As Boolean
+    Private retrieved As Boolean
 
     Private attached As Boolean
 
@@ -35,7 +35,7 @@ Public NotInheritable Class ProcessMessageSource
 
         End Try
 
-        ' If the process is already gone, no handler is attached. attached stays False and str
+        ' If the process is already gone, no handler is attached. attached stays False and description
         ' stays Nothing, and MessageReadySignal later finds MessageReady True.
         If pr.HasExited Then
             exited = True
@@ -45,7 +45,7 @@ Public NotInheritable Class ProcessMessageSource
 
         attached = False
         exited = False
-        dtandled = False
+        retrieved = False
 
         AddHandler pr.Exited, AddressOf ProcessDone
         ' attached tells Dispose to unhook the handler and dispose pr.
@@ -58,12 +58,12 @@ Public NotInheritable Class ProcessMessageSource
             ' The description is captured now, because Process.ToString can throw
             ' InvalidOperationException once the process has gone. If it has exited, even
             ' before Exited has fired, an empty string is kept.
-            str = pr.ToString()
+            description = pr.ToString()
         Catch ae As InvalidOperationException
 
             If pr.HasExited Then
                 '' Process has aleady exited before it managed to return this.
-                str = ""
+                description = ""
             Else
                 Throw ae
             End If
@@ -82,7 +82,7 @@ Public NotInheritable Class ProcessMessageSource
 
         attached = False
         exited = False
-        dtandled = False
+        retrieved = False
 
         Try
             ' Starts the executable immediately. Start failures propagate to the caller
@@ -110,11 +110,11 @@ Public NotInheritable Class ProcessMessageSource
         pr.EnableRaisingEvents = True
 
         Try
-            str = pr.ToString()
+            description = pr.ToString()
         Catch ae As InvalidOperationException
             If pr.HasExited Then
                 '' Process has aleady exited before it managed to return this.
-                str = ""
+                description = ""
             Else
                 Throw ae
             End If
@@ -159,9 +159,9 @@ Public NotInheritable Class ProcessMessageSource
 
     Public Overrides ReadOnly Property MessageReady() As Boolean
         Get
-            ' dtandled makes the source one-shot: once retrieved, MessageReady stays False
+            ' retrieved makes the source one-shot: once retrieved, MessageReady stays False
             ' even though the process has exited.
-            If dtandled = True Then
+            If retrieved = True Then
                 Return False
             Else
                 Return exited
@@ -171,7 +171,7 @@ Public NotInheritable Class ProcessMessageSource
 
     Public Overrides Function RetrieveMessage() As Object
         ' Returns the Process object, which is Nothing once Dispose has run while attached.
-        dtandled = True
+        retrieved = True
         Return pr
     End Function
 
@@ -181,7 +181,7 @@ Public NotInheritable Class ProcessMessageSource
     ''' <returns></returns>
     Public Overrides Function ToString() As String
         ' Nothing when the process had already exited during construction.
-        Return str
+        Return description
     End Function
 
 End Class
