@@ -52,7 +52,7 @@ Public Class AsyncResultMessageSource
     End Sub
 
     Public Overridable Function RetrieveMessage() As Object Implements IMessageSource.RetrieveMessage
-        Return CType(m_async, Object)
+        Return m_async
     End Function
 
     Public ReadOnly Property MessageReady() As Boolean Implements IMessageSource.MessageReady
