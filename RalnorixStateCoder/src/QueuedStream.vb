@@ -320,7 +320,7 @@ Public Class QueuedStream
 
         If Not m_isClosed Then
             ' ms is not empty and the lock is held, so Read returns without blocking.
-            o.readresult = Read(o.bufferarg, o.offsetarg, o.ctarg)
+            o.readresult = Read(o.bufferarg, o.offsetarg, o.countarg)
         Else
             ' Indicate that 0 bytes are available due to Queue closing
             o.readresult = 0
@@ -361,7 +361,7 @@ Public Class QueuedStream
         Friend finished As Boolean = False
         Friend bufferarg As Byte()
         Friend offsetarg As Integer
-        Friend ctarg As Integer
+        Friend countarg As Integer
         Friend userCallback As AsyncCallback
         Private userstate As Object
         Friend readresult As Integer
@@ -372,7 +372,7 @@ Public Class QueuedStream
 
             bufferarg = buffer
             offsetarg = offset
-            ctarg = count
+            countarg = count
             userCallback = callback
             userstate = state
             doneevent = New Threading.ManualResetEvent(False)
