@@ -341,12 +341,12 @@ Public Class QueuedStream
     End Sub
     Public Overrides Function EndRead(ByVal asyncResult As System.IAsyncResult) As Integer
 
-        Dim retval As QSTaskInfo = CType(asyncResult, QSTaskInfo)
+        Dim taskobj As QSTaskInfo = CType(asyncResult, QSTaskInfo)
 
         ' EndRead waits until an unfinished read completes, then returns its readresult.
-        If Not retval.IsCompleted Then retval.doneevent.WaitOne()
+        If Not taskobj.IsCompleted Then taskobj.doneevent.WaitOne()
 
-        Return retval.readresult
+        Return taskobj.readresult
     End Function
 
 
