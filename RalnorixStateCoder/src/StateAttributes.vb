@@ -39,10 +39,10 @@ End Class
         Dim curAssm As Assembly
         Dim Type As System.Type = Nothing
         Dim curTypeName As String = mName
-        Dim curTypes() As Assembly = AppDomain.CurrentDomain.GetAssemblies()
+        Dim curAssemblies() As Assembly = AppDomain.CurrentDomain.GetAssemblies()
 
         'find the assembly that contains our current type
-        For Each curAssm In curTypes
+        For Each curAssm In curAssemblies
             Type = curAssm.GetType(curTypeName)
             If Not (Type Is Nothing) Then Exit For
         Next
