@@ -89,28 +89,28 @@ Public NotInheritable Class ParsingClass
 
     End Sub
 
-    Private Sub Parsestripfront(ByVal sl As Integer, ByRef rb As Char())
+    Private Sub Parsestripfront(ByVal consumed As Integer, ByRef buffer As Char())
 
         ' A Nothing buffer, rather than an empty array, tells ProcessBytes that nothing
         ' remains to cache.
-        If sl = rb.Length Then
-            ' everything ahead of rb was succsessfully parsed
-            rb = Nothing
+        If consumed = buffer.Length Then
+            ' everything ahead of buffer was succsessfully parsed
+            buffer = Nothing
             Exit Sub
         End If
 
         ' A negative offset leaves the buffer unchanged.
-        If sl < 0 Then
+        If consumed < 0 Then
             Exit Sub
         End If
 
-        ' For example, with length 10 and sl 4, the new array has 6 elements holding
-        ' characters 4 to 9. With sl 0 the whole buffer is copied.
-        Dim newrb(rb.Length - sl - 1) As Char
+        ' For example, with length 10 and consumed 4, the new array has 6 elements holding
+        ' characters 4 to 9. With consumed 0 the whole buffer is copied.
+        Dim newbuffer(buffer.Length - consumed - 1) As Char
 
-        Array.Copy(rb, sl, newrb, 0, newrb.Length)
+        Array.Copy(buffer, consumed, newbuffer, 0, newbuffer.Length)
 
-        rb = newrb
+        buffer = newbuffer
 
     End Sub
 
