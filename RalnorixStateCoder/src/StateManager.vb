@@ -113,10 +113,10 @@ Public NotInheritable Class StateManager
         Dim bestthread As SMThread = Nothing
 
         ' The thread with the lowest GroupCount is chosen, and on a tie the earlier thread wins.
-        ' Threads reporting Integer.MaxValue are not counted in tc.
-        Dim usethread As Integer = Integer.MaxValue
-        Dim canduse As Integer
-        Dim tc As Integer
+        ' Threads reporting Integer.MaxValue are not counted in threadcount.
+        Dim bestcount As Integer = Integer.MaxValue
+        Dim groupcount As Integer
+        Dim threadcount As Integer
 
         If ttrace.Level = TraceLevel.Verbose Then
             Trace.WriteLine("FindThreadToUse:")
@@ -125,13 +125,13 @@ Public NotInheritable Class StateManager
 
         SyncLock mThreadPool.SyncRoot
             For Each thrd In mThreadPool
-                canduse = thrd.GroupCount
-                If canduse < Integer.MaxValue Then
-                    tc += 1
+                groupcount = thrd.GroupCount
+                If groupcount < Integer.MaxValue Then
+                    threadcount += 1
                 End If
-                If canduse < usethread Then
+                If groupcount < bestcount Then
                     bestthread = thrd
-                    usethread = canduse
+                    bestcount = groupcount
                 End If
             Next
         End SyncLock
@@ -143,7 +143,7 @@ Public NotInheritable Class StateManager
 
         ' The retry repeats until no more than mMaxThreadPoolSize threads report a GroupCount below
         ' Integer.MaxValue.
-        If tc > mMaxThreadPoolSize Then
+        If threadcount > mMaxThreadPoolSize Then
             'Already have the maximum number of active threads
             If ttrace.Level = TraceLevel.Verbose Then
                 Trace.WriteLine("FindThreadToUse: Max threads exceeded, marked one for deletion and trying again", "StateManager")
@@ -153,7 +153,7 @@ Public NotInheritable Class StateManager
             Return FindThreadToUse() 'Try again to find a thread
         End If
 
-        If canduse = 0 Then
+        If groupcount = 0 Then
             'Here we are saving time and resources by filling up threads before creating new ones
             Return bestthread
         End If
@@ -162,8 +162,8 @@ Public NotInheritable Class StateManager
         ' best GroupCount exceeds the threshold. With the defaults of 4 and 8, three counted threads
         ' whose lowest GroupCount is 9 return Nothing and a new thread is made. Four such threads
         ' return the best existing one.
-        If tc < mMaxThreadPoolSize Then
-            If usethread > mMaxActiveMachinesPerThread Then
+        If threadcount < mMaxThreadPoolSize Then
+            If bestcount > mMaxActiveMachinesPerThread Then
                 If ttrace.Level = TraceLevel.Verbose Then
                     Trace.WriteLine("FindThreadToUse: Requesting new thread", "StateManager")
                 End If
