@@ -26,7 +26,7 @@ Friend Class AdapterInfoReader
     Private Const ERROR_BUFFER_OVERFLOW As Integer = 111
 
     ''' <summary>
-    ''' These are the codes found in the Type field. ProcessNetsh accepts only Ethernet, token
+    ''' These are the codes found in the Type field. HashAdapterAddress accepts only Ethernet, token
     ''' ring and FDDI.
     ''' </summary>
     Private Const MIB_IF_TYPE_OTHER As Integer = 1
@@ -70,7 +70,7 @@ Friend Class AdapterInfoReader
         ' some tallies
         Public Index As Integer
         ''' <summary>
-        ''' This is compared with the MIB_IF_TYPE constants in ProcessNetsh.
+        ''' This is compared with the MIB_IF_TYPE constants in HashAdapterAddress.
         ''' </summary>
         Public Type As Integer
         Public DhcpEnabled As Integer
@@ -122,7 +122,7 @@ Friend Class AdapterInfoReader
     End Class
 
     ' --- Private Methods ---
-    Private Function ProcessNetsh(ByVal ipAdapterInfo As AdapterEntry, ByVal ids As Hashtable) As String
+    Private Function HashAdapterAddress(ByVal ipAdapterInfo As AdapterEntry, ByVal ids As Hashtable) As String
         ' Only the first AddressLength bytes are used, e.g. 6 bytes give 12 hex characters.
         ' Other adapter types return Nothing and are left out by the caller.
         Dim sb As New StringBuilder
@@ -154,7 +154,7 @@ Friend Class AdapterInfoReader
         If (ids IsNot Nothing) Then
             ids.Clear()
         End If
-        Dim ase As String
+        Dim addressHash As String
         Dim size As Integer = 0
         Dim pInfo As [IntPtr]
 
@@ -201,9 +201,9 @@ Friend Class AdapterInfoReader
                     ' IpAdapterInfoPtr
                     Dim ipAdapterInfo As AdapterEntry = DirectCast(Runtime.InteropServices.Marshal.PtrToStructure(IpAdapterInfoPtr, GetType(AdapterEntry)), AdapterEntry)
 
-                    ase = ProcessNetsh(ipAdapterInfo, ids)
-                    If ase IsNot Nothing Then
-                        arr.Add(ase)
+                    addressHash = HashAdapterAddress(ipAdapterInfo, ids)
+                    If addressHash IsNot Nothing Then
+                        arr.Add(addressHash)
                     End If
 
                     ' Next adapter in the list
