@@ -115,7 +115,7 @@ Friend Class AdapterInfoReader
         Public SecondaryWinsMaskString As String
         Public SecondaryWinsContext As Integer
 
-        ' Lease DateTimeespan
+        ' Lease Timespan
         Public LeaseObtained As Integer
         Public LeaseExpires As Integer
 
