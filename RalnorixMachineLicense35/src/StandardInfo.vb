@@ -14,14 +14,14 @@ Friend MustInherit Class IdentifierBase
     ''' Nothing, and a raw value already present keeps its first hash; Hashtable.Add would
     ''' otherwise throw on the duplicate key.
     ''' </summary>
-    Protected Sub AddValue(val As String, name As String)
+    Protected Sub AddValue(val As String, hash As String)
         If (_validators Is Nothing) Then
             Return
         End If
         If (_validators.ContainsKey(val)) Then
             Return
         End If
-        _validators.Add(val, name)
+        _validators.Add(val, hash)
     End Sub
 
     ''' <summary>
