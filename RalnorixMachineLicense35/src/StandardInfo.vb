@@ -218,8 +218,8 @@ Friend Class NicMacIdentifier
 
             ' The fallback clears and refills the same table, so entries added before the
             ' exception are dropped.
-            Dim drop As New AdapterInfoReader
-            Return drop.GetMacAddresses(ValueTable)
+            Dim adapterReader As New AdapterInfoReader
+            Return adapterReader.GetMacAddresses(ValueTable)
 
         End Get
     End Property
