@@ -26,10 +26,10 @@ Friend Class BaseBoardInfo
             End Try
         End If
         ' Create WMI query object
-        Dim objmobils As New ManagementObjectSearcher("SELECT * FROM Win32_BaseBoard")
+        Dim searcher As New ManagementObjectSearcher("SELECT * FROM Win32_BaseBoard")
 
 
-        Dim enumCPU As ManagementObjectCollection = objmobils.Get
+        Dim enumCPU As ManagementObjectCollection = searcher.Get
         Dim mo As ManagementObject
         Dim name As String
 

@@ -253,14 +253,14 @@ Friend Class BiosSerialIdentifier
             End If
 
             ' Create WMI query object
-            Dim objmobils As New System.Management.ManagementObjectSearcher("SELECT * FROM Win32_BIOS")
+            Dim searcher As New System.Management.ManagementObjectSearcher("SELECT * FROM Win32_BIOS")
 
             'Set the timeout avoidance
-            objmobils.Options.Timeout = Management.ManagementOptions.InfiniteTimeout
+            searcher.Options.Timeout = Management.ManagementOptions.InfiniteTimeout
             ' The call blocks until WMI has the full result instead of returning at once.
-            objmobils.Options.ReturnImmediately = False
+            searcher.Options.ReturnImmediately = False
 
-            Dim enumBIOS As System.Management.ManagementObjectCollection = objmobils.Get
+            Dim enumBIOS As System.Management.ManagementObjectCollection = searcher.Get
             Dim mo As System.Management.ManagementObject = Nothing
 
             ' Only the first BIOS instance is used, because every path in the Try returns. A
@@ -287,7 +287,7 @@ Friend Class BiosSerialIdentifier
                 Finally
                     ' Free resources
                     enumBIOS.Dispose()
-                    objmobils.Dispose()
+                    searcher.Dispose()
                 End Try
             Next
 
