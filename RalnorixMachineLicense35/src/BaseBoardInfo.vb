@@ -29,13 +29,13 @@ Friend Class BaseBoardInfo
         Dim searcher As New ManagementObjectSearcher("SELECT * FROM Win32_BaseBoard")
 
 
-        Dim enumCPU As ManagementObjectCollection = searcher.Get
+        Dim enumBaseBoard As ManagementObjectCollection = searcher.Get
         Dim mo As ManagementObject
         Dim name As String
 
         ' With several rows, the last non-empty product and manufacturer win. A value of
         ' Nothing compares equal to "" and is skipped.
-        For Each mo In enumCPU
+        For Each mo In enumBaseBoard
             name = mo("Product")
 
             If (name <> "") Then
