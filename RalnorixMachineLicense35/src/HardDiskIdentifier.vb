@@ -22,15 +22,15 @@ Friend Class HardDiskIdentifier
                 End Try
             End If
             ' This is Nothing when no fixed IDE or SCSI disk is found.
-            Dim arr As ArrayList = DiskDriveInfo.GetDiskDrives
-            Dim str As List(Of String)
+            Dim drives As ArrayList = DiskDriveInfo.GetDiskDrives
+            Dim hashes As List(Of String)
             Dim devtxt As String
             Dim rval As String
 
-            str = New List(Of String)
+            hashes = New List(Of String)
             ClearValues()
-            If arr IsNot Nothing Then
-                For Each drive As DiskDriveInfo In arr
+            If drives IsNot Nothing Then
+                For Each drive As DiskDriveInfo In drives
                     ' Drives without a serial are skipped. In Visual Basic, comparing with ""
                     ' is also true for Nothing.
                     If drive.SerialNumber = "" Then
@@ -41,13 +41,13 @@ Friend Class HardDiskIdentifier
                     devtxt = drive.Model & drive.SerialNumber
                     rval = Convert.ToBase64String(LicenseCrypto2.Sha256Hash(devtxt, False))
                     AddValue(devtxt, rval)
-                    str.Add(rval)
+                    hashes.Add(rval)
                 Next
             End If
             ' When no drive is usable, this returns Nothing rather than an empty array, as the
             ' other identifiers do.
-            If (str.Count > 0) Then
-                Return str.ToArray
+            If (hashes.Count > 0) Then
+                Return hashes.ToArray
             Else
                 Return Nothing
             End If
