@@ -37,13 +37,13 @@ Friend Class RootVolumeIdentifier
             If (GetVolumeInformation(driveName, 0, 0, VolSerial, 0, 0, 0, 0)) Then
                 ' Hex gives uppercase digits without leading zeros. A negative Integer shows
                 ' as its 32-bit pattern, e.g. -1 gives "FFFFFFFF".
-                Dim sh As String = Hex(VolSerial)
+                Dim serialHex As String = Hex(VolSerial)
 
-                Dim rval As String = Convert.ToBase64String(LicenseCrypto2.Sha256Hash(sh, False))
+                Dim rval As String = Convert.ToBase64String(LicenseCrypto2.Sha256Hash(serialHex, False))
 
 
                 ClearValues()
-                AddValue(sh, rval)
+                AddValue(serialHex, rval)
 
                 Return New String() {rval}
             End If
