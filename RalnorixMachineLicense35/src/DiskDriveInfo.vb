@@ -75,7 +75,7 @@ Friend Class DiskDriveInfo
         End If
 
         Dim mo As ManagementObject
-        Dim Device As String
+        Dim InterfaceType As String
         Dim MediaType As String
 
 
@@ -86,17 +86,17 @@ Friend Class DiskDriveInfo
         ' with "Fixed hard disk". USB and removable media are skipped.
         For Each mo In WMI.Get
 
-            Device = TryCast(mo("InterfaceType"), String)
+            InterfaceType = TryCast(mo("InterfaceType"), String)
             MediaType = TryCast(mo("MediaType"), String)
 
-            If (Device IsNot Nothing) Then
-                If (Device = "IDE" OrElse Device = "SCSI") Then
+            If (InterfaceType IsNot Nothing) Then
+                If (InterfaceType = "IDE" OrElse InterfaceType = "SCSI") Then
                     If MediaType Is Nothing OrElse MediaType.StartsWith("Fixed hard disk") Then
 
                         DiskDev = New DiskDriveInfo
 
                         DiskDev.Model = mo("Model")
-                        DiskDev.Type = Device
+                        DiskDev.Type = InterfaceType
                         ' Use this to search for physical disks and get their serials
                         DiskDev.DeviceId = mo("DeviceID")
                         DiskDev.Manufacturer = mo("Manufacturer")
