@@ -36,7 +36,7 @@ Public Class SaveLicenseEventArgs
 
     'LicenseFilePath will be the full path to the custom location for the Desa.LicString file later
 
-    Private LicString_Path As String
+    Private LicenseFilePath_ As String
     Private IsolatedStorageName_ As String
     Private xdoc As XmlDocument
     Private SaveMode_ As SaveLicenseModes
@@ -44,10 +44,10 @@ Public Class SaveLicenseEventArgs
 
     Public Property LicenseFilePath() As String
         Get
-            Return LicString_Path
+            Return LicenseFilePath_
         End Get
         Set(ByVal value As String)
-            LicString_Path = value
+            LicenseFilePath_ = value
         End Set
     End Property
 
@@ -87,7 +87,7 @@ Public Class SaveLicenseEventArgs
         ' NullReferenceException here.
         xdoc = DirectCast(doc.Clone(), XmlDocument)
         IsolatedStorageName_ = Nothing
-        LicString_Path = licpath
+        LicenseFilePath_ = licpath
         ' New event data always starts in disk mode, and a handler sets SaveLicenseMode to
         ' choose otherwise.
         SaveMode_ = SaveLicenseModes.SaveToDisk
@@ -107,7 +107,7 @@ Public Class SaveLicenseEventArgs
         Dim k As New SaveLicenseEventArgs
         k.DontOverwriteExistingLicense_ = DontOverwriteExistingLicense_
         k.IsolatedStorageName_ = IsolatedStorageName_
-        k.LicString_Path = LicString_Path
+        k.LicenseFilePath_ = LicenseFilePath_
         k.SaveMode_ = SaveMode_
         k.xdoc = DirectCast(xdoc.Clone(), XmlDocument)
         Return k
