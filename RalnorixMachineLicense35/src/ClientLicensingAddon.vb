@@ -104,13 +104,13 @@ Public Class SaveLicenseEventArgs
     End Sub
 
     Public Function Clone() As Object Implements ICloneable.Clone
-        Dim k As New SaveLicenseEventArgs
-        k.DontOverwriteExistingLicense_ = DontOverwriteExistingLicense_
-        k.IsolatedStorageName_ = IsolatedStorageName_
-        k.LicenseFilePath_ = LicenseFilePath_
-        k.SaveMode_ = SaveMode_
-        k.xdoc = DirectCast(xdoc.Clone(), XmlDocument)
-        Return k
+        Dim copy As New SaveLicenseEventArgs
+        copy.DontOverwriteExistingLicense_ = DontOverwriteExistingLicense_
+        copy.IsolatedStorageName_ = IsolatedStorageName_
+        copy.LicenseFilePath_ = LicenseFilePath_
+        copy.SaveMode_ = SaveMode_
+        copy.xdoc = DirectCast(xdoc.Clone(), XmlDocument)
+        Return copy
     End Function
 End Class
 
