@@ -250,10 +250,10 @@ Public ReadOnly Property ToolTipControl() As ToolTip
         'now parse it. If we are not using a licensing class, we pass back 
         ' the pasted text so long as its valid.
         Me.InstallCode = cbString
-        ' pasted forces GotFocusHandler to report complete or incomplete even when the text did
+        ' pasted forces CheckText to report complete or incomplete even when the text did
         ' not change.
         pasted = True
-        GotFocusHandler()
+        CheckText()
         pasted = False
     End Sub
 
@@ -295,7 +295,7 @@ Public ReadOnly Property ToolTipControl() As ToolTip
             Dim last As Integer = 0
             Dim letter As Char = UCase(e.KeyChar)
             Dim oldlength As Integer = Me.InstallationCode.Length
-            ' ChrW(22) is Ctrl+V. After the paste the code falls through, and GotFocusHandler
+            ' ChrW(22) is Ctrl+V. After the paste the code falls through, and CheckText
             ' raises the event because pasted is set.
             If e.KeyChar = ChrW(22) AndAlso pasteEnabled Then
                 Dim cbString As String = ClipboardContents()
@@ -312,7 +312,7 @@ Public ReadOnly Property ToolTipControl() As ToolTip
             End If
 
             ignoreEvents = True
-            GotFocusHandler()
+            CheckText()
             Dim box As TextBox = CType(sender, TextBox)
             Dim boxIndex As Integer = Array.IndexOf(TextBoxes, box)
             ' Only ASCII digits and A to Z are kept. Every other key except backspace is swallowed
@@ -415,7 +415,7 @@ Public ReadOnly Property ToolTipControl() As ToolTip
     ''' Returns the concatenated code
     ''' </summary>
     ''' <remarks>Handles setting focus based on code length.</remarks>
-    Private Function GotFocusHandler() As String
+    Private Function CheckText() As String
         ' TextChanged fires while ShowCode rewrites the boxes and while this method runs. These
         ' flags stop that from re-entering.
         If settingCode OrElse settingText Then
@@ -516,11 +516,11 @@ Public ReadOnly Property ToolTipControl() As ToolTip
 
 
     ''' <summary>
-    ''' Every box's changes go through GotFocusHandler so the stored code follows edits made outside
+    ''' Every box's changes go through CheckText so the stored code follows edits made outside
     ''' KeyPressHandler.
     ''' </summary>
     Private Sub OnTextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FifthEntryBox.TextChanged, SecondEntryBox.TextChanged, FourthEntryBox.TextChanged, SixthEntryBox.TextChanged, ThirdEntryBox.TextChanged, FirstEntryBox.TextChanged
-        GotFocusHandler()
+        CheckText()
 
     End Sub
 End Class
