@@ -267,11 +267,11 @@ Public ReadOnly Property ToolTipControl() As ToolTip
         If Thread.CurrentThread.GetApartmentState() = ApartmentState.STA Then
             Return Clipboard.GetText()
         Else
-            Dim sharedString As New Thread(AddressOf SharedClipboard)
-            sharedString.SetApartmentState(ApartmentState.STA)
+            Dim clipboardThread As New Thread(AddressOf SharedClipboard)
+            clipboardThread.SetApartmentState(ApartmentState.STA)
             Dim s As New StringBuilder
-            sharedString.Start(s)
-            sharedString.Join()
+            clipboardThread.Start(s)
+            clipboardThread.Join()
             Return s.ToString()
         End If
     End Function
