@@ -134,12 +134,12 @@ Public ReadOnly Property ToolTipControl() As ToolTip
             Dim keys As MatchCollection = Regex.Matches(Value, LicenseKeyRegEx)
             If keys.Count > 0 Then
                 Dim g As GroupCollection = keys(0).Groups
-                Dim sb As String = g(1).Value & g(2).Value & g(3).Value & g(4).Value & g(5).Value & g(6).Value
+                Dim code As String = g(1).Value & g(2).Value & g(3).Value & g(4).Value & g(5).Value & g(6).Value
                 g = Nothing
                 ' ignoreEvents is set while the boxes are rewritten, so this setter raises no
                 ' event itself. doPaste raises one afterwards.
                 ignoreEvents = True
-                InstallationCode = sb
+                InstallationCode = code
                 ShowCode()
                 ignoreEvents = False
                 lastSetTime = Now
