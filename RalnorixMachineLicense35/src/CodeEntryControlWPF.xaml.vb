@@ -13,7 +13,7 @@ Partial Public Class CodeEntryControlWPF
     ''' Six boxes in on-screen order. ConnectEditContext fills them in New, so the properties and
     ''' ClearText can use them before the first Loaded.
     ''' </summary>
-    Private teboxes(5) As TextBox
+    Private textBoxes(5) As TextBox
     Private lines(4) As Line
 
     ''' <summary>
@@ -82,7 +82,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
             Dim i As Integer = 0
             Do
                 MyBase.ToolTip = value
-                teboxes(i).ToolTip = value
+                textBoxes(i).ToolTip = value
                 i = i + 1
             Loop While i <= 5
         End Set
@@ -152,7 +152,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
         ' LicenseCodeEntered.
         settingcode = True
         For i = 0 To 5
-            teboxes(i).Clear()
+            textBoxes(i).Clear()
         Next
         fulltext = ""
         settingcode = False
@@ -170,13 +170,13 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
 
         ' New calls this, and Loaded again each time it fires (also on re-parenting). The mapping
         ' and menu are assigned only the first time.
-        If teboxes(0) Is Nothing Then
-            teboxes(0) = Entry1
-            teboxes(1) = Entry2
-            teboxes(2) = Entry3
-            teboxes(3) = Entry4
-            teboxes(4) = Entry5
-            teboxes(5) = Entry6
+        If textBoxes(0) Is Nothing Then
+            textBoxes(0) = Entry1
+            textBoxes(1) = Entry2
+            textBoxes(2) = Entry3
+            textBoxes(3) = Entry4
+            textBoxes(4) = Entry5
+            textBoxes(5) = Entry6
             lines(0) = Line1
             lines(1) = Line2
             lines(2) = Line3
@@ -184,7 +184,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
             lines(4) = Line5
 
             For i As Integer = 0 To 5
-                teboxes(i).ContextMenu = EditContextMenu
+                textBoxes(i).ContextMenu = EditContextMenu
             Next
         End If
     End Sub
@@ -253,7 +253,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
                 Exit Sub
             End If
 
-            Dim boxidx As Integer = Array.IndexOf(teboxes, textbox)
+            Dim boxidx As Integer = Array.IndexOf(textBoxes, textbox)
 
             Select Case c
                 Case "0"c To "9"c
@@ -271,7 +271,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
 
             'Compute offset into fulltext.
             For codelength = 0 To boxidx - 1
-                insertionPoint = insertionPoint + teboxes(codelength).Text.Length
+                insertionPoint = insertionPoint + textBoxes(codelength).Text.Length
             Next
 
             insertionPoint = insertionPoint + textbox.SelectionStart
@@ -283,7 +283,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
             Else
                 ' A full box without a selection takes no more characters, even if later boxes
                 ' have room.
-                If teboxes(boxidx).Text.Length >= 5 Then
+                If textBoxes(boxidx).Text.Length >= 5 Then
                     e.Handled = True
                     Exit Sub
                 End If
@@ -348,14 +348,14 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
                 Exit Sub
             End If
 
-            Dim boxidx As Integer = Array.IndexOf(teboxes, textbox)
+            Dim boxidx As Integer = Array.IndexOf(textBoxes, textbox)
 
             If e.Key = Key.Back Then
                 Dim updatedvalue As String
                 If fulltext.Length > 0 Then
                     'Compute offset into fulltext.
                     For codelength = 0 To boxidx - 1
-                        insertionPoint = insertionPoint + teboxes(codelength).Text.Length
+                        insertionPoint = insertionPoint + textBoxes(codelength).Text.Length
                     Next
                     insertionPoint = insertionPoint + textbox.SelectionStart
 
@@ -417,7 +417,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
         Dim sb As New StringBuilder
 
         For i As Integer = 0 To 5
-            sb.Append(teboxes(i).Text)
+            sb.Append(textBoxes(i).Text)
         Next
         result = sb.ToString()
 
@@ -464,7 +464,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
 
             'Clear entire control
             For loc = 0 To 5
-                teboxes(loc).Text = ""
+                textBoxes(loc).Text = ""
             Next
 
             For loc = 0 To 5
@@ -472,11 +472,11 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
                 If val.Length > 5 Then
                     val = val.Substring(0, 5)
                 End If
-                teboxes(loc).Text = val
+                textBoxes(loc).Text = val
 
                 If val.Length < 5 Then
-                    teboxes(loc).Focus()
-                    teboxes(loc).Select(val.Length, 0)
+                    textBoxes(loc).Focus()
+                    textBoxes(loc).Select(val.Length, 0)
                     Exit Sub
                 End If
 
@@ -495,7 +495,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
     ''' Focus arriving from outside the boxes goes to Entry1. Moves between boxes are left alone.
     ''' </summary>
     Private Sub CheckTextEnter(ByVal sender As Object, ByVal e As System.Windows.Input.KeyboardFocusChangedEventArgs) Handles Me.GotKeyboardFocus
-        For Each txb As TextBox In teboxes
+        For Each txb As TextBox In textBoxes
             If e.OldFocus Is txb Then Exit Sub
             If e.NewFocus Is txb Then Exit Sub
         Next
