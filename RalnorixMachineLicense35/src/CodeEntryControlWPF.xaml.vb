@@ -235,7 +235,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
     ''' Typing in any box is handled here. The character is inserted into fulltext, the boxes are
     ''' redrawn, and e.Handled stops the TextBox from inserting it too.
     ''' </summary>
-    Private Sub TxtEntry1_Enter(ByVal sender As Object, ByVal e As System.Windows.Input.TextCompositionEventArgs) Handles EntryHolder.PreviewTextInput
+    Private Sub EntryHolder_PreviewTextInput(ByVal sender As Object, ByVal e As System.Windows.Input.TextCompositionEventArgs) Handles EntryHolder.PreviewTextInput
         Dim insertionPoint As Integer = 0
         Dim codelength As Integer
         ' Only the first character of the composition is considered.
@@ -318,7 +318,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
         End Try
     End Sub
 
-    Private Sub TxtEntry1_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles EntryHolder.PreviewKeyDown
+    Private Sub EntryHolder_PreviewKeyDown(ByVal sender As Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles EntryHolder.PreviewKeyDown
         Dim insertionPoint As Integer = 0
         Dim codelength As Integer
         Dim orglen As Integer = fulltext.Length
@@ -494,7 +494,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
     ''' <summary>
     ''' Focus arriving from outside the boxes goes to Entry1. Moves between boxes are left alone.
     ''' </summary>
-    Private Sub CheckTextEnter(ByVal sender As Object, ByVal e As System.Windows.Input.KeyboardFocusChangedEventArgs) Handles Me.GotKeyboardFocus
+    Private Sub CodeEntryControlWPF_GotKeyboardFocus(ByVal sender As Object, ByVal e As System.Windows.Input.KeyboardFocusChangedEventArgs) Handles Me.GotKeyboardFocus
         For Each txb As TextBox In textBoxes
             If e.OldFocus Is txb Then Exit Sub
             If e.NewFocus Is txb Then Exit Sub
