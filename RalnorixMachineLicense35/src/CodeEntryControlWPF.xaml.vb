@@ -237,7 +237,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
     ''' </summary>
     Private Sub EntryHolder_PreviewTextInput(ByVal sender As Object, ByVal e As System.Windows.Input.TextCompositionEventArgs) Handles EntryHolder.PreviewTextInput
         Dim insertionPoint As Integer = 0
-        Dim codelength As Integer
+        Dim index As Integer
         ' Only the first character of the composition is considered.
         Dim c As Char = UCase(e.Text(0))
         Dim orglen As Integer = fulltext.Length
@@ -270,8 +270,8 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
             End If
 
             'Compute offset into fulltext.
-            For codelength = 0 To boxidx - 1
-                insertionPoint = insertionPoint + textBoxes(codelength).Text.Length
+            For index = 0 To boxidx - 1
+                insertionPoint = insertionPoint + textBoxes(index).Text.Length
             Next
 
             insertionPoint = insertionPoint + textbox.SelectionStart
@@ -320,7 +320,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
 
     Private Sub EntryHolder_PreviewKeyDown(ByVal sender As Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles EntryHolder.PreviewKeyDown
         Dim insertionPoint As Integer = 0
-        Dim codelength As Integer
+        Dim index As Integer
         Dim orglen As Integer = fulltext.Length
 
         Try
@@ -354,8 +354,8 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
                 Dim updatedvalue As String
                 If fulltext.Length > 0 Then
                     'Compute offset into fulltext.
-                    For codelength = 0 To boxidx - 1
-                        insertionPoint = insertionPoint + textBoxes(codelength).Text.Length
+                    For index = 0 To boxidx - 1
+                        insertionPoint = insertionPoint + textBoxes(index).Text.Length
                     Next
                     insertionPoint = insertionPoint + textbox.SelectionStart
 
