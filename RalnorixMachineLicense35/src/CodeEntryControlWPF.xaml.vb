@@ -21,7 +21,7 @@ Partial Public Class CodeEntryControlWPF
     ''' </summary>
     Private fulltext As String = ""
 
-    Private cliclient As ClientLicense
+    Private licensing As ClientLicense
     Private enablepastevalue As Boolean = True
     ''' <summary>
     ''' While set, CheckText still rebuilds the code from the boxes but raises no event and leaves
@@ -51,10 +51,10 @@ Partial Public Class CodeEntryControlWPF
     System.ComponentModel.Description("Licensing component to use for verification")> _
        Public Property License() As ClientLicense
         Get
-            License = cliclient
+            License = licensing
         End Get
         Set(ByVal value As ClientLicense)
-            cliclient = value
+            licensing = value
         End Set
     End Property
 
@@ -102,7 +102,7 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
             sb.Append(fulltext.Substring(25))
             Dim result As String = sb.ToString()
 
-            If cliclient IsNot Nothing AndAlso cliclient.VerifyInstallationCode(result) = False Then
+            If licensing IsNot Nothing AndAlso licensing.VerifyInstallationCode(result) = False Then
                 Return Nothing
             End If
 
@@ -297,8 +297,8 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
 
             ' The event fires on reaching 26 and on leaving it, not on every keystroke.
             If fulltext.Length = 26 Then
-                If Me.cliclient IsNot Nothing Then
-                    RaiseEvent LicenseCodeEntered(Me, New CodeEntryEventArgs(True, Me.cliclient.VerifyInstallationCode(Me.InstallCode)))
+                If Me.licensing IsNot Nothing Then
+                    RaiseEvent LicenseCodeEntered(Me, New CodeEntryEventArgs(True, Me.licensing.VerifyInstallationCode(Me.InstallCode)))
                 Else
                     RaiseEvent LicenseCodeEntered(Me, New CodeEntryEventArgs(False, True))
                 End If
@@ -426,8 +426,8 @@ System.ComponentModel.Description("Enable pasting of license keys")> _
         If (pasting = True) OrElse (result <> fulltext AndAlso settingcode = False) Then
 
             If result.Length = 26 Then
-                If Me.cliclient IsNot Nothing Then
-                    RaiseEvent LicenseCodeEntered(Me, New CodeEntryEventArgs(True, Me.cliclient.VerifyInstallationCode(Me.InstallCode)))
+                If Me.licensing IsNot Nothing Then
+                    RaiseEvent LicenseCodeEntered(Me, New CodeEntryEventArgs(True, Me.licensing.VerifyInstallationCode(Me.InstallCode)))
                 Else
                     RaiseEvent LicenseCodeEntered(Me, New CodeEntryEventArgs(False, True))
                 End If
