@@ -210,7 +210,7 @@ Public Class ServerDataEntry
                             ' retcode is still 0 here, because any blocking result leaves the
                             ' loop before another plug-in runs. A plug-in exception therefore
                             ' always returns 10000.
-                            Return CType(10000 + (retcode * 100), SigningResults)
+                            Return CType(SigningResults.PluginBlock + (retcode * 100), SigningResults)
                         End Try
 
                         If sr <> SigningResults.Success Then
@@ -225,7 +225,7 @@ Public Class ServerDataEntry
         Next
 
         ' sr must be added after the offset; it is the plug-in's own SigningResults value.
-        If sr <> SigningResults.Success Then Return CType(10000 + (retcode * 100) + sr, SigningResults)
+        If sr <> SigningResults.Success Then Return CType(SigningResults.PluginBlock + (retcode * 100) + sr, SigningResults)
         ' When every plug-in returned Success, or none ran, this returns the zero value of
         ' SigningResults.
         Return Nothing

@@ -1097,7 +1097,7 @@ Public Class ServiceSupport
                 ' Plugin results keep their full value, including the 10000 base. For example,
                 ' plugin code 5 arrives as 10005 in PluginResult, and Results becomes
                 ' PluginBlock.
-                If Results >= 10000 Then
+                If Results >= SigningResults.PluginBlock Then
                     PluginResult = CInt(Results)
                     Results = SigningResults.PluginBlock
                 End If
@@ -1151,7 +1151,7 @@ Public Class ServiceSupport
 
                 ' Plugin results are moved before the success check. A plugin block here
                 ' therefore ends in Return Nothing with Results set to PluginBlock.
-                If Results >= 10000 Then
+                If Results >= SigningResults.PluginBlock Then
                     PluginResult = CInt(Results)
                     Results = SigningResults.PluginBlock
                 End If
@@ -1192,7 +1192,7 @@ Public Class ServiceSupport
                 ReportError("Registering license certificate at " & Now.ToString, TraceLevel.Verbose)
                 newstream = Cert.GetSignedBytes(Results, fact, True)
 
-                If Results >= 10000 Then
+                If Results >= SigningResults.PluginBlock Then
                     PluginResult = CInt(Results)
                     Results = SigningResults.PluginBlock
                 End If
@@ -1256,7 +1256,7 @@ Public Class ServiceSupport
 
             ' Plugin results are checked before success. A plugin block while the certificate
             ' is built returns Nothing with PluginBlock.
-            If Results >= 10000 Then
+            If Results >= SigningResults.PluginBlock Then
                 PluginResult = CInt(Results)
                 Results = SigningResults.PluginBlock
             End If
@@ -1275,7 +1275,7 @@ Public Class ServiceSupport
             Try
                 ' False signs a new registration; UpdateLicense passes True.
                 newstream = Cert.GetSignedXmlString(Results, fact, False)
-                If Results >= 10000 Then
+                If Results >= SigningResults.PluginBlock Then
                     PluginResult = CInt(Results)
                     Results = SigningResults.PluginBlock
                 End If
@@ -1351,7 +1351,7 @@ Public Class ServiceSupport
                 Cert.ServerLicenseLevel = _engine.LicenseType
             End If
 
-            If Results >= 10000 Then
+            If Results >= SigningResults.PluginBlock Then
                 PluginResult = CInt(Results)
                 Results = SigningResults.PluginBlock
             End If
@@ -1384,7 +1384,7 @@ Public Class ServiceSupport
 
             Try
                 newstream = Cert.GetSignedXmlString(Results, fact, True)
-                If Results >= 10000 Then
+                If Results >= SigningResults.PluginBlock Then
                     PluginResult = CInt(Results)
                     Results = SigningResults.PluginBlock
                 End If
@@ -1440,7 +1440,7 @@ Public Class ServiceSupport
 
             ' This method has no PluginResult parameter, so the plugin code is lost.
             ' PluginBlock then fails the success check below.
-            If Results >= 10000 Then
+            If Results >= SigningResults.PluginBlock Then
                 Results = SigningResults.PluginBlock
             End If
 
