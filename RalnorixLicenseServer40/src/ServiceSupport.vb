@@ -90,10 +90,10 @@ Public Class ServiceSupport
             _configDocument = config
             ' dir points at the config file itself, so Parent is the folder that holds it. For
             ' example, C:\site\bin\Server.dll.config gives C:\site\bin.
-            _pluginsFolder = CStr(dir.Parent.FullName)
+            _pluginsFolder = dir.Parent.FullName
             ' The plugins subfolder is preferred only when it already exists. C:\site\bin
             ' becomes C:\site\bin\plugins; otherwise the assembly folder is used as is.
-            If Directory.Exists(CStr(_pluginsFolder + "\plugins")) Then _pluginsFolder = _pluginsFolder + "\plugins"
+            If Directory.Exists(_pluginsFolder + "\plugins") Then _pluginsFolder = _pluginsFolder + "\plugins"
         Catch ex As Exception
             ReportError("Error loading config file: " + globalFilename + ", path: " + _pluginsFolder, ex, TraceLevel.Warning)
         End Try
@@ -474,9 +474,7 @@ Public Class ServiceSupport
         ValidateLicense()
         Dim m As New LicenseStore(_connectionString, _connectionType)
         Try
-            Dim resxinfo As Byte() = m.GetResourceBytes(appname, ServerUrl)
-
-            Return resxinfo
+            Return m.GetResourceBytes(appname, ServerUrl)
         Catch ex As Exception
             Throw ex
         Finally
@@ -740,8 +738,7 @@ Public Class ServiceSupport
         ValidateLicense()
         Dim m As New LicenseStore(_connectionString, _connectionType)
         Try
-            Dim ds As DataSet = m.GetInstallKeyInfo(Appname, InstallCode)
-            Return ds
+            Return m.GetInstallKeyInfo(Appname, InstallCode)
         Catch ex As Exception
             Throw ex
         Finally
@@ -839,9 +836,7 @@ Public Class ServiceSupport
         ValidateLicense()
         Dim m As New LicenseStore(_connectionString, _connectionType)
         Try
-            Dim ds As DataSet
-            ds = m.GetAllInstallKeys(UniqueInstallGUID)
-            Return ds
+            Return m.GetAllInstallKeys(UniqueInstallGUID)
         Catch ex As Exception
             Throw ex
         Finally
