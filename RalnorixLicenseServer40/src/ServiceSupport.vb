@@ -520,7 +520,7 @@ Public Class ServiceSupport
         End If
 
         ' Only the values 0, 1 and 2 are accepted.
-        If defaultcomparealgorithm < 0 OrElse defaultcomparealgorithm > 2 Then
+        If defaultcomparealgorithm < BuiltInMatchAlgorithms.originalloose OrElse defaultcomparealgorithm > BuiltInMatchAlgorithms.tight Then
             'Argument exception
             Throw New ArgumentException(MachineLicenseException.GetLocalizedString("InvalidParameter"), "DefaultCompareAlgorithm")
         End If
