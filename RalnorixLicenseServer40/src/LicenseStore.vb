@@ -21,17 +21,17 @@ Friend Class LicenseStore
 
     ' Store the connection type and string
     Private m_ConnectionType As ConnectionKind
-    Private m_ls_ConnectionString As String
+    Private m_ConnectionString As String
 
     ' The key size used when generating signature keys
-    Private _MaximumSigningResourceLength As Integer = 1024
+    Private _SignatureKeySize As Integer = 1024
 
 #End Region
 
     'Connection accessor
     Friend ReadOnly Property ConnectionString() As String
         Get
-            Return m_ls_ConnectionString
+            Return m_ConnectionString
         End Get
     End Property
 
@@ -308,12 +308,12 @@ Friend Class LicenseStore
 
         'Store passed-in variables
         m_ConnectionType = ConnectionType
-        m_ls_ConnectionString = ConnectionString
+        m_ConnectionString = ConnectionString
 
         ' Try to create the necessary connection
         Try
             ' The connection is opened here and stays open until Dispose.
-            _Connection = DatabaseHelper.CreateConnection(m_ls_ConnectionString, ConnectionType)
+            _Connection = DatabaseHelper.CreateConnection(m_ConnectionString, ConnectionType)
 
             _Connection.Open()
         Catch errinv As InvalidOperationException
@@ -530,7 +530,7 @@ Friend Class LicenseStore
             Datarow.Item("DemoExpirationDays") = DemoDays
             Datarow.Item("ApplicationPassword") = AppPassword
             ' Each application gets its own newly generated signature key at creation.
-            Datarow.Item("SignatureKey") = LicenseCrypto.GenerateKeyXml(_MaximumSigningResourceLength)
+            Datarow.Item("SignatureKey") = LicenseCrypto.GenerateKeyXml(_SignatureKeySize)
             Datarow.Item("SubscriptionExpirationDays") = SubscriptionDays
             Datarow.Item("DefaultCompareAlgorithm") = DefaultCompareAlgorithm
 
