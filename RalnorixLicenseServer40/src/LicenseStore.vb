@@ -88,7 +88,7 @@ Friend Class LicenseStore
 
     Friend Function GetApplicationPassword(ByVal AppName As String) As String
         ' The cache is keyed by lower case name, so lookups are case-insensitive.
-        If Not m_Passwords.ContainsKey(AppName.ToLower().ToLower()) Then
+        If Not m_Passwords.ContainsKey(AppName.ToLower()) Then
             LoadApplicationPassword(AppName)
         End If
 
@@ -1680,7 +1680,7 @@ Friend Class LicenseStore
             ' early returns and the ServerError path, unless loadedtype is zero or notifications
             ' are suppressed. Any failure while notifying is swallowed, so it cannot change the
             ' returned result.
-            If loadedtype <> 0 Then
+            If loadedtype <> DataEntryTypes.NoEntry Then
                 Try
                     If Not SuppressNotifications Then
                         OnLicenseEntered(AppName, IdentityCertificate, loadedtype) 'Fire event to interested parties
