@@ -897,7 +897,7 @@ Friend Class MetadataXmlConverter
     ''' <summary>
     ''' An element of the given name holding the dictionary in DictionarySerializer's XML form.
     ''' </summary>
-    Friend Shared Function kl(ByVal metadata As IDictionary, ByVal name As String) As XElement
+    Friend Shared Function ToXElement(ByVal metadata As IDictionary, ByVal name As String) As XElement
         Return New XElement(XName.Get(name), XElement.Parse(DictionarySerializer.Serialize(metadata)))
     End Function
 End Class

@@ -75,10 +75,10 @@ Friend Class LicensePluginSupport
 
 
             'Build metadata in XML format
-            .Add(If(_installCodeServerData Is Nothing, Nothing, MetadataXmlConverter.kl(_installCodeServerData, "InstallCodeServerData")))
-            .Add(If(_uniqueCodeServerData Is Nothing, Nothing, MetadataXmlConverter.kl(_uniqueCodeServerData, "UniqueCodeServerData")))
-            .Add(If(_installCodePluginData Is Nothing, Nothing, MetadataXmlConverter.kl(_installCodePluginData, "InstallCodePluginData")))
-            .Add(If(_uniqueCodePluginData Is Nothing, Nothing, MetadataXmlConverter.kl(_uniqueCodePluginData, "UniqueCodePluginData")))
+            .Add(If(_installCodeServerData Is Nothing, Nothing, MetadataXmlConverter.ToXElement(_installCodeServerData, "InstallCodeServerData")))
+            .Add(If(_uniqueCodeServerData Is Nothing, Nothing, MetadataXmlConverter.ToXElement(_uniqueCodeServerData, "UniqueCodeServerData")))
+            .Add(If(_installCodePluginData Is Nothing, Nothing, MetadataXmlConverter.ToXElement(_installCodePluginData, "InstallCodePluginData")))
+            .Add(If(_uniqueCodePluginData Is Nothing, Nothing, MetadataXmlConverter.ToXElement(_uniqueCodePluginData, "UniqueCodePluginData")))
         End With
         Return re
 
