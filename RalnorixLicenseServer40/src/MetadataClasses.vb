@@ -233,9 +233,9 @@ Friend Class ServerMetadata
         'collection of rows to be changed. We don't change
         'any rows until all of the handling is done
         Dim delrows As New List(Of DataRow)
-        Dim delnames As New List(Of String)
+        Dim updatedEmbedNames As New List(Of String)
 
-        Dim ftc As New List(Of String)
+        Dim updatedServerNames As New List(Of String)
 
         ' Each stored row is matched against the dictionary for its own Embed flag. A name
         ' moved from servermeta to embedmeta therefore has its old row deleted and a new row
@@ -256,9 +256,9 @@ Friend Class ServerMetadata
                 If embedded Then
                     ' Names recorded here already have a row, so the add loop below skips them
                     ' and creates no duplicate.
-                    delnames.Add(mname)
+                    updatedEmbedNames.Add(mname)
                 Else
-                    ftc.Add(mname)
+                    updatedServerNames.Add(mname)
                 End If
 
                 Dim tp As String = obj(mname).GetType.FullName.ToLower
@@ -303,10 +303,10 @@ Friend Class ServerMetadata
 
             If embed Then
                 ht = embedmeta
-                names = delnames
+                names = updatedEmbedNames
             Else
                 ht = servermeta
-                names = ftc
+                names = updatedServerNames
             End If
 
             For Each item In ht
