@@ -578,7 +578,7 @@ Friend Class DatabaseHelper
     Dim mStringChar As String = "nvarchar({0})"
     Dim mMemoChar As String = "nvarchar(max)"
     Dim mMemoSet As Boolean = False 'until verssion is determined
-    Const MsAccessParameter As Char = "`"c
+    Const MySqlQuoteChar As Char = "`"c
     Dim mDisposed As Boolean
 
     Public ReadOnly Property Connection() As IDbConnection
@@ -838,8 +838,8 @@ Friend Class DatabaseHelper
         If mDbType = ConnectionKind.MySQL Then
             ' For MySQL, bracket-quoted identifiers become backtick-quoted, e.g. [Name]
             ' becomes `Name`.
-            str = str.Replace("[", MsAccessParameter)
-            str = str.Replace("]", MsAccessParameter)
+            str = str.Replace("[", MySqlQuoteChar)
+            str = str.Replace("]", MySqlQuoteChar)
 
         End If
 
