@@ -23,8 +23,7 @@ Public Class DictionarySerializer
     Private Shared Function StreamToString(ByVal strm As Stream) As String
         strm.Seek(0, SeekOrigin.Begin)
         Dim r As New StreamReader(strm)
-        Dim s As String = r.ReadToEnd
-        Return s
+        Return r.ReadToEnd
     End Function
 
 

@@ -117,9 +117,7 @@ Friend Class IpFilter
 	End Function
 
 	Private Shared Function GetAddressBytes(ByVal address As IPAddress) As Byte()
-		Dim addressBytes As Byte() = address.GetAddressBytes()
-
-		Return addressBytes
+		Return address.GetAddressBytes()
 	End Function
 
 	Private Class IpRange

@@ -472,7 +472,6 @@ Friend Class ServerMetadata
 
         Dim embeddedmeta2 As IDictionary = Nothing
         Dim serverMeta2 As IDictionary = Nothing
-        Dim resstr As String
 
 
         embeddedmeta = Nothing
@@ -516,9 +515,7 @@ Friend Class ServerMetadata
 
         ' The merged dictionary is binary-serialized and then Base64-encoded for delivery as a
         ' string.
-        resstr = Convert.ToBase64String(DictionarySerializer.BSerialize(dict))
-
-        Return resstr
+        Return Convert.ToBase64String(DictionarySerializer.BSerialize(dict))
     End Function
 
 
