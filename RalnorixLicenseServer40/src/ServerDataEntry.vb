@@ -64,13 +64,13 @@ Public Class ServerDataEntry
 
     End Sub
 
-    Friend Function InvokeProvideServerData(authordering As String, deploymentID As String, AppVersionGuid As String, ssd As Specialized.StringDictionary) As Byte()
+    Friend Function InvokeProvideServerData(appname As String, uniqueInstallGuid As String, installCode As String, customData As Specialized.StringDictionary) As Byte()
         ' Entries without a matching method yield Nothing instead of failing.
         If _mymethod Is Nothing Then Return Nothing
         Try
             ' Exceptions thrown inside the plug-in arrive wrapped by Invoke. They are caught
             ' below, so a failing plug-in returns Nothing to the caller.
-            Return _mymethod.Invoke(_instance, {authordering, deploymentID, AppVersionGuid, ssd})
+            Return _mymethod.Invoke(_instance, {appname, uniqueInstallGuid, installCode, customData})
         Catch ex As Exception
             ServiceSupport.ReportError("Error retrieving Server Data (ProvideServerData) assembly " & _assemblypath, ex, TraceLevel.Error)
             Return Nothing
@@ -120,7 +120,7 @@ Public Class ServerDataEntry
     ''' Only the first entry that has the method is invoked from each group, even if it returns
     ''' Nothing. "~default" is tried only when the application group produced no data.
     ''' </summary>
-    Friend Shared Function GetServerDataBase64(appname As String, deploymentID As String, AppVersionGuid As String, ssd As Specialized.StringDictionary) As String
+    Friend Shared Function GetServerDataBase64(appname As String, uniqueInstallGuid As String, installCode As String, customData As Specialized.StringDictionary) As String
         Dim serverdata As Byte() = Nothing
         Dim serverdatalist As List(Of ServerDataEntry)
 
@@ -130,7 +130,7 @@ Public Class ServerDataEntry
                 For Each sde As ServerDataEntry In serverdatalist
                     If sde._mymethod IsNot Nothing Then
                         Try
-                            serverdata = sde.InvokeProvideServerData(appname, deploymentID, AppVersionGuid, ssd)
+                            serverdata = sde.InvokeProvideServerData(appname, uniqueInstallGuid, installCode, customData)
                         Catch ex As Exception
                             ServiceSupport.ReportError("ProvideServerData exception in " & sde._asminfo, ex, TraceLevel.Error)
                         End Try
@@ -151,7 +151,7 @@ Public Class ServerDataEntry
                 For Each sde As ServerDataEntry In serverdatalist
                     If sde._mymethod IsNot Nothing Then
                         Try
-                            serverdata = sde.InvokeProvideServerData(appname, deploymentID, AppVersionGuid, ssd)
+                            serverdata = sde.InvokeProvideServerData(appname, uniqueInstallGuid, installCode, customData)
                         Catch ex As Exception
                             ServiceSupport.ReportError("ProvideServerData exception in " & sde._asminfo, ex, TraceLevel.Error)
                         End Try
