@@ -173,7 +173,7 @@ Public Class ServerDataEntry
     ''' is encoded as 10000 + erroroffset * 100 + result; for example, offset 3 with result 5
     ''' gives 10305.
     ''' </summary>
-    Friend Shared Function RunPreviewCertificate(authority As LicenseCertificate2, deploymentid As LicenseStore, hasActivationID As Boolean, hasoldkc As Integer, UniqueInstallGUID As String, matchedguid1 As String, matchedguid2 As String, SigningResult As SigningResults, ce As Dls.SystemIdentifierInfo()) As SigningResults
+    Friend Shared Function RunPreviewCertificate(certificate As LicenseCertificate2, dbs As LicenseStore, hasActivationID As Boolean, codeUsage As Integer, UniqueInstallGUID As String, installMatchedGuid As String, demoMatchedGuid As String, SigningResult As SigningResults, systemIds As Dls.SystemIdentifierInfo()) As SigningResults
         Dim sr As SigningResults = SigningResults.Success
         Dim retcode As Integer = 0
 
@@ -185,7 +185,7 @@ Public Class ServerDataEntry
         For q = 0 To 1
             Select Case q
                 Case 0
-                    serverdatalist = If(SDEList.ContainsKey(authority.ApplicationName.ToLower), SDEList(authority.ApplicationName.ToLower), Nothing)
+                    serverdatalist = If(SDEList.ContainsKey(certificate.ApplicationName.ToLower), SDEList(certificate.ApplicationName.ToLower), Nothing)
                 Case 1
                     serverdatalist = If(SDEList.ContainsKey("~default"), SDEList("~default"), Nothing)
             End Select
@@ -196,9 +196,9 @@ Public Class ServerDataEntry
                         ' One management object is created lazily and shared by all plug-ins
                         ' in both passes. It is only created when at least one IPlugin entry
                         ' exists.
-                        If mymanager Is Nothing Then mymanager = New ServiceSupport(deploymentid.ConnectionString, deploymentid.ConnectionType)
-                        Dim myplugininstance As New LicensePluginSupport(authority, deploymentid, hasoldkc, hasActivationID, UniqueInstallGUID, SigningResult, ce) With {.PluginObjectName = ssd._objectname}
-                        myplugininstance.SetMatchedGuids(matchedguid1, matchedguid2)
+                        If mymanager Is Nothing Then mymanager = New ServiceSupport(dbs.ConnectionString, dbs.ConnectionType)
+                        Dim myplugininstance As New LicensePluginSupport(certificate, dbs, codeUsage, hasActivationID, UniqueInstallGUID, SigningResult, systemIds) With {.PluginObjectName = ssd._objectname}
+                        myplugininstance.SetMatchedGuids(installMatchedGuid, demoMatchedGuid)
 
                         Try
                             sr = ssd._iplugininterface.PreviewCertificate(myplugininstance, mymanager)
@@ -234,24 +234,24 @@ Public Class ServerDataEntry
     ''' <summary>
     ''' Shows the certificate's system identifiers to every IPlugin entry of both groups through
     ''' PreviewCertificate before the installation is registered. A plug-in that sets
-    ''' CertificateSystemIds replaces them in ce, and True tells the caller to write the new set
+    ''' CertificateSystemIds replaces them in systemIds, and True tells the caller to write the new set
     ''' into the certificate. Blocking results are left to RunPreviewCertificate; a failing
     ''' plug-in is logged and does not stop the others.
     ''' </summary>
-    Friend Shared Function PreviewCertSystemIdentifiers(authority As LicenseCertificate2, dbs As LicenseStore, hasActivationID As Boolean, UniqueInstallGUID As String, ByRef ce As Dls.SystemIdentifierInfo()) As Boolean
+    Friend Shared Function PreviewCertSystemIdentifiers(certificate As LicenseCertificate2, dbs As LicenseStore, hasActivationID As Boolean, UniqueInstallGUID As String, ByRef systemIds As Dls.SystemIdentifierInfo()) As Boolean
         Dim changed As Boolean = False
         Dim mymanager As Dls.IManagement = Nothing
         For q = 0 To 1
-            Dim groupname As String = If(q = 0, authority.ApplicationName.ToLower, "~default")
+            Dim groupname As String = If(q = 0, certificate.ApplicationName.ToLower, "~default")
             If SDEList.ContainsKey(groupname) Then
                 For Each ssd As ServerDataEntry In SDEList(groupname)
                     If ssd._iplugininterface IsNot Nothing Then
                         If mymanager Is Nothing Then mymanager = New ServiceSupport(dbs.ConnectionString, dbs.ConnectionType)
-                        Dim myplugininstance As New LicensePluginSupport(authority, dbs, 0, hasActivationID, UniqueInstallGUID, SigningResults.Success, ce) With {.PluginObjectName = ssd._objectname}
+                        Dim myplugininstance As New LicensePluginSupport(certificate, dbs, 0, hasActivationID, UniqueInstallGUID, SigningResults.Success, systemIds) With {.PluginObjectName = ssd._objectname}
                         Try
                             ssd._iplugininterface.PreviewCertificate(myplugininstance, mymanager)
                             If myplugininstance._certificateSystemIdsChanged Then
-                                ce = myplugininstance.CertificateSystemIds
+                                systemIds = myplugininstance.CertificateSystemIds
                                 changed = True
                             End If
                         Catch ex As Exception
@@ -268,13 +268,13 @@ Public Class ServerDataEntry
     ''' Calls ProvideServerData2 on every IPlugin entry of both groups. A failing plug-in is
     ''' logged and does not stop the others.
     ''' </summary>
-    Friend Shared Sub ProvideServerData2(authority As LicenseCertificate2, dbs As LicenseStore, hasoldkc As Integer, hasActivationID As Boolean, UniqueInstallGUID As String, SigningResult As SigningResults, ce As Dls.SystemIdentifierInfo())
+    Friend Shared Sub ProvideServerData2(certificate As LicenseCertificate2, dbs As LicenseStore, codeUsage As Integer, hasActivationID As Boolean, UniqueInstallGUID As String, SigningResult As SigningResults, systemIds As Dls.SystemIdentifierInfo())
         Dim mymanager As Dls.IManagement = Nothing
         For q = 0 To 1
             Dim serverdatalist As List(Of ServerDataEntry) = Nothing
             Select Case q
                 Case 0
-                    serverdatalist = If(SDEList.ContainsKey(authority.ApplicationName.ToLower), SDEList(authority.ApplicationName.ToLower), Nothing)
+                    serverdatalist = If(SDEList.ContainsKey(certificate.ApplicationName.ToLower), SDEList(certificate.ApplicationName.ToLower), Nothing)
                 Case 1
                     serverdatalist = If(SDEList.ContainsKey("~default"), SDEList("~default"), Nothing)
             End Select
@@ -282,7 +282,7 @@ Public Class ServerDataEntry
                 For Each ssd As ServerDataEntry In serverdatalist
                     If ssd._iplugininterface IsNot Nothing Then
                         If mymanager Is Nothing Then mymanager = New ServiceSupport(dbs.ConnectionString, dbs.ConnectionType)
-                        Dim myplugininstance As New LicensePluginSupport(authority, dbs, hasoldkc, hasActivationID, UniqueInstallGUID, SigningResult, ce) With {.PluginObjectName = ssd._objectname}
+                        Dim myplugininstance As New LicensePluginSupport(certificate, dbs, codeUsage, hasActivationID, UniqueInstallGUID, SigningResult, systemIds) With {.PluginObjectName = ssd._objectname}
                         Try
                             ssd._iplugininterface.ProvideServerData2(myplugininstance, mymanager)
                             ' Metadata is saved only for plug-ins whose call completed.
