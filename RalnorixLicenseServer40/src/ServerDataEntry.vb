@@ -301,7 +301,7 @@ Public Class ServerDataEntry
     ''' Finds the plug-in by object name, compared case-insensitively, in the application group
     ''' and then in "~default". Throws InvalidPluginObject when no entry matches.
     ''' </summary>
-    Friend Shared Function RunExternalCommand(mgr As Dls.IManagement, appv As LicenseStore, objectname As String, appname As String, verb As String, d1 As String, d2 As String, sdd As IDictionary) As Object
+    Friend Shared Function RunExternalCommand(mgr As Dls.IManagement, dbs As LicenseStore, objectname As String, appname As String, command As String, installCode As String, uniqueInstallGuid As String, parameters As IDictionary) As Object
         Dim serverdatalist As List(Of ServerDataEntry)
         Dim serverdatatouse As ServerDataEntry = Nothing
 
@@ -328,13 +328,13 @@ Public Class ServerDataEntry
         If serverdatatouse Is Nothing OrElse serverdatatouse._iplugininterface Is Nothing Then
             Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidPluginObject, objectname)
         Else
-            Dim ae As New LicensePluginSupport(appv, appname, verb, d1, d2, sdd)
-            ae.PluginObjectName = objectname
+            Dim pluginsupport As New LicensePluginSupport(dbs, appname, command, installCode, uniqueInstallGuid, parameters)
+            pluginsupport.PluginObjectName = objectname
 
-            RunExternalCommand = serverdatatouse._iplugininterface.ExternalCommand(ae, mgr)
+            RunExternalCommand = serverdatatouse._iplugininterface.ExternalCommand(pluginsupport, mgr)
             ' Metadata is saved only after ExternalCommand returns. An exception from the
             ' plug-in propagates to the caller without saving.
-            ae.SaveServerMetadata()
+            pluginsupport.SaveServerMetadata()
         End If
     End Function
 
@@ -342,7 +342,7 @@ Public Class ServerDataEntry
     ''' Unlike RunExternalCommand, an empty object name returns Nothing with a warning instead
     ''' of throwing.
     ''' </summary>
-    Friend Shared Function RunExternalClientCommand(mgr As Dls.IManagement, appv As LicenseStore, objectname As String, appname As String, serverpacket As Xml.XmlDocument, serverexe As String, sdd As IDictionary) As Object
+    Friend Shared Function RunExternalClientCommand(mgr As Dls.IManagement, dbs As LicenseStore, objectname As String, appname As String, clientCertificate As Xml.XmlDocument, commandOrGuid As String, extraData As IDictionary) As Object
 
         Dim serverdatalist As List(Of ServerDataEntry)
         Dim serverdatatouse As ServerDataEntry = Nothing
@@ -376,11 +376,11 @@ Public Class ServerDataEntry
         If serverdatatouse Is Nothing OrElse serverdatatouse._iplugininterface Is Nothing Then
             Throw MachineLicenseException.CreateException(MachineLicenseException.MachineLicenseExceptionTypes.InvalidPluginObject, objectname)
         Else
-            Dim ss As New LicensePluginSupport(appv, appname, serverpacket, serverexe, sdd)
-            ss.PluginObjectName = objectname
+            Dim pluginsupport As New LicensePluginSupport(dbs, appname, clientCertificate, commandOrGuid, extraData)
+            pluginsupport.PluginObjectName = objectname
 
-            RunExternalClientCommand = serverdatatouse._iplugininterface.ExternalCommand(ss, mgr)
-            ss.SaveServerMetadata()
+            RunExternalClientCommand = serverdatatouse._iplugininterface.ExternalCommand(pluginsupport, mgr)
+            pluginsupport.SaveServerMetadata()
 
         End If
 
