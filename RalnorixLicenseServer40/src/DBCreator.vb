@@ -37,7 +37,7 @@ Public Class DBCreator
 
             dbCommand.CommandText = sb.ToString
             Try
-                _obj1 = dbCommand.ExecuteScalar
+                _probeResult = dbCommand.ExecuteScalar
             Catch ex As Exception
                 ' Any failure reading CodeStart is taken to mean the column is missing, so the
                 ' migration runs. If the column already exists, its ALTER TABLE throws, and the
@@ -59,7 +59,7 @@ Public Class DBCreator
 
 
                 Try
-                    _obj1 = dbCommand.ExecuteScalar
+                    _probeResult = dbCommand.ExecuteScalar
                 Catch ex As Exception
                     'We had a table verification error, try upgrading the database.
                     UpgradeSchema(dbCommand, False)
@@ -425,6 +425,6 @@ Public Class DBCreator
     Private _conn As IDbConnection
     Private _connType As ConnectionKind
     Private _db As DatabaseHelper
-    Private _obj1 As Object ' just to let it reside in memory until this object goes out of scope
+    Private _probeResult As Object ' just to let it reside in memory until this object goes out of scope
 
 End Class
