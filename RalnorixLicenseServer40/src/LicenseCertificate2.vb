@@ -187,7 +187,7 @@ Friend Class LicenseCertificate2
 
         Dim encryptedStuff() As Byte = Nothing
 
-        'Phase three - extra installation data
+        'Extra installation data
         Dim deserializedData As System.Collections.IDictionary = Nothing
 
         ' SigningResult starts as Success and is only overwritten. A returned certificate can
@@ -239,7 +239,7 @@ Friend Class LicenseCertificate2
             Return Nothing
         End If
 
-        'Begin, still phase three, extra installation data.
+        'Begin, extra installation data.
         Try
             ' ExtraData failures are only logged; the certificate is still built with
             ' mExtraInstallData left as Nothing.
