@@ -566,11 +566,11 @@ Friend Class DatabaseHelper
     Private mDbType As ConnectionKind
     Private mDbConnection As IDbConnection
     Private mOleDa As OleDb.OleDbDataAdapter
-    Private mOleCommand As OleDb.OleDbCommandBuilder
+    Private mOleCommandBuilder As OleDb.OleDbCommandBuilder
     Private mSqlDa As SqlClient.SqlDataAdapter
-    Private mSqlCommand As SqlClient.SqlCommandBuilder
+    Private mSqlCommandBuilder As SqlClient.SqlCommandBuilder
     Private mOdbcDa As Odbc.OdbcDataAdapter
-    Private mOdbcCommand As Odbc.OdbcCommandBuilder
+    Private mOdbcCommandBuilder As Odbc.OdbcCommandBuilder
 
     Dim mStringChar As String = "nvarchar({0})"
     Dim mMemoChar As String = "nvarchar(max)"
@@ -625,11 +625,11 @@ Friend Class DatabaseHelper
         Get
             Select Case mDbType
                 Case ConnectionKind.MsSQLServer
-                    Return mSqlCommand
+                    Return mSqlCommandBuilder
                 Case ConnectionKind.MsAccess
-                    Return mOleCommand
+                    Return mOleCommandBuilder
                 Case ConnectionKind.MySQL
-                    Return mOdbcCommand
+                    Return mOdbcCommandBuilder
                 Case Else
 
                     Return Nothing
@@ -728,19 +728,19 @@ Friend Class DatabaseHelper
             Case ConnectionKind.MsSQLServer
                 mSqlDa = New SqlClient.SqlDataAdapter(cmdstr, DirectCast(mDbConnection, SqlClient.SqlConnection))
                 If omitcommandbuilder = False Then
-                    mSqlCommand = New SqlClient.SqlCommandBuilder(mSqlDa)
+                    mSqlCommandBuilder = New SqlClient.SqlCommandBuilder(mSqlDa)
                 End If
                 Return mSqlDa
             Case ConnectionKind.MsAccess
                 mOleDa = New OleDb.OleDbDataAdapter(cmdstr, DirectCast(mDbConnection, OleDb.OleDbConnection))
                 If omitcommandbuilder = False Then
-                    mOleCommand = New OleDb.OleDbCommandBuilder(mOleDa)
+                    mOleCommandBuilder = New OleDb.OleDbCommandBuilder(mOleDa)
                 End If
                 Return mOleDa
             Case ConnectionKind.MySQL
                 mOdbcDa = New Odbc.OdbcDataAdapter(cmdstr, DirectCast(mDbConnection, Odbc.OdbcConnection))
                 If omitcommandbuilder = False Then
-                    mOdbcCommand = New Odbc.OdbcCommandBuilder(mOdbcDa)
+                    mOdbcCommandBuilder = New Odbc.OdbcCommandBuilder(mOdbcDa)
 
                 End If
 
@@ -760,21 +760,21 @@ Friend Class DatabaseHelper
             Case ConnectionKind.MsSQLServer
                 mSqlDa = New SqlClient.SqlDataAdapter(DirectCast(cmd, SqlClient.SqlCommand))
                 If omitcommandbuilder = False Then
-                    mSqlCommand = New SqlClient.SqlCommandBuilder(mSqlDa)
+                    mSqlCommandBuilder = New SqlClient.SqlCommandBuilder(mSqlDa)
                 End If
                 Return mSqlDa
 
             Case ConnectionKind.MsAccess
                 mOleDa = New OleDb.OleDbDataAdapter(DirectCast(cmd, OleDb.OleDbCommand))
                 If omitcommandbuilder = False Then
-                    mOleCommand = New OleDb.OleDbCommandBuilder(mOleDa)
+                    mOleCommandBuilder = New OleDb.OleDbCommandBuilder(mOleDa)
                 End If
                 Return mOleDa
 
             Case ConnectionKind.MySQL
                 mOdbcDa = New Odbc.OdbcDataAdapter(DirectCast(cmd, Odbc.OdbcCommand))
                 If omitcommandbuilder = False Then
-                    mOdbcCommand = New Odbc.OdbcCommandBuilder(mOdbcDa)
+                    mOdbcCommandBuilder = New Odbc.OdbcCommandBuilder(mOdbcDa)
                 End If
 
                 Return mOdbcDa
@@ -848,25 +848,25 @@ Friend Class DatabaseHelper
             mOleDa.Dispose()
             mOleDa = Nothing
         End If
-        If mOleCommand IsNot Nothing Then
-            mOleCommand.Dispose()
-            mOleCommand = Nothing
+        If mOleCommandBuilder IsNot Nothing Then
+            mOleCommandBuilder.Dispose()
+            mOleCommandBuilder = Nothing
         End If
         If mSqlDa IsNot Nothing Then
             mSqlDa.Dispose()
             mSqlDa = Nothing
         End If
-        If mSqlCommand IsNot Nothing Then
-            mSqlCommand.Dispose()
-            mSqlCommand = Nothing
+        If mSqlCommandBuilder IsNot Nothing Then
+            mSqlCommandBuilder.Dispose()
+            mSqlCommandBuilder = Nothing
         End If
         If mOdbcDa IsNot Nothing Then
             mOdbcDa.Dispose()
             mOdbcDa = Nothing
         End If
-        If mOdbcCommand IsNot Nothing Then
-            mOdbcCommand.Dispose()
-            mOdbcCommand = Nothing
+        If mOdbcCommandBuilder IsNot Nothing Then
+            mOdbcCommandBuilder.Dispose()
+            mOdbcCommandBuilder = Nothing
         End If
 
     End Sub
