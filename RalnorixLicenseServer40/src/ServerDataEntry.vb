@@ -25,7 +25,7 @@ Public Class ServerDataEntry
     ''' <summary>Instantiated object providing the ProvideServerData function</summary>
     Private _instance As Object
     ''' <summary>Method pointer to the ProvideServerData method</summary>
-    Private _mymethod As MethodInfo
+    Private _provideServerDataMethod As MethodInfo
     ''' <summary>Interface pointer to the IPlugin interface if it is supported by the object.</summary>
     Private _iplugininterface As Dls.IPlugin = Nothing
     ''' <summary>License conflict error offset for this object.</summary>
@@ -45,16 +45,16 @@ Public Class ServerDataEntry
         ServiceSupport.ReportError("Adding ServerData entries for app: " & appname & " entry: " & _assemblypath & " object:" & _objectname, TraceLevel.Info)
 
         ' Only a public instance method with exactly the parameters (String, String, String,
-        ' StringDictionary) is found. Any other signature leaves _mymethod as Nothing, and the
+        ' StringDictionary) is found. Any other signature leaves _provideServerDataMethod as Nothing, and the
         ' entry then supplies no server data.
-        _mymethod = _instance.GetType.GetMethod("ProvideServerData", Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public, Nothing, New Type() {GetType(String), GetType(String), GetType(String), GetType(Specialized.StringDictionary)}, Nothing)
+        _provideServerDataMethod = _instance.GetType.GetMethod("ProvideServerData", Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public, Nothing, New Type() {GetType(String), GetType(String), GetType(String), GetType(Specialized.StringDictionary)}, Nothing)
 
         If TypeOf (_instance) Is Dls.IPlugin Then
             _iplugininterface = DirectCast(_instance, Dls.IPlugin)
         End If
 
 
-        If _mymethod IsNot Nothing Then
+        If _provideServerDataMethod IsNot Nothing Then
             ServiceSupport.ReportError("Adding ProvideServerData method", TraceLevel.Verbose)
         End If
 
@@ -66,11 +66,11 @@ Public Class ServerDataEntry
 
     Friend Function InvokeProvideServerData(appname As String, uniqueInstallGuid As String, installCode As String, customData As Specialized.StringDictionary) As Byte()
         ' Entries without a matching method yield Nothing instead of failing.
-        If _mymethod Is Nothing Then Return Nothing
+        If _provideServerDataMethod Is Nothing Then Return Nothing
         Try
             ' Exceptions thrown inside the plug-in arrive wrapped by Invoke. They are caught
             ' below, so a failing plug-in returns Nothing to the caller.
-            Return _mymethod.Invoke(_instance, {appname, uniqueInstallGuid, installCode, customData})
+            Return _provideServerDataMethod.Invoke(_instance, {appname, uniqueInstallGuid, installCode, customData})
         Catch ex As Exception
             ServiceSupport.ReportError("Error retrieving Server Data (ProvideServerData) assembly " & _assemblypath, ex, TraceLevel.Error)
             Return Nothing
@@ -94,7 +94,7 @@ Public Class ServerDataEntry
                 For Each ssd As ServerDataEntry In serverdatalist
                     Select Case provider
                         Case "ProvideServerData"
-                            If ssd._mymethod IsNot Nothing Then Return True
+                            If ssd._provideServerDataMethod IsNot Nothing Then Return True
                     End Select
                 Next
             End If
@@ -108,7 +108,7 @@ Public Class ServerDataEntry
             For Each ssd As ServerDataEntry In serverdatalist
                 Select Case provider
                     Case "ProvideServerData"
-                        If ssd._mymethod IsNot Nothing Then Return True
+                        If ssd._provideServerDataMethod IsNot Nothing Then Return True
                 End Select
             Next
         End If
@@ -128,7 +128,7 @@ Public Class ServerDataEntry
             serverdatalist = If(SDEList.ContainsKey(appname.ToLower), SDEList(appname.ToLower), Nothing)
             If serverdatalist IsNot Nothing Then
                 For Each sde As ServerDataEntry In serverdatalist
-                    If sde._mymethod IsNot Nothing Then
+                    If sde._provideServerDataMethod IsNot Nothing Then
                         Try
                             serverdata = sde.InvokeProvideServerData(appname, uniqueInstallGuid, installCode, customData)
                         Catch ex As Exception
@@ -149,7 +149,7 @@ Public Class ServerDataEntry
 
             If serverdatalist IsNot Nothing Then
                 For Each sde As ServerDataEntry In serverdatalist
-                    If sde._mymethod IsNot Nothing Then
+                    If sde._provideServerDataMethod IsNot Nothing Then
                         Try
                             serverdata = sde.InvokeProvideServerData(appname, uniqueInstallGuid, installCode, customData)
                         Catch ex As Exception
@@ -517,7 +517,7 @@ Public Class ServerDataEntry
 
         ssdsub = New XElement(pinfo)
         ' Boolean content is written as "true" or "false".
-        ssdsub.Add(_mymethod IsNot Nothing)
+        ssdsub.Add(_provideServerDataMethod IsNot Nothing)
         ssdxml.Add(ssdsub)
 
         ssdsub = New XElement(ipinfo)
@@ -574,7 +574,7 @@ Public Class ServerDataEntry
     End Function
 
     ''' <summary>Returns diagnostic element of interest.</summary>
-    Friend Shared Function BuildPluginDiagnostics(whichdiadiag As String, ss As Dls.IManagement) As XDocument
+    Friend Shared Function BuildPluginDiagnostics(objectname As String, ss As Dls.IManagement) As XDocument
         Dim ns As XNamespace = XNamespace.Get("")
         Dim plugindiagnostics As XName = ns.GetName("plugindiagnostics")
         Dim plugindiaginfo As XName = ns.GetName("plugindiagnostic")
@@ -594,7 +594,7 @@ Public Class ServerDataEntry
             For Each se As ServerDataEntry In SDEList(appname)
                 ' This comparison is case-sensitive, unlike the object lookup in
                 ' RunExternalCommand.
-                If se._objectname = whichdiadiag AndAlso se._iplugininterface IsNot Nothing Then
+                If se._objectname = objectname AndAlso se._iplugininterface IsNot Nothing Then
                     x = New XElement(plugindiaginfo)
                     ' Each application group that loaded the object adds its own element.
                     ' ProvideDiagnosticInfo is called once per group with that group's
