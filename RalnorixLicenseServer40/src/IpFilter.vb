@@ -23,10 +23,9 @@ Friend Class IpFilter
 		' A Nothing or empty filter string leaves no ranges, so every address is then refused.
 		If IPFilters = "" Then Exit Sub
 
-		Dim ipList As String = IPFilters
 		' Commas and semicolons both separate entries; a dash inside an entry separates the two
 		' ends of a range.
-		Dim ipFilterList As String() = ipList.Split(New Char() {","c, ";"c})
+		Dim ipFilterList As String() = IPFilters.Split(New Char() {","c, ";"c})
 
 		' One bad entry stops parsing of the rest, but ranges already added stay in force.
 		Try
