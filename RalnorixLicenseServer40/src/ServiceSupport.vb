@@ -947,7 +947,7 @@ Public Class ServiceSupport
         If _allowedRoles Is Nothing Then Exit Function
 
         Dim rolename As String
-        Dim l As Integer
+        Dim slash As Integer
         For Each rolename In _allowedRoles
 
             'First see if we've got a match on the full name
@@ -955,11 +955,11 @@ Public Class ServiceSupport
 
             ' For "DOMAIN\Admins" both the full name and "Admins" are tested. A name ending in
             ' a backslash, such as "DOMAIN\", is tested only in full.
-            l = rolename.LastIndexOf("\"c)
+            slash = rolename.LastIndexOf("\"c)
 
-            If l >= 0 AndAlso l < rolename.Length - 1 Then
+            If slash >= 0 AndAlso slash < rolename.Length - 1 Then
                 'See if we've got a match on a role without the domain
-                If user.IsInRole(rolename.Substring(l + 1)) Then Return True
+                If user.IsInRole(rolename.Substring(slash + 1)) Then Return True
             End If
 
         Next
