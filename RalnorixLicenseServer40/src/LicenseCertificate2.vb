@@ -45,9 +45,9 @@ Friend Class LicenseCertificate2
     Private mPublicKey As String
 
     ''' <summary>
-    ''' The encrypted stuff is here.
+    ''' The session key that encrypts the reply.
     ''' </summary>
-    Private mEncryptedStuff As Byte()
+    Private mSessionKey As Byte()
 
     ''' <summary>
     ''' On load, we store extra data here. Just a dictionary.
@@ -185,7 +185,7 @@ Friend Class LicenseCertificate2
         Dim strPrivateKey As String
         Dim strPublicKey As String
 
-        Dim encryptedStuff() As Byte = Nothing
+        Dim sessionKey() As Byte = Nothing
 
         'Extra installation data
         Dim deserializedData As System.Collections.IDictionary = Nothing
@@ -228,7 +228,7 @@ Friend Class LicenseCertificate2
         Try
             ' Any exception here is logged and becomes CertInvalid through the Nothing check
             ' below.
-            outerXml = LicenseCrypto.DecryptCertificate(strPublicKey, CertStream, AccessKey, encryptedStuff)
+            outerXml = LicenseCrypto.DecryptCertificate(strPublicKey, CertStream, AccessKey, sessionKey)
         Catch ex As Exception
             'If we decrypt the data, then we're in business. If not, the cert is invalid at this point.
             ServiceSupport.ReportError("Unable to decrypt certificate", ex, TraceLevel.Error)
@@ -244,7 +244,7 @@ Friend Class LicenseCertificate2
             ' ExtraData failures are only logged; the certificate is still built with
             ' mExtraInstallData left as Nothing.
             If ExtraData IsNot Nothing Then
-                Dim bytData() As Byte = LicenseCrypto2.Decrypt(ExtraData, encryptedStuff, Nothing)
+                Dim bytData() As Byte = LicenseCrypto2.Decrypt(ExtraData, sessionKey, Nothing)
                 deserializedData = DictionarySerializer.BDeserialize(bytData)
             End If
         Catch ex As Exception
@@ -272,8 +272,8 @@ Friend Class LicenseCertificate2
             Dim matchAlgorithm As BuiltInMatchAlgorithms = GetCorrectMatchAlgorithm(packageData, outerXml)
             cert2 = New LicenseCertificate2(mk, AppPassword, strPrivateKey, matchAlgorithm, GetSubscriptionExpiration(outerXml, strPrivateKey))
 
-            'Install the encrypted data
-            cert2.mEncryptedStuff = encryptedStuff
+            'Install the session key
+            cert2.mSessionKey = sessionKey
 
             cert2.mXml = outerXml
             cert2.mPublicKey = strPublicKey
@@ -341,7 +341,7 @@ Friend Class LicenseCertificate2
         Dim strPublicKey As String
 
         Dim fullXml As System.Xml.XmlDocument
-        Dim encryptedStuff() As Byte = Nothing
+        Dim sessionKey() As Byte = Nothing
 
         SigningResult = SigningResults.Success
 
@@ -428,8 +428,8 @@ Friend Class LicenseCertificate2
             Dim matchAlgorithm As BuiltInMatchAlgorithms = GetCorrectMatchAlgorithm(packageData, fullXml)
             cert2 = New LicenseCertificate2(mk, AppPassword, strPrivateKey, matchAlgorithm, GetSubscriptionExpiration(fullXml, strPrivateKey))
 
-            'Install the encrypted data
-            cert2.mEncryptedStuff = encryptedStuff
+            'Install the session key
+            cert2.mSessionKey = sessionKey
 
             cert2.mXml = fullXml
             cert2.mPublicKey = strPublicKey
@@ -882,7 +882,7 @@ Friend Class LicenseCertificate2
         objStms.Flush()
 
         vReturn = objStms.ToArray
-        Return LicenseCrypto2.Encrypt(vReturn, mEncryptedStuff, Nothing)
+        Return LicenseCrypto2.Encrypt(vReturn, mSessionKey, Nothing)
 
     End Function
     ''' <summary>
