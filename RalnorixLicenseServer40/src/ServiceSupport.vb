@@ -1509,7 +1509,7 @@ Public Class ServiceSupport
     Function ClientPluginCall(ByVal pluginobjectname As String, ByVal AppName As String, ByVal datastream As String) As Byte()
         ValidateLicense()
         ValidateApplicationCount()
-        Dim returnmessage As Byte() = Nothing
+        Dim sessionKey As Byte() = Nothing
         Dim sigdoc As XmlDocument = Nothing
         Dim cmd As String = Nothing
         Dim ExtraData As System.Collections.IDictionary = Nothing
@@ -1525,9 +1525,9 @@ Public Class ServiceSupport
 
             Dim ds As DataSet = fact.GetRawApplicationData(AppName)
             key = CStr(ds.Tables(0).Rows(0).Item("SignatureKey"))
-            ' The value DecryptAndExtract writes into returnmessage is used at the end as the
-            ' session key that encrypts the reply.
-            LicenseCrypto.DecryptAndExtract(key, XDocument.Parse(datastream), returnmessage, sigdoc, ExtraData, cmd)
+            ' The value DecryptAndExtract writes into sessionKey is used at the end to encrypt
+            ' the reply.
+            LicenseCrypto.DecryptAndExtract(key, XDocument.Parse(datastream), sessionKey, sigdoc, ExtraData, cmd)
 
         Catch ex As Exception
             ReportError("Unable to process incoming ClientPlugin command", ex, TraceLevel.Error)
@@ -1549,12 +1549,12 @@ Public Class ServiceSupport
         If rObject Is Nothing Then
             Return Nothing
         ElseIf TypeOf (rObject) Is IDictionary Then
-            Return LicenseCrypto2.Encrypt(DictionarySerializer.BSerialize(DirectCast(rObject, IDictionary)), returnmessage, Nothing)
+            Return LicenseCrypto2.Encrypt(DictionarySerializer.BSerialize(DirectCast(rObject, IDictionary)), sessionKey, Nothing)
         Else
             'Create a single dictionary entry called dlsresult containing the object
             Dim ht As New Hashtable
             ht.Add("dlsresult", rObject)
-            Return LicenseCrypto2.Encrypt(DictionarySerializer.BSerialize(ht), returnmessage, Nothing)
+            Return LicenseCrypto2.Encrypt(DictionarySerializer.BSerialize(ht), sessionKey, Nothing)
 
         End If
     End Function
